@@ -761,16 +761,12 @@ Public Class ClassUDPTransceiver
                ConsolePayload)
         FormMain.resetUIThread()
     End Sub
-#If Not Debug Then
 <System.Diagnostics.Conditional("DebugUDPTransceiver")> _
-#End If
     Private Sub DebugWrite(ByVal Section As String, ByVal Text As String)
         DebugService.Write(Section, Text, False)
     End Sub
 
-#If Not Debug Then
 <System.Diagnostics.Conditional("DebugUDPTransceiverSpeed")> _
-#End If
     Private Sub DebugWritePref(ByVal Text As String)
         QueryPerformanceCounter(ReceiveTickEnd)
         DebugService.Write("UDP.SPEED", "(" & ReceiveTickEnd - ReceiveTickStart & ") " & vbTab & vbTab & Text, True)

@@ -4,7 +4,6 @@ Imports DalbeBex.Discovery
 Imports System.Threading
 Imports System.IO
 Imports System.Reflection
-Imports DalbeBex.Library
 
 Module _Module
 
@@ -45,7 +44,7 @@ Module _Module
     Public Scale As New DalbeBex.VGA.Scale
     Public Const PG2TierDesignator As String = "Pro"
     Public Const PG2QualityDesignator As String = "Beta"
-    Public AppPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Public AppPath As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location)
 
     Public PG2Version As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Build.ToString & " " & PG2TierDesignator
     ''' <summary>

@@ -31,6 +31,75 @@ Public Class NetCoreClass
     Private PropertyLocalIPEndPoint As IPEndPoint
     Private PropertyCanGetUDP As Boolean
 
+    ''' <summary>
+    ''' The hub cache is loaded, the query table emptied and the local endpoint taken from the host
+    ''' name and the NetCore.Port setting, as the UDP socket binds. UPnP starts only when UPNP.dll
+    ''' answers the right version.
+    ''' </summary>
+    Public Sub New()
+        QuitEvent = New ManualResetEvent(False)
+        HubCacheService = New ClassHubCache
+        QHTManager = New ClassQHTManager
+        QHTManager.Reset()
+        NodeRouteCache = New ClassNodeRouteCache
+        Dim ThePort As Integer = Integer.Parse(SettingsService.ReadWrite("NetCore.Port", Nothing))
+        LocalIPEndPoint = New IPEndPoint(Dns.Resolve(Dns.GetHostName).AddressList(0), ThePort)
+        CanGetUDP = False
+        UPnPGood = DalbeBex.UPnP.Processor.IsDLLGood()
+        If UPnPGood Then
+            UPnPProcessor = New DalbeBex.UPnP.Processor
+            AddHandler UPnPProcessor.ExternalIPUPdated, AddressOf UPnPProcessor_ExternalIPUPdated
+            AddHandler UPnPProcessor.MappingUpdated, AddressOf UPnPProcessor_MappingUpdated
+            UPnPProcessor.SetPort(ThePort)
+        End If
+        Initialized.Set()
+    End Sub
+
+    ''' <summary>
+    ''' The network core thread. Each pass waits for resetNetCore or WaitMS, drains the queue and
+    ''' runs one pass of each network service. Quit stops the services, the transfers and UPnP,
+    ''' saves the hub cache and sets QuitEvent.
+    ''' </summary>
+    Public Sub Start()
+        Const WaitMS As Integer = 20
+        Dim QuitNow As Boolean
+        Do
+            resetNetCore.WaitOne(WaitMS, False)
+            Dim CurrentMessagePayload As Object = Nothing
+            While MessageService.isMessageWaiting(Me)
+                Dim CurrentMessage As ClassThreadMessageHandler.tMsgNetCore = MessageService.GetNetCoreMessage(Me, CurrentMessagePayload)
+                Select Case CurrentMessage
+                    Case ClassThreadMessageHandler.tMsgNetCore.AddHubToCache, ClassThreadMessageHandler.tMsgNetCore.UpdateHubCache, ClassThreadMessageHandler.tMsgNetCore.RemoveFromHubCache
+                        HubCacheService.ProcessMessages(CurrentMessage, CurrentMessagePayload)
+                    Case ClassThreadMessageHandler.tMsgNetCore.UDPSocketException
+                        ' No UDP socket: this session runs as firewalled.
+                        CanGetUDP = False
+                    Case ClassThreadMessageHandler.tMsgNetCore.Quit
+                        QuitNow = True
+                End Select
+            End While
+            If QuitNow Then Exit Do
+
+            G2ConnectionService.Process()
+            UDPTransceiver.Process()
+            NetworkMaintenance.ProcessMaintenance()
+            SearchService.Process()
+            QHTManager.Poll()
+        Loop
+
+        G2ConnectionService.Quit()
+        SearchService.Quit()
+        DiscoveryService.Quit()
+        UDPTransceiver.Quit()
+        If TransferService IsNot Nothing Then
+            MessageService.AddTransferService(TransferService, ClassThreadMessageHandler.tMsgTransferService.Quit)
+            TransferService.StoppedRunning.WaitOne()
+        End If
+        If UPnPGood Then UPnPProcessor.Dispose()
+        HubCacheService.Dispose()
+        QuitEvent.Set()
+    End Sub
+
 #Region "Network Properties"
 
     ''' <summary>
@@ -241,6 +310,35 @@ Public Class ClassHubCache
     Private HubCacheVersion As Integer
     Private Const MaxConHubsDays As Integer = 2
     Private SyncHubCacheUpdates As String
+
+    ''' <summary>
+    ''' Hubs expire after an hour until the Hub Cache screen sets ExpireTimeoutMinutes (2 to 120);
+    ''' the connection cache comes back from ConHubs.pg2.
+    ''' </summary>
+    Public Sub New()
+        SyncHubCacheUpdates = New String("HubCache".ToCharArray)
+        HubCacheVersion = 1
+        MaxEntreeAge = TimeSpan.FromMinutes(60)
+        ClearHubCache()
+        ClearConnectionCache()
+        Try
+            LoadFromDisk()
+        Catch ex As Exception
+            ClearHubCache()
+            ClearConnectionCache()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Saves the connection cache once.
+    ''' </summary>
+    Public Sub Dispose()
+        SyncLock SyncHubCacheUpdates
+            If tFinalized Then Exit Sub
+            tFinalized = True
+            SaveToDisk()
+        End SyncLock
+    End Sub
 
 #Region "Properties"
     Public ReadOnly Property GetHubCount() As Integer

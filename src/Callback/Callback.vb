@@ -51,7 +51,7 @@ Public MustInherit Class Processor
     Private Sub Process()
         ' The buffer is sized to MaxCallbackName characters before the first read, so the native
         ' side has room to write a name.
-        Dim CallbackName As New StringBuilder
+        Dim CallbackName As New StringBuilder(MaxCallbackName)
         Dim ParamCount As Integer
         Dim Params As IntPtr = New IntPtr
         Dim ParamTypes As IntPtr = New IntPtr

@@ -198,7 +198,7 @@ Namespace Controls
             Dim GX As Graphics
 
             If DoubleBuffered Then
-                GX = Graphics.FromImage(BackBuffer.GetBitmap)
+                GX = Graphics.FromImage(_Module.BackBuffer.GetBitmap)
                 ' Limits drawing in the shared buffer to the invalidated area.
                 GX.Clip = New Region(e.ClipRectangle)
             Else
@@ -210,7 +210,7 @@ Namespace Controls
             ' The picture is drawn before the text so the text sits on top.
             If Not BackPictureProp.Picture Is Nothing Then Me.PaintBackPicture(GX)
             Me.PaintText(GX, New Point(0, 0))
-            If DoubleBuffered Then e.Graphics.DrawImage(BackBuffer.GetBitmap, 0, 0)
+            If DoubleBuffered Then e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap, 0, 0)
             ' Raises Paint after the label is drawn, so handlers draw over it.
             MyBase.OnPaint(e)
         End Sub
@@ -554,8 +554,8 @@ Namespace Controls
         ''' plain.
         ''' </summary>
         Private Sub ParseText(ByVal TheText As String)
-            Dim M As Text.RegularExpressions.Match
-            Dim MM As Text.RegularExpressions.MatchCollection
+            Dim M As System.Text.RegularExpressions.Match
+            Dim MM As System.Text.RegularExpressions.MatchCollection
             Dim CropIndex As Integer
             Dim CropedString As String
 

@@ -86,17 +86,17 @@ Public Class DiscoverySession
                     resetNetCore.Set()
                     DidOneHub = True
                 ElseIf UCase(ServiceSplit(0)) = "U" Then
-                    DiscoveryService.AddService(ServiceSplit(1))
+                    _Module.DiscoveryService.AddService(ServiceSplit(1))
                 End If
             Loop
             If DidOneHub = True Then
-                DiscoveryService.SucceededDiscoverySession(DiscoveryHost)
+                _Module.DiscoveryService.SucceededDiscoverySession(DiscoveryHost)
             Else
-                DiscoveryService.FailedDiscoverySession(DiscoveryHost)
+                _Module.DiscoveryService.FailedDiscoverySession(DiscoveryHost)
             End If
 
         Catch ex As Exception
-            DiscoveryService.FailedDiscoverySession(DiscoveryHost)
+            _Module.DiscoveryService.FailedDiscoverySession(DiscoveryHost)
         Finally
             If WebResponse IsNot Nothing Then WebResponse.Close()
             Do

@@ -52,7 +52,7 @@ Namespace Library
         Public Sub New(ByVal Path As String, ByVal CreateFile As Boolean)
             If (CreateFile AndAlso Not System.IO.File.Exists(Path)) Then
                 ' If we want to create the file and it doesn't exist, create it now
-                MyFileStream = New System.IO.FileStream(Path, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
+                MyFileStream = New System.IO.FileStream(Path, System.IO.FileMode.CreateNew, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
             End If
             MyPath = Path
         End Sub

@@ -62,7 +62,7 @@ Public Class File
 
         ' This overload builds the metadata from the file itself. The other overload parses the
         ' XML it is given instead.
-        LibraryService.MySchemaBuilder.BuildSchema(Me)
+        _Module.LibraryService.MySchemaBuilder.BuildSchema(Me)
 
         ' An existing file is opened without being created. A download with no file yet keeps no
         ' stream until CreateFile runs.
@@ -247,11 +247,11 @@ Public Class File
                 SyncLock SyncRead
                     ' The old name is taken out of the index before the field changes, and the new
                     ' name is added after, so the index never holds both.
-                    If MyFileName IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveFileName(Me)
+                    If MyFileName IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveFileName(Me)
 
                     MyFileName = value
 
-                    If MyFileName IsNot Nothing Then LibraryService.MySQL.MyDB.AddFileName(Me)
+                    If MyFileName IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.AddFileName(Me)
                 End SyncLock
             End SyncLock
         End Set
@@ -287,12 +287,12 @@ Public Class File
                     If value Is MySHA1 Then Exit Property
 
                     ' If it's changed then remove the old entries
-                    If MySHA1 IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveURNs(Me, MySHA1)
+                    If MySHA1 IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveURNs(Me, MySHA1)
 
 
                     MySHA1 = value
 
-                    If MySHA1 IsNot Nothing Then LibraryService.MySQL.MyDB.AddURNs(Me, MySHA1)
+                    If MySHA1 IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.AddURNs(Me, MySHA1)
 
                     ' This is raised even when the hash is cleared to Nothing.
                     RaiseEvent URNAdded(value, Me)
@@ -323,12 +323,12 @@ Public Class File
                     If value Is MyTTR Then Exit Property
 
                     ' If it's changed then remove the old entries
-                    If MyTTR IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveURNs(Me, MyTTR)
+                    If MyTTR IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveURNs(Me, MyTTR)
 
 
                     MyTTR = value
 
-                    If MyTTR IsNot Nothing Then LibraryService.MySQL.MyDB.AddURNs(Me, MyTTR)
+                    If MyTTR IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.AddURNs(Me, MyTTR)
 
                     RaiseEvent URNAdded(value, Me)
 
@@ -386,7 +386,7 @@ Public Class File
                     If MySchema IsNot Nothing Then
                         RemoveHandler MySchema.SchemaToBeChanged, AddressOf SchemaToBeChanged
                         RemoveHandler MySchema.SchemaChanged, AddressOf SchemaChanged
-                        LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
+                        _Module.LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
                     End If
 
                     MySchema = value
@@ -394,7 +394,7 @@ Public Class File
                     If MySchema IsNot Nothing Then
                         AddHandler MySchema.SchemaToBeChanged, AddressOf SchemaToBeChanged
                         AddHandler MySchema.SchemaChanged, AddressOf SchemaChanged
-                        LibraryService.MySQL.MyDB.AddSchema(Me, MySchema)
+                        _Module.LibraryService.MySQL.MyDB.AddSchema(Me, MySchema)
                     End If
                 End SyncLock
             End SyncLock
@@ -406,11 +406,11 @@ Public Class File
     ''' index follows the edited values.
     ''' </summary>
     Private Sub SchemaToBeChanged()
-        If MySchema IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
+        If MySchema IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
     End Sub
 
     Private Sub SchemaChanged()
-        If MySchema IsNot Nothing Then LibraryService.MySQL.MyDB.AddSchema(Me, MySchema)
+        If MySchema IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.AddSchema(Me, MySchema)
     End Sub
 
     Public Property AltSources() As AltSources
@@ -455,7 +455,7 @@ Public Class File
                         ' keeps ValidParts as they are.
                         MyType = value
 
-                        LibraryService.MyHashBuilder.BuildHash(Me)
+                        _Module.LibraryService.MyHashBuilder.BuildHash(Me)
 
                         Exit Property
                     Else
@@ -751,12 +751,12 @@ Public Class File
             If BaseFileStream IsNot Nothing Then BaseFileStream.Dispose()
 
             ' The fields are read directly to avoid the setters, which would add entries back.
-            If MyFileName IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveFileName(Me)
+            If MyFileName IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveFileName(Me)
 
-            If MySchema IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
+            If MySchema IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveSchema(Me, MySchema)
 
-            If MySHA1 IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveURNs(Me, MySHA1)
-            If MyTTR IsNot Nothing Then LibraryService.MySQL.MyDB.RemoveURNs(Me, MyTTR)
+            If MySHA1 IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveURNs(Me, MySHA1)
+            If MyTTR IsNot Nothing Then _Module.LibraryService.MySQL.MyDB.RemoveURNs(Me, MyTTR)
         End SyncLock
     End Sub
 

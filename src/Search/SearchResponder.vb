@@ -217,13 +217,13 @@ Namespace Search
             QH2Packet_Head.AddPayloadGUID(TheGUID)
 
             Dim GU As New ClassPacket("GU")
-            GU.AddPayloadGUID(NodeGUID)
+            GU.AddPayloadGUID(NetworkCore.NodeGUID)
             ' Each child needs both Parent set and an entry in ChildPackets.
             GU.Parent = QH2Packet_Head
             QH2Packet_Head.ChildPackets.Add(GU)
 
             Dim NA As New ClassPacket("NA")
-            NA.AddPayloadIPEndPoint(LocalIPEndPoint)
+            NA.AddPayloadIPEndPoint(NetworkCore.LocalIPEndPoint)
             NA.Parent = QH2Packet_Head
             QH2Packet_Head.ChildPackets.Add(NA)
 
@@ -246,7 +246,7 @@ Namespace Search
             QH2Packet_Head.ChildPackets.Add(V)
 
             ' FW is added only when this node cannot receive UDP.
-            If Not CanGetUDP Then
+            If Not NetworkCore.CanGetUDP Then
                 Dim FW As New ClassPacket("FW")
                 FW.Parent = QH2Packet_Head
                 QH2Packet_Head.ChildPackets.Add(FW)

@@ -183,8 +183,6 @@ Public Class Processor
 	''' StopUPNP comes only after every delete has been answered or has timed out.
 	''' </summary>
 	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-		MyBase.Dispose(disposing)
-
 		'Remove added ports
 		SyncLock MyDevices
 			Dim MyDevice As Device
@@ -208,6 +206,8 @@ Public Class Processor
 		End SyncLock
 
 		StopUPNP()
+		' The callback reader ends last, after it has delivered the deletions' answers.
+		MyBase.Dispose(disposing)
 
 	End Sub
 

@@ -42,6 +42,33 @@ Public Class AdvListView3
 
 #End Region
 
+#Region "Constructor"
+    ''' <summary>
+    ''' Builds the scroll bar and the empty cache and selection that every method reads, then
+    ''' resets them through Clear. Rows are selected one at a time, drawn on white with a separator
+    ''' under each, and the selection has the blue of AdvButton's border.
+    ''' </summary>
+    Public Sub New()
+        MySelectedItems = New ArrayList
+        MyItemYoffsets = New ArrayList
+
+        MyScrollBar = New VScrollBar
+        MyScrollBar.Top = 0
+        MyScrollBar.Width = _Module.Scale.X(12)
+        MyScrollBar.Minimum = 0
+        MyScrollBar.Maximum = 0
+        Me.Controls.Add(MyScrollBar)
+
+        SelectStyleProp = SelectStyleEnum.SingleSelect
+        SelectBorderColor = Color.FromArgb(49, 106, 197)
+        SelectColor = Color.FromArgb(192, 210, 237)
+        ListSeparatorProp = True
+        Me.BackColor = Color.White
+
+        Clear()
+    End Sub
+#End Region
+
 #Region "General Routines"
     Public Sub SetEntryDefinition(ByVal TheEntryDefinition As EntryDefinition)
         Me.MyEntryDef = TheEntryDefinition
@@ -78,7 +105,7 @@ Public Class AdvListView3
         Dim ResizeFlag As Boolean = False
         If Me.Size.Equals(OldControlSize) = False Then ResizeFlag = True
         OldControlSize = Me.Size
-        Dim GX As Graphics = Graphics.FromImage(BackBuffer.GetBitmap)
+        Dim GX As Graphics = Graphics.FromImage(_Module.BackBuffer.GetBitmap)
         GX.Clip = New Region(e.ClipRectangle)
         GX.Clear(Me.BackColor)
 
@@ -140,7 +167,7 @@ Public Class AdvListView3
             GX.DrawRectangle(New Pen(Color.Black), 0 + X, 0 + X, Me.ClientSize.Width - (X * 2) - 1, Me.ClientSize.Height - (X * 2) - 1)
         Next
 
-        e.Graphics.DrawImage(BackBuffer.GetBitmap, 0, 0)
+        e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap, 0, 0)
         MyBase.OnPaint(e)
     End Sub
 
@@ -160,6 +187,9 @@ Public Class AdvListView3
                     Dim DestRect As New Rectangle(EntryPos.X + ThisCellDef.Placement.X, EntryPos.Y + ThisCellDef.Placement.Y, ThisCellDef.Placement.Width, ThisCellDef.Placement.Height)
                     GX.DrawImage(ThisCell.Image, DestRect, SourceRect, GraphicsUnit.Pixel)
                 Case Cell.Types.TextCell
+                    ' A text cell left unset (the downloads list has states with no status text)
+                    ' draws nothing.
+                    If ThisCell.TextCell Is Nothing Then Continue For
                     ' Transparent so the selection fill drawn before the cells shows through the
                     ' text.
                     ThisCell.TextCell.BackColor = Color.Transparent

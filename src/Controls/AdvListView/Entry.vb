@@ -40,7 +40,7 @@ Namespace Controls.AdvListView
     End Class
 
     Public Class Entries
-        Public Items As New ArrayList
+        Public Entries As New ArrayList
         Public TopIndex As Integer
         Public DisplayedCount As Integer
         Public ItemsPerScreen As Integer

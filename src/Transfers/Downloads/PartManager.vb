@@ -116,7 +116,7 @@ Namespace Transfers.Downloads
 
         <Conditional("DebugDownloadPartMan")> _
         Private Sub DebugWrite(ByVal Text As String)
-            Write("Tranfers.DL.PartMan", Text, False)
+            DebugService.Write("Tranfers.DL.PartMan", Text, False)
         End Sub
 
     End Class

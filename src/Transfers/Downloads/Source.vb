@@ -133,6 +133,21 @@ Namespace Transfers.Downloads
         Private UpdateAltSource As UpdateAltSourceDelegate
 #End Region
 
+        ''' <summary>
+        ''' A WWW source is retried after 10 seconds; any other after a minute, at most three times
+        ''' for timeouts.
+        ''' </summary>
+        Public Sub New(ByVal TheUpdateAltSource As UpdateAltSourceDelegate, ByVal TheLastContact As DateTime)
+            UpdateAltSource = TheUpdateAltSource
+            MyLastContact = TheLastContact
+            MySpeed = New SourceSpeed
+            TimeoutRetryInterval = TimeSpan.FromMinutes(1)
+            WWWTimeoutRetryInterval = TimeSpan.FromSeconds(10)
+            TimeoutRetryCount = 3
+            BusyRetryInterval = TimeSpan.FromMinutes(1)
+            NoPartsRetryInterval = TimeSpan.FromMinutes(1)
+        End Sub
+
     End Class
 
 End Namespace

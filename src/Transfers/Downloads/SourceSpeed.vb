@@ -74,7 +74,7 @@ Namespace Transfers.Downloads
 
         <Conditional("DebugSourceSpeed")> _
         Private Sub DebugWrite(ByVal Text As String)
-            Write("SourceSpeed." & GetHashCode.ToString, Text, False)
+            DebugService.Write("SourceSpeed." & GetHashCode.ToString, Text, False)
         End Sub
 
     End Class

@@ -159,13 +159,13 @@ Namespace Transfers.Downloads
             If Index < 0 Then
                 'no item has the same position, the complement of index is the next highest item
 
-                If [Not](Index) = QueuePositions.Count Then
+                If (Not Index) = QueuePositions.Count Then
                     'the new item belongs at the end of the list
                     QueuePositions.Add(MyQueueItem)
                     Added = True
                 Else
                     'add the item in at the proper place in the list
-                    QueuePositions.Insert([Not](Index), MyQueueItem)
+                    QueuePositions.Insert((Not Index), MyQueueItem)
                     Added = True
                 End If
             Else
@@ -310,7 +310,7 @@ Namespace Transfers.Downloads
 
         <Conditional("DebugDownloadStatus")> _
         Private Sub DebugWrite(ByVal Text As String)
-            Write("Transters.DL.Status", Text, False)
+            DebugService.Write("Transters.DL.Status", Text, False)
         End Sub
 
     End Class

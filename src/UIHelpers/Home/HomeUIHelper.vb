@@ -12,6 +12,59 @@ Public Class Home
   Private ButtonDoNotShow As Controls.AdvButton
 
   ''' <summary>
+  ''' Builds the welcome and summary screens: five status labels, each filled by a dispatcher
+  ''' registered with the service whose figures it shows.
+  ''' </summary>
+  Public Sub New()
+    MyForm = FormMain.FormInstance
+    MyForm.LabelVersion.Text = PG2LongVersion
+    MyForm.LabelWelcome.Text = InitWelcomeText()
+
+    ButtonDoNotShow = New Controls.AdvButton
+    ButtonDoNotShow.Text = "Do not show"
+    AddHandler ButtonDoNotShow.Click, AddressOf DoNotShow_Clicked
+    MyForm.PanelWelcome.Controls.Add(ButtonDoNotShow)
+
+    MyHomePicture = New PictureBox
+    MyHomePicture.Size = New Size(Scale.X(128), Scale.Y(128))
+    MyHomePicture.Image = Util.Util.GetResourceBitmap("Home.png")
+    MyForm.PanelHome.Controls.Add(MyHomePicture)
+    MySummary = New Controls.SummaryPanel
+    MyForm.PanelHome.Controls.Add(MySummary)
+
+    NetworkLabel = NewStatusLabel()
+    AddHandler NetworkLabel.OnTextClicked, AddressOf NetworkClicked
+    SearchLabel = NewStatusLabel()
+    AddHandler SearchLabel.OnTextClicked, AddressOf SearchClicked
+    DownloadLabel = NewStatusLabel()
+    AddHandler DownloadLabel.OnTextClicked, AddressOf DownloadClicked
+    UploadLabel = NewStatusLabel()
+    AddHandler UploadLabel.OnTextClicked, AddressOf UploadClicked
+    LibraryLabel = NewStatusLabel()
+    AddHandler LibraryLabel.OnTextClicked, AddressOf LibraryClicked
+
+    NetworkDispatcher = New Dispatcher(MyForm, AddressOf NetworkStatusChanged, AddressOf NetworkStatusChanged, AddressOf NetworkStatusChanged)
+    NetworkDispatcher.Register(G2ConnectionService.Status)
+    SearchDispatcher = New Dispatcher(MyForm, AddressOf SearchStatusChanged, AddressOf SearchStatusChanged, AddressOf SearchStatusChanged)
+    SearchDispatcher.Register(SearchService.Status)
+    DownloadDispatcher = New Dispatcher(MyForm, AddressOf DownloadStatusChanged, AddressOf DownloadStatusChanged, AddressOf DownloadStatusChanged)
+    DownloadDispatcher.Register(TransferService.DLStatus)
+    UploadDispatcher = New Dispatcher(MyForm, AddressOf UploadStatusChanged, AddressOf UploadStatusChanged, AddressOf UploadStatusChanged)
+    UploadDispatcher.Register(TransferService.MyUploadServer.ULStatus)
+    LibraryDispatcher = New Dispatcher(MyForm, AddressOf LibraryStatusChanged, AddressOf LibraryStatusChanged, AddressOf LibraryStatusChanged)
+    LibraryDispatcher.Register(LibraryService.Status)
+  End Sub
+
+  Private Function NewStatusLabel() As Controls.Label
+    Dim TheLabel As New Controls.Label
+    TheLabel.MultiLine = True
+    TheLabel.AutoHeight = True
+    TheLabel.Height = Scale.Y(30)
+    MySummary.Controls.Add(TheLabel)
+    Return TheLabel
+  End Function
+
+  ''' <summary>
   ''' The summary is laid out before the picture because the picture's position is taken from the
   ''' summary's right and bottom edges.
   ''' </summary>
@@ -296,7 +349,7 @@ Public Class Home
   Private LibraryDispatcher As Dispatcher
 
   Private Sub LibraryStatusChanged(ByVal s As Object, ByVal e As System.EventArgs)
-    Dim Status As Library.Status.LibraryStatusStruct = DirectCast(LibraryDispatcher.GetItemAt(LibraryDispatcher.WhichItem), Library.Status.LibraryStatusStruct)
+    Dim Status As DalbeBex.Library.Status.LibraryStatusStruct = DirectCast(LibraryDispatcher.GetItemAt(LibraryDispatcher.WhichItem), DalbeBex.Library.Status.LibraryStatusStruct)
     Dim libColor As Color
     ' Gray marks that nothing is shared.
     If Status.SharedFileSize = 0 Then

@@ -65,7 +65,7 @@ Module Process
     ''' <summary>
     ''' Marshaled field by field in this order, so members must not be reordered or removed.
     ''' </summary>
-    Public Class SHELLEXECUTEEXclass
+    <StructLayout(LayoutKind.Sequential)> Public Class SHELLEXECUTEEXclass
         Public cbSize As UInt32
         Public fMask As UInt32
         Public hwnd As IntPtr
