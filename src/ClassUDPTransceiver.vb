@@ -526,7 +526,11 @@ Public Class ClassUDPTransceiver
 
         SyncLock Me
             IsSocketInitialized = False
-            MyUDPSocket.Shutdown(SocketShutdown.Both)
+            Try
+                MyUDPSocket.Shutdown(SocketShutdown.Both)
+            Catch ex As SocketException
+                ' Mono refuses Shutdown on a datagram socket that never connected.
+            End Try
             MyUDPSocket.Close()
         End SyncLock
 

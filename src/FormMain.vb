@@ -157,6 +157,8 @@ Public Class FormMain
     ''' </summary>
     Private Sub FormMain_Load(ByVal sender As Object, ByVal e As System.EventArgs)
         FormInstance = Me
+        ' A Pocket PC shows the main form over its whole working area, 240 by 268 at 96 dpi.
+        Me.ClientSize = New Size(Scale.X(240), Scale.Y(268))
         BackBuffer = New DalbeBex.Controls.BackBuffer(Me.Width, Me.Height)
         SettingsService = New ClassSettings
 
