@@ -10,6 +10,22 @@ Public Class FormMain
         End Get
     End Property
 
+    ''' <summary>
+    ''' On the device the form's bounds are its client area, the menu bar lies outside it; the
+    ''' panels are laid out from these two.
+    ''' </summary>
+    Public Shadows ReadOnly Property Width() As Integer
+        Get
+            Return ClientSize.Width
+        End Get
+    End Property
+
+    Public Shadows ReadOnly Property Height() As Integer
+        Get
+            Return ClientSize.Height
+        End Get
+    End Property
+
     Friend WithEvents ButtonLibRemove As DalbeBex.Controls.AdvButton
     Friend WithEvents SeparatorLib As DalbeBex.Controls.Separator
     Friend WithEvents ListLibFiles As DalbeBex.Controls.AdvListView.AdvListView3
@@ -167,7 +183,8 @@ Public Class FormMain
             If TheAgreement.ShowDialog() = Windows.Forms.DialogResult.Yes Then
                 SettingsService.ReadWrite("License.Agreed", Boolean.TrueString)
             Else
-                Quit()
+                ' Quit runs once the form is up: ending the program inside Load leaves it half made.
+                BeginInvoke(New MethodInvoker(AddressOf Quit))
                 Exit Sub
             End If
         End If
