@@ -757,6 +757,7 @@ Public Class ClassSearch
 				Case "FW"
 					TheResult.IsFirewalled = True
 				Case "H"
+					TheDN = Nothing
 					Dim TheNewResult As New SearchResults.StructSearchResult
 					Dim TheCurrentResult As SearchResults.StructSearchResult = TheNewResult
 					'new result
@@ -771,7 +772,7 @@ Public Class ClassSearch
 										TheCurrentResult.URNsha1 = New URN(TheChild2.GetPayloadBytes(20), URN.UrnFamilies.sha1)
 									Case "bp", "bitprint"
 										TheCurrentResult.URNbp = New URN(TheChild2.GetPayloadBytes(44), URN.UrnFamilies.bitprint)
-									Case "tiger:tree/", "ttr"
+									Case "tree:tiger/", "ttr"
 										TheCurrentResult.URNttr = New URN(TheChild2.GetPayloadBytes(24), URN.UrnFamilies.ttr)
 									Case "md5"
 									Case "ed2k"

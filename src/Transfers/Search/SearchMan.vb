@@ -154,6 +154,7 @@ Public Class SearchMan
         Dim TheSearchDispatcher As New SearchResultsDLDispatcher
         AddHandler TheSearchDispatcher.NewSearchResult, AddressOf NewSearchResult
         NewSearch.SearchDispatcher = TheSearchDispatcher
+        SearchGUID = PocketGuid.NewGuid
         NewSearch.GUID = SearchGUID
 
         'Do we have SHA1? BP? TTR? (just add them in order) If we lack a URN, do not search
@@ -196,7 +197,6 @@ Public Class SearchMan
         ReDim NewSearch.Interest(0)
         NewSearch.Interest(0) = "URL"
 
-        SearchGUID = PocketGuid.NewGuid
         SearchingSession = TheDLSes
         SearchDispatcher = TheSearchDispatcher
 
@@ -214,7 +214,6 @@ Public Class SearchMan
         ' Restarts the 10 minute repeat wait for this session.
         SearchingSession.MyStatus.LastSearchAt = Now
 
-        SearchGUID = Nothing
         ' Clearing SearchingSession lets the next check scan for a new session to search.
         SearchingSession = Nothing
         SearchDispatcher = Nothing
@@ -222,6 +221,7 @@ Public Class SearchMan
 
         Dim WhichSearch As New ClassPLWhichSearch
         WhichSearch.GUID = SearchGUID
+        SearchGUID = Nothing
         MessageService.AddSearchServiceMessage(SearchService, ClassThreadMessageHandler.tMsgSearchService.EndSearch, WhichSearch)
     End Sub
 
