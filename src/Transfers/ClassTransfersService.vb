@@ -71,13 +71,13 @@ Public Class ClassTransfersService
         ' dispatcher unchanged.
         Dim ItemIndex As Integer = MyDownloadSessions.IndexOf(TheDLSession)
 
-        MyDownloadUIDispatcher.ItemChanged(ItemIndex)
+        If MyDownloadUIDispatcher IsNot Nothing Then MyDownloadUIDispatcher.ItemChanged(ItemIndex)
     End Sub
     Private Sub DLSizeChanged(ByVal TheDLSession As DownloadSession, ByVal TheNewSize As Int64)
 
         Dim ItemIndex As Integer = MyDownloadSessions.IndexOf(TheDLSession)
 
-        MyDownloadUIDispatcher.ItemChanged(ItemIndex)
+        If MyDownloadUIDispatcher IsNot Nothing Then MyDownloadUIDispatcher.ItemChanged(ItemIndex)
     End Sub
 #End Region
 
@@ -96,6 +96,7 @@ Public Class ClassTransfersService
         MyUploadServer = New UploadServer(MyDownloadSessions)
         MySearchMan = New SearchMan(MyDownloadSessions)
         MyPower = New Power(Me)
+        ResumeDownloads()
         Initialized.Set()
 
         Dim QuitNow As Boolean
@@ -194,6 +195,27 @@ Public Class ClassTransfersService
         End Select
         Return False
     End Function
+
+    ''' <summary>
+    ''' The downloads the last run left in the temp folder go on from their valid parts. A file
+    ''' that failed its check stays there as "_BAD_" and untrusted, and is not resumed. The
+    ''' sessions are numbered after the largest download ID the temp files hold.
+    ''' </summary>
+    Private Sub ResumeDownloads()
+        Dim TempFolder As Library.Folder = LibraryService.GetTempFolder
+        Dim ToResume As New ArrayList
+        For I As Integer = 0 To TempFolder.GetItemCount - 1
+            Dim TheFile As Library.File = CType(TempFolder.GetItemAt(I), Library.File)
+            MyDownloadIDIndex = Math.Max(MyDownloadIDIndex, TheFile.DownloadID)
+            If TheFile.Type = Library.FileTypeEnum.Incomplete AndAlso TheFile.IsTrusted AndAlso Not TheFile.FileName.StartsWith("_BAD_") Then
+                ToResume.Add(TheFile)
+            End If
+        Next
+        For Each TheFile As Library.File In ToResume
+            MyDownloadIDIndex += 1
+            AddDLSession(New DownloadSession(TheFile, MyDownloadIDIndex))
+        Next
+    End Sub
 
     Private Sub AddDLSession(ByVal TheDLSes As DownloadSession)
         AddHandler TheDLSes.StatusChanged, AddressOf DLStatusChanged

@@ -39,9 +39,9 @@ Public Class ContentRange
 
     Public Overrides Function ToString() As String
         If Length = 0 Then
-            Return "bytes=" & Low.ToString & "-" & High.ToString
+            Return "bytes " & Low.ToString & "-" & High.ToString
         Else
-            Return "bytes=" & Low.ToString & "-" & High.ToString & "/" & Length.ToString
+            Return "bytes " & Low.ToString & "-" & High.ToString & "/" & Length.ToString
         End If
     End Function
 

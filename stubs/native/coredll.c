@@ -15,7 +15,8 @@
  *   Util/Process/Process.vb ShellExecuteEx(SHELLEXECUTEEXclass), LocalAlloc, LocalFree
  *   Util/Util.vb          GetDiskFreeSpaceEx(String, ByRef Long x 3)
  * Each does what this machine can (a monotonic clock, /proc/meminfo, statvfs, an in-process
- * clipboard, xdg-open) or nothing where the thing is CE-only (input panel, idle timer).
+ * clipboard, xdg-open, the X display's idle timer) or nothing where the thing is CE-only (input
+ * panel).
  */
 #define _GNU_SOURCE
 #include <stdint.h>
@@ -31,6 +32,7 @@
 #include <sys/stat.h>
 #include <sys/wait.h>
 #include <errno.h>
+#include <dlfcn.h>
 
 #define EXPORT __attribute__((visibility("default")))
 typedef int32_t BOOL;
@@ -208,7 +210,29 @@ typedef struct {                            /* Power.vb SYSTEM_POWER_STATUS, 24 
     int32_t BackupBatteryLifeTime, BackupBatteryFullTime;
 } SYSTEM_POWER_STATUS;
 
-EXPORT void SystemIdleTimerReset(void) { }
+/* The idle timer of a desktop is the X display's screen-saver timer: XResetScreenSaver restarts
+ * it (the idle time the X server reports goes back to 0). libX11 is loaded when first needed, on
+ * the display of $DISPLAY; with no display there is no idle timer and this does nothing. */
+static pthread_mutex_t idle_lock = PTHREAD_MUTEX_INITIALIZER;
+static void *idle_display;
+static int (*idle_reset)(void *), (*idle_flush)(void *);
+
+EXPORT void SystemIdleTimerReset(void)
+{
+    pthread_mutex_lock(&idle_lock);
+    if (!idle_display) {
+        void *x11 = dlopen("libX11.so.6", RTLD_NOW);
+        void *(*open_display)(const char *) = x11 ? (void *(*)(const char *))dlsym(x11, "XOpenDisplay") : NULL;
+        idle_reset = x11 ? (int (*)(void *))dlsym(x11, "XResetScreenSaver") : NULL;
+        idle_flush = x11 ? (int (*)(void *))dlsym(x11, "XFlush") : NULL;
+        if (open_display && idle_reset && idle_flush) idle_display = open_display(NULL);
+    }
+    if (idle_display) {
+        idle_reset(idle_display);
+        idle_flush(idle_display);
+    }
+    pthread_mutex_unlock(&idle_lock);
+}
 
 EXPORT BOOL GetSystemPowerStatusEx(SYSTEM_POWER_STATUS *s)
 {

@@ -284,7 +284,7 @@ Public Class UploadConnection
                     If (TheRange.High = -1 Or TheRange.High >= ToSendSize) And TheRange.Low <> -1 Then
                         TheRange.High = ToSendSize - 1
                     ElseIf TheRange.Low = -1 And TheRange.High <> -1 Then
-                        TheRange.Low = ToSendSize - TheRange.Low
+                        TheRange.Low = ToSendSize - TheRange.High : TheRange.High = ToSendSize - 1
                         If TheRange.Low < 0 Then
                             TheRange.Low = 0
                             TheRange.High = ToSendSize - 1
@@ -416,7 +416,7 @@ Public Class UploadConnection
                         TheRange.High = TheFile.Size - 1
                         WentFull = True
                     ElseIf TheRange.Low = -1 And TheRange.High <> -1 Then
-                        TheRange.Low = TheFile.Size - TheRange.Low
+                        TheRange.Low = TheFile.Size - TheRange.High : TheRange.High = TheFile.Size - 1
                         If TheRange.Low < 0 Then
                             WentFull = True
                             TheRange.Low = 0
@@ -647,7 +647,8 @@ Public Class UploadConnection
                     Return False
                 ElseIf SendInfo.TotalSendLength = 0 Then
                     If GetRequestInfo.KeepAlive Then
-                        MyState = States.GetRequest
+                        ' A queued peer's next request is its poll, which the Queued state times.
+                        If MyBusyState = BusyStates.Queued Then MyState = States.Queued Else MyState = States.GetRequest
                         Return False
                     Else
                         Dispose()
