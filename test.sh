@@ -6,12 +6,16 @@ here=$(cd "$(dirname "$0")" && pwd)
 cd "$here"
 
 need=""
-for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation; do
+for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation nginx xprintidle; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
   apt-get update -qq
+  # No service starts on install: the tests start nginx themselves, on loopback only.
+  policy=""
+  [ -e /usr/sbin/policy-rc.d ] || { printf '#!/bin/sh\nexit 101\n' > /usr/sbin/policy-rc.d; chmod +x /usr/sbin/policy-rc.d; policy=1; }
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
+  [ -z "$policy" ] || rm -f /usr/sbin/policy-rc.d
 fi
 
 dotnet build tests/DalbeBex.Tests.vbproj -c Release -nologo -v q -clp:ErrorsOnly

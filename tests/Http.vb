@@ -31,12 +31,17 @@ Public Class Http
     End Sub
 
     ''' <summary>
-    ''' Reads one answer; False when the server closed the connection first.
+    ''' Reads one answer; False when the server closed (or reset) the connection first.
     ''' </summary>
     Public Function Receive() As Boolean
         Dim Head As New Text.StringBuilder
         Do Until Head.ToString.EndsWith(vbCrLf & vbCrLf)
-            Dim B As Integer = Stream.ReadByte()
+            Dim B As Integer
+            Try
+                B = Stream.ReadByte()
+            Catch ex As IO.IOException
+                B = -1
+            End Try
             If B = -1 Then Return False
             Head.Append(ChrW(B))
         Loop
@@ -48,7 +53,14 @@ Public Class Http
             Headers(Line.Substring(0, Colon)) = Line.Substring(Colon + 1).Trim
         Next
         Dim Data As New IO.MemoryStream
-        Dim Length As Long = If(Headers.ContainsKey("Content-Length"), Long.Parse(Headers("Content-Length")), Long.MaxValue)
+        ' A reply on a kept-alive connection without Content-Length has no body (the upload
+        ' server's 503 and 404 are such); otherwise the body runs to the end of the connection.
+        Dim Length As Long = Long.MaxValue
+        If Headers.ContainsKey("Content-Length") Then
+            Length = Long.Parse(Headers("Content-Length"))
+        ElseIf Headers.ContainsKey("Connection") AndAlso Headers("Connection") = "Keep-Alive" Then
+            Length = 0
+        End If
         Dim Buffer(65535) As Byte
         Do While Data.Length < Length
             Dim N As Integer = Stream.Read(Buffer, 0, CInt(Math.Min(Buffer.Length, Length - Data.Length)))

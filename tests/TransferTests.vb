@@ -139,7 +139,7 @@ Public Class TransferTests
                 Assert.Equal(Data, IO.File.ReadAllBytes(IO.Path.Combine(AppFolder("Downloads"), "big.bin")))
                 ' Every request asked for a range, over more than one connection.
                 Dim Requests() As String = Site.Requests()
-                Assert.All(Requests, Sub(Line) Assert.Matches("^\d+ bytes=\d+-\d+ 206$", Line))
+                Assert.All(Requests, Sub(Line) Assert.Matches("^\d+ bytes=\d+-\d+ 206 ", Line))
                 Assert.True(Requests.Select(Function(Line) Line.Split(" "c)(0)).Distinct.Count >= 2)
                 Dim Cells() As String = Row(Form, 0)
                 Assert.Equal(New String() {"big.bin", "3MB", "100%"}, {Cells(0), Cells(1), Cells(3)})
@@ -236,6 +236,86 @@ Public Class TransferTests
                                                                          Return Long.Parse(Ends(1)) - Long.Parse(Ends(0)) + 1
                                                                      End Function)
                 Assert.True(Asked <= Data.Length - Valid, Asked & " asked after the restart")
+            Finally
+                Program.Quit(Form)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransfersKeepTheDisplayAwake()
+        ClearFolders()
+        Using Site As New WebSite(WebPort)
+            Site.AddFile("slow/k.bin", 1024 * 1024, 6)
+            Dim Form As FormMain = Start()
+            Try
+                ' The X server's idle time, which the idle timer stand-in resets.
+                Dim Idle As Func(Of Integer) = Function()
+                                                   Dim Info As New ProcessStartInfo("xprintidle") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+                                                   Using Run As Process = Process.Start(Info)
+                                                       Return Integer.Parse(Run.StandardOutput.ReadToEnd.Trim)
+                                                   End Using
+                                               End Function
+                Threading.Thread.Sleep(2000)
+                Assert.True(Idle() >= 2000)
+                AddDownload(Form, "URL", Site.Url("slow/k.bin"))
+                Assert.True(User.WaitFor(Function() Idle() < 1500, 10))
+            Finally
+                Program.Quit(Form)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A source that answers 503 with X-Queue: the download shows its place and asks again
+    ''' after the mean of pollMin and pollMax (2 s), on the same connection.
+    ''' </summary>
+    <Fact>
+    Public Sub QueuedDownloadShowsItsPlaceAndPollsAtTheMeanTime()
+        ClearFolders()
+        Using Site As New WebSite(WebPort)
+            Dim Form As FormMain = Start()
+            Try
+                AddDownload(Form, "URL", Site.Url("queue/q.bin"))
+                Assert.True(User.WaitFor(Function() Row(Form, 0)(2).StartsWith("Queued in 2 of 3"), 20))
+                Dim Polls As Func(Of String()) = Function()
+                                                     Dim Port As String = Site.Requests()(0).Split(" "c)(0)
+                                                     Return Site.Requests().Where(Function(Line) Line.StartsWith(Port & " ")).ToArray
+                                                 End Function
+                Assert.True(User.WaitFor(Function() Polls().Length >= 3, 20))
+                Dim Times() As Double = Polls().Select(Function(Line) Double.Parse(Line.Split(" "c)(3), Globalization.CultureInfo.InvariantCulture)).ToArray
+                For I As Integer = 1 To Times.Length - 1
+                    Assert.True(Times(I) - Times(I - 1) >= 2, "polled after " & (Times(I) - Times(I - 1)) & " s")
+                Next
+            Finally
+                Program.Quit(Form)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The source names a SHA1 the data does not have: the finished file stays in the temp folder
+    ''' as "_BAD_", untrusted, and is not taken up again at the next start.
+    ''' </summary>
+    <Fact>
+    Public Sub FileWhoseSha1DoesNotMatchEndsAsBadInTemp()
+        ClearFolders()
+        Using Site As New WebSite(WebPort)
+            Site.AddFile("bad/e.bin", 100000, 8)
+            Dim Form As FormMain = Start()
+            Try
+                AddDownload(Form, "URL", Site.Url("bad/e.bin"))
+                Assert.True(User.WaitFor(Function() Session("_BAD_e.bin") IsNot Nothing AndAlso Session("_BAD_e.bin").AllDone, 60))
+                Assert.True(IO.File.Exists(IO.Path.Combine(AppFolder("Temp"), "_BAD_e.bin")))
+                Assert.False(IO.File.Exists(IO.Path.Combine(AppFolder("Downloads"), "e.bin")))
+                Assert.False(LibraryService.GetTempFolder.GetFile("_BAD_e.bin").IsTrusted)
+            Finally
+                Assert.True(Program.Quit(Form))
+            End Try
+            Form = Start()
+            Try
+                Assert.NotNull(LibraryService.GetTempFolder.GetFile("_BAD_e.bin"))
+                Assert.Equal(0, TransferService.GetDLSesCount)
             Finally
                 Program.Quit(Form)
             End Try

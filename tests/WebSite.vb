@@ -3,7 +3,7 @@ Imports System.Diagnostics
 ''' <summary>
 ''' "A web site": Debian's nginx on 127.0.0.1:Port, serving Root from a config written to a temp
 ''' folder, in one process (no daemon, no workers) that Dispose kills. The access log records each
-''' request's client port, Range header and status. Under /slow/ each response goes at 100 KB/s;
+''' request's client port, Range header, status and time (seconds). Under /slow/ each response goes at 100 KB/s;
 ''' /queue/ answers 503 with an X-Queue header; /bad/ names a SHA1 (of nothing) no file there has.
 ''' </summary>
 Public Class WebSite
@@ -23,12 +23,12 @@ Public Class WebSite
         IO.File.WriteAllText(IO.Path.Combine(Dir, "nginx.conf"),
             "daemon off; master_process off; pid " & Dir & "/nginx.pid; error_log " & Dir & "/error.log;" & vbLf &
             "events { }" & vbLf &
-            "http { log_format r '$remote_port $http_range $status'; access_log " & Dir & "/access.log r;" & vbLf &
+            "http { log_format r '$remote_port $http_range $status $msec'; access_log " & Dir & "/access.log r;" & vbLf &
             " client_body_temp_path " & Dir & "; proxy_temp_path " & Dir & "; fastcgi_temp_path " & Dir & ";" & vbLf &
             " uwsgi_temp_path " & Dir & "; scgi_temp_path " & Dir & "; types { text/html html; }" & vbLf &
             " server { listen 127.0.0.1:" & Port & "; root " & Root & ";" & vbLf &
             "  location /slow/ { limit_rate 100k; }" & vbLf &
-            "  location /queue/ { add_header X-Queue 'position=2,length=3,pollMin=1,pollMax=3' always; return 503; }" & vbLf &
+            "  location /queue/ { add_header X-Queue 'position=2,length=3,pollMin=1,pollMax=3' always; return 503 ''; }" & vbLf &
             "  location /bad/ { add_header X-Content-URN urn:sha1:3I42H3S6NNFQ2MSVX7XZKYAYSCX5QBYJ; } } }" & vbLf)
         Server = Process.Start(New ProcessStartInfo("nginx", "-e " & Dir & "/error.log -p " & Dir & " -c " & Dir & "/nginx.conf") With {.UseShellExecute = False})
         Dim Until As DateTime = Now.AddSeconds(10)
@@ -61,7 +61,7 @@ Public Class WebSite
     End Function
 
     ''' <summary>
-    ''' The logged requests, one "client-port range status" line each.
+    ''' The logged requests, one "client-port range status time" line each.
     ''' </summary>
     Public Function Requests() As String()
         Dim Log As String = IO.Path.Combine(Dir, "access.log")

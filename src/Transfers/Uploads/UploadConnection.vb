@@ -158,21 +158,21 @@ Public Class UploadConnection
         AddHandler MySocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
         AddHandler MySocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
     End Sub
-    Private Sub RemoveGetRequestHandlers()
-        RemoveHandler MySocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
-        RemoveHandler MySocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
+    Private Sub RemoveGetRequestHandlers(ByVal TheSocket As HTTP.HTTPSocket)
+        RemoveHandler TheSocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
+        RemoveHandler TheSocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
     End Sub
     Private Sub GetRequestSucceeded(ByVal TheHTTPSocket As HTTP.HTTPSocket)
         ' Handlers are attached again for every request on the same socket, so they must be
         ' removed in both callbacks. Otherwise each later event would reach this object once for
         ' every earlier request.
-        RemoveGetRequestHandlers()
+        RemoveGetRequestHandlers(TheHTTPSocket)
 
         GetRequestInfo.Success = True
         GetRequestInfo.Done = True
     End Sub
     Private Sub GetRequestFailed(ByVal TheHTTPSocket As HTTP.HTTPSocket, ByVal Reason As HTTP.HTTPSocket.FailureReasonEnum, ByVal Description As String)
-        RemoveGetRequestHandlers()
+        RemoveGetRequestHandlers(TheHTTPSocket)
 
         GetRequestInfo.Reason = Reason
         GetRequestInfo.Description = Description
@@ -609,18 +609,18 @@ Public Class UploadConnection
         AddHandler MySocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
         AddHandler MySocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
     End Sub
-    Private Sub RemoveSendResponseHandlers()
-        RemoveHandler MySocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
-        RemoveHandler MySocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
+    Private Sub RemoveSendResponseHandlers(ByVal TheSocket As HTTP.HTTPSocket)
+        RemoveHandler TheSocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
+        RemoveHandler TheSocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
     End Sub
     Private Sub SendResponseSucceeded(ByVal TheHTTPSocket As HTTP.HTTPSocket)
-        RemoveSendResponseHandlers()
+        RemoveSendResponseHandlers(TheHTTPSocket)
 
         SendResponseInfo.Success = True
         SendResponseInfo.Done = True
     End Sub
     Private Sub SendResponseFailed(ByVal TheHTTPSocket As HTTP.HTTPSocket, ByVal Reason As HTTP.HTTPSocket.FailureReasonEnum, ByVal Description As String)
-        RemoveSendResponseHandlers()
+        RemoveSendResponseHandlers(TheHTTPSocket)
 
         GetRequestInfo.Reason = Reason
         GetRequestInfo.Description = Description
