@@ -51,9 +51,9 @@ Namespace Transfers.Downloads
             If MySources.Count = MaxSources Then Exit Sub
             Dim SourceID As String = GetSourceHashKey(TheSource)
             ' A source is refused if its key is already present, if its endpoint has died before,
-            ' or if its address is our own local one. That last rule keeps the session from
-            ' connecting to itself.
-            If Not MySourcesHash.Contains(SourceID) And Not MyDeadIPEndPoints.Contains(TheSource.MyIPEndPoint.ToString) And Not TheSource.MyIPEndPoint.Address.Equals(_Module.NetworkCore.LocalIPEndPoint.Address) Then
+            ' or if it is a peer at our own local address. That last rule keeps the session from
+            ' connecting to itself; a web server on this machine is not this node.
+            If Not MySourcesHash.Contains(SourceID) And Not MyDeadIPEndPoints.Contains(TheSource.MyIPEndPoint.ToString) And (TheSource.IsWWW Or Not TheSource.MyIPEndPoint.Address.Equals(_Module.NetworkCore.LocalIPEndPoint.Address)) Then
                 MySources.Add(TheSource)
                 MySourcesHash.Add(SourceID, TheSource)
                 MyStatus.AddSource()
