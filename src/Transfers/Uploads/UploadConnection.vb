@@ -158,21 +158,21 @@ Public Class UploadConnection
         AddHandler MySocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
         AddHandler MySocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
     End Sub
-    Private Sub RemoveGetRequestHandlers()
-        RemoveHandler MySocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
-        RemoveHandler MySocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
+    Private Sub RemoveGetRequestHandlers(ByVal TheSocket As HTTP.HTTPSocket)
+        RemoveHandler TheSocket.DoGetRequestFailedCallBack, AddressOf GetRequestFailed
+        RemoveHandler TheSocket.DoGetRequestSucceededCallBack, AddressOf GetRequestSucceeded
     End Sub
     Private Sub GetRequestSucceeded(ByVal TheHTTPSocket As HTTP.HTTPSocket)
         ' Handlers are attached again for every request on the same socket, so they must be
         ' removed in both callbacks. Otherwise each later event would reach this object once for
         ' every earlier request.
-        RemoveGetRequestHandlers()
+        RemoveGetRequestHandlers(TheHTTPSocket)
 
         GetRequestInfo.Success = True
         GetRequestInfo.Done = True
     End Sub
     Private Sub GetRequestFailed(ByVal TheHTTPSocket As HTTP.HTTPSocket, ByVal Reason As HTTP.HTTPSocket.FailureReasonEnum, ByVal Description As String)
-        RemoveGetRequestHandlers()
+        RemoveGetRequestHandlers(TheHTTPSocket)
 
         GetRequestInfo.Reason = Reason
         GetRequestInfo.Description = Description
@@ -284,7 +284,7 @@ Public Class UploadConnection
                     If (TheRange.High = -1 Or TheRange.High >= ToSendSize) And TheRange.Low <> -1 Then
                         TheRange.High = ToSendSize - 1
                     ElseIf TheRange.Low = -1 And TheRange.High <> -1 Then
-                        TheRange.Low = ToSendSize - TheRange.Low
+                        TheRange.Low = ToSendSize - TheRange.High : TheRange.High = ToSendSize - 1
                         If TheRange.Low < 0 Then
                             TheRange.Low = 0
                             TheRange.High = ToSendSize - 1
@@ -416,7 +416,7 @@ Public Class UploadConnection
                         TheRange.High = TheFile.Size - 1
                         WentFull = True
                     ElseIf TheRange.Low = -1 And TheRange.High <> -1 Then
-                        TheRange.Low = TheFile.Size - TheRange.Low
+                        TheRange.Low = TheFile.Size - TheRange.High : TheRange.High = TheFile.Size - 1
                         If TheRange.Low < 0 Then
                             WentFull = True
                             TheRange.Low = 0
@@ -609,18 +609,18 @@ Public Class UploadConnection
         AddHandler MySocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
         AddHandler MySocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
     End Sub
-    Private Sub RemoveSendResponseHandlers()
-        RemoveHandler MySocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
-        RemoveHandler MySocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
+    Private Sub RemoveSendResponseHandlers(ByVal TheSocket As HTTP.HTTPSocket)
+        RemoveHandler TheSocket.DoSendResponseFailedCallBack, AddressOf SendResponseFailed
+        RemoveHandler TheSocket.DoSendResponseSucceededCallBack, AddressOf SendResponseSucceeded
     End Sub
     Private Sub SendResponseSucceeded(ByVal TheHTTPSocket As HTTP.HTTPSocket)
-        RemoveSendResponseHandlers()
+        RemoveSendResponseHandlers(TheHTTPSocket)
 
         SendResponseInfo.Success = True
         SendResponseInfo.Done = True
     End Sub
     Private Sub SendResponseFailed(ByVal TheHTTPSocket As HTTP.HTTPSocket, ByVal Reason As HTTP.HTTPSocket.FailureReasonEnum, ByVal Description As String)
-        RemoveSendResponseHandlers()
+        RemoveSendResponseHandlers(TheHTTPSocket)
 
         GetRequestInfo.Reason = Reason
         GetRequestInfo.Description = Description
@@ -647,7 +647,8 @@ Public Class UploadConnection
                     Return False
                 ElseIf SendInfo.TotalSendLength = 0 Then
                     If GetRequestInfo.KeepAlive Then
-                        MyState = States.GetRequest
+                        ' A queued peer's next request is its poll, which the Queued state times.
+                        If MyBusyState = BusyStates.Queued Then MyState = States.Queued Else MyState = States.GetRequest
                         Return False
                     Else
                         Dispose()
