@@ -6,7 +6,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 cd "$here"
 
 need=""
-for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation; do
+for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation iproute2; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
@@ -20,7 +20,10 @@ runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.
 results=$(mktemp -d)/results.xml
 export MONO_IOMAP=all FONTCONFIG_FILE="$here/stubs/fonts.conf"
 set +e
-xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" tests/bin/Release/net48/DalbeBex.Tests.dll \
+# In a network namespace of its own with only loopback: nothing the tests start can reach past this
+# machine, and Mono's address for this host (which the program binds) is 127.0.0.1.
+unshare -n sh -c 'ip link set lo up && exec "$@"' sh \
+  xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" tests/bin/Release/net48/DalbeBex.Tests.dll \
   -noshadow -parallel none -xml "$results"
 code=$?
 set -e

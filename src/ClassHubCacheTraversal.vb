@@ -7,9 +7,10 @@ Public Class ClassHubCacheTraversal
 
     ''' <summary>
     ''' Hands out hubs in cache-key order, reloading the keys and starting over after the last one.
-    ''' Returns Nothing only when the reloaded cache is empty.
+    ''' Returns Nothing when the reloaded cache is empty, or when a whole pass (Skipped keys) found
+    ''' no hub to hand out.
     ''' </summary>
-    Public Function GetNextHub(ByVal Reliable As Boolean) As ClassHubCacheEntree
+    Public Function GetNextHub(ByVal Reliable As Boolean, Optional ByVal Skipped As Integer = 0) As ClassHubCacheEntree
 
         'What if we've gone through the cache once already? AKA IterateIndex = MyHashKeys.count()
         If IterateIndex = MyHashKeys.Count Then
@@ -22,6 +23,8 @@ Public Class ClassHubCacheTraversal
             End If
         End If
 
+        If Skipped >= MyHashKeys.Count Then Return Nothing
+
         Dim MyKey As String = CType(MyHashKeys(IterateIndex), String)
         GetNextHub = NetworkCore.HubCacheService.GetHubAtHashKey(MyKey)
         ' Advanced before the checks below so each recursive call moves on to the next key.
@@ -29,10 +32,10 @@ Public Class ClassHubCacheTraversal
         'If the HubCache didn't return a valid hub
         If GetNextHub Is Nothing Then
             'Call the function again, but this time with the next index
-            Return GetNextHub(Reliable)
+            Return GetNextHub(Reliable, Skipped + 1)
         End If
         If Reliable And Not GetNextHub.Origin.MyOrigin = ClassHubCacheEntree.ClassHubCacheOrigin.EnumHubCacheOrigin.Gnutella2 Then
-            Return GetNextHub(Reliable)
+            Return GetNextHub(Reliable, Skipped + 1)
         End If
 
     End Function

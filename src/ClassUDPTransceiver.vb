@@ -393,6 +393,8 @@ Public Class ClassUDPTransceiver
 
         SyncLock Me
             MyPort = TheNewPort
+            ' The old socket lets go of its port.
+            If MyUDPSocket IsNot Nothing Then MyUDPSocket.Close()
             Try
                 MyUDPSocket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 

@@ -243,7 +243,7 @@ Public Class HTTPSocket
                 Request.HTTPVersion = "1.1"
             End If
             If Request.Headers("Host") = "" Then
-                Request.Headers("Host") = CType(MySocket.LocalEndPoint, IPEndPoint).ToString
+                Request.Headers("Host") = CType(MySocket.RemoteEndPoint, IPEndPoint).ToString
             End If
             If Request.Headers("Connection") = "" Then
                 If Request.KeepAlive Then

@@ -105,10 +105,16 @@ Public Class Processor
 	Private Sub MyDevices_DeviceAdded(ByVal TheDevice As Device) Handles MyDevices.DeviceAdded
 
 		' Maps the current port on every known device, not only the new one. With an unchanged
-		' port the delete step is skipped and the adds are repeated.
-		ReMapPort(MyPort)
-		GetExternalIPAddress(TheDevice.ServicePtr)
-		RaiseEvent MappingUpdated()
+		' port the delete step is skipped and the adds are repeated. This runs on the callback
+		' thread, which alone delivers the answers ReMapPort waits for, so the mapping runs on a
+		' thread of its own.
+		Dim MapThread As New Thread(Sub()
+										ReMapPort(MyPort)
+										GetExternalIPAddress(TheDevice.ServicePtr)
+										RaiseEvent MappingUpdated()
+									End Sub)
+		MapThread.IsBackground = True
+		MapThread.Start()
 
     End Sub
 

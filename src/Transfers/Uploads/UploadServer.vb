@@ -95,6 +95,8 @@ Public Class UploadServer
                 ' A new listener is made only when the configured port differs from the current
                 ' one.
                 If NewPort <> MyHTTPServer.MyPort Then
+                    ' The old listener lets go of its port.
+                    MyHTTPServer.Quit()
                     Try
                         MyHTTPServer = New HTTP.HTTPServer(NewPort)
                     Catch ex As Net.Sockets.SocketException
