@@ -245,7 +245,10 @@ Public Class NetworkTests
         Dim Form As FormMain = Program.Start()
         Try
             Dim Devices As UPnP.Devices = NetworkCore.UPnPProcessor.MyDevices
-            WaitFor(Function() Devices.Count = 1 AndAlso Devices.Item(0).ExternalIP <> UPnP.Device.Unknown, 5, "no external address")
+            Dim Started As DateTime = Now
+            WaitFor(Function() Devices.Count = 1 AndAlso Devices.Item(0).ExternalIP <> UPnP.Device.Unknown, 20, "no external address")
+            ' The router's answers are not held up while the mapping waits for them.
+            Assert.InRange(Now.Subtract(Started).TotalSeconds, 0, 3)
             Assert.Equal(Devices.Item(0).ExternalIP, NetworkCore.LocalIPEndPoint.Address.ToString)
             NetworkCore.CanGetUDP = True
             Dim Firewalled As Controls.Label = Find(Of Controls.Label)(Form.PanelNetworkHome, Nothing)
