@@ -96,7 +96,8 @@ Public Class InputDialog
     Private Sub InputDialog_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         If Not bInit Then Exit Sub
 
-        Desc.Width = Me.Width - Scale.X(10)
+        ' Laid out in the client area, as on the device, where the menu bar lies outside it.
+        Desc.Width = Me.ClientSize.Width - Scale.X(10)
         Desc.Location = New Point(Scale.X(5), Scale.Y(5))
 
         InText.Size = New Size(Desc.Width, Scale.Y(22))
@@ -105,9 +106,9 @@ Public Class InputDialog
         InText.Location = New Point(Desc.Left, Desc.Bottom + Scale.Y(5))
 
         Ok.Size = New Size(Scale.X(70), Scale.Y(25))
-        Ok.Location = New Point(Scale.X(5), Me.Height - Ok.Height - Scale.Y(5))
+        Ok.Location = New Point(Scale.X(5), Me.ClientSize.Height - Ok.Height - Scale.Y(5))
         Cancel.Size = Ok.Size
-        Cancel.Location = New Point(Me.Width - Cancel.Width - Scale.X(5), Ok.Top)
+        Cancel.Location = New Point(Me.ClientSize.Width - Cancel.Width - Scale.X(5), Ok.Top)
     End Sub
 
     ''' <summary>

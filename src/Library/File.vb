@@ -720,14 +720,16 @@ Public Class File
             SchemaType = TheSR.ReadString
 
             ' A name not listed leaves Schema unset and its bytes unread, so the reads below would
-            ' start inside the schema data.
+            ' start inside the schema data. Every schema class Serialize can write is listed.
             Select Case SchemaType
                 Case "Application" : Schema = New DalbeBex.Library.Schema.Application(FileObjStream)
                 Case "Audio" : Schema = New DalbeBex.Library.Schema.Audio(FileObjStream)
                 Case "Book" : Schema = New DalbeBex.Library.Schema.Book(FileObjStream)
                 Case "Image" : Schema = New DalbeBex.Library.Schema.Image(FileObjStream)
                 Case "None" : Schema = New DalbeBex.Library.Schema.None(FileObjStream)
+                Case "Rom" : Schema = New DalbeBex.Library.Schema.Rom(FileObjStream)
                 Case "Video" : Schema = New DalbeBex.Library.Schema.Video(FileObjStream)
+                Case "WordProcessing" : Schema = New DalbeBex.Library.Schema.WordProcessing(FileObjStream)
             End Select
 
         End If

@@ -180,13 +180,9 @@ Namespace Search
 
             ' When nothing matches, no QH2 is sent at all.
             If QueryHits.Count > 0 Then
-                Dim iMaxHits As Integer = QueryHits.Count
-                ' The filters cover at most MaxHits entries. For example, with 50 hits and MaxHits
-                ' 20, only indices 0 to 19 are checked.
-                If iMaxHits > MaxHits Then iMaxHits = MaxHits
-
-                'Loop through the filters and make the matches null.
-                For i As Integer = 0 To iMaxHits - 1
+                'Loop through the filters and make the matches null. SendQH2 sends at most MaxHits
+                ' of those left.
+                For i As Integer = 0 To QueryHits.Count - 1
 
                     ' Entries are set to Nothing rather than removed, so indices stay valid during
                     ' the loop. SendQH2 skips Nothing entries.
@@ -253,8 +249,9 @@ Namespace Search
             End If
 
 
+            Dim HitCount As Integer
             For i As Integer = 0 To TheFiles.Length - 1
-                If TheFiles(i) IsNot Nothing Then
+                If TheFiles(i) IsNot Nothing AndAlso HitCount < MaxHits Then
                     Dim Hit As New ClassPacket("H")
                     Hit.Parent = QH2Packet_Head
                     QH2Packet_Head.ChildPackets.Add(Hit)
@@ -273,8 +270,9 @@ Namespace Search
                         URN.AddPayloadString("ttr", True)
                         URN.AddPayloadBytes(TheFiles(i).TTR.URNBytes)
                     Else
-                        ' Returning here ends the method, so nothing at all is sent.
-                        Exit Sub
+                        ' A file not hashed yet is left out; the other hits are still sent.
+                        QH2Packet_Head.ChildPackets.Remove(Hit)
+                        Continue For
                     End If
 
                     ' The URL child is added with an empty payload.
@@ -310,7 +308,8 @@ Namespace Search
 
                     End If
 
-                    If (iALL Or iMD) And (Not TheFiles(i).Schema Is Nothing) Then
+                    ' A file of no known type (Schema.None) has no XML, so it gets no MD.
+                    If (iALL Or iMD) And (Not TheFiles(i).Schema Is Nothing) AndAlso TheFiles(i).Schema.ToXML <> "" Then
                         Dim MD As New ClassPacket("MD")
                         MD.Parent = Hit
                         Hit.ChildPackets.Add(MD)
@@ -325,6 +324,7 @@ Namespace Search
                         Part.AddPayloadInt(TheFiles(i).ValidParts.Length)
                     End If
 
+                    HitCount += 1
                     MessageConsole(TheFiles(i).FileName, Color.Green)
                 End If
             Next

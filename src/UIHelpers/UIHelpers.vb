@@ -159,6 +159,10 @@ Namespace UIHelpers
 
         Private Sub ReloadFolderList(ByVal TheFolders As Folder())
 
+            ' The folder being browsed stays selected when it is still listed (a change of free
+            ' space reloads the list too).
+            Dim SelectedFolder As Object = MyFolderComboBox.SelectedItem
+
             MyFolderComboBox.Items.Clear()
             MyFolderComboBox.Items.Add("Add New Folder...")
 
@@ -168,8 +172,13 @@ Namespace UIHelpers
 
             ' Index 0 is always the "Add New Folder..." entry, so index 1 is the first real
             ' folder. ChangeFolder and RemoveSelectedShare treat index 1 as the download folder,
-            ' so the first Folder in the array must be that folder.
-            If MyFolderComboBox.Items.Count > 1 Then
+            ' so the first Folder in the array must be that folder. Otherwise the list starts
+            ' at the download folder.
+            Dim Index As Integer = -1
+            If SelectedFolder IsNot Nothing Then Index = MyFolderComboBox.Items.IndexOf(SelectedFolder)
+            If Index > 1 Then
+                MyFolderComboBox.SelectedIndex = Index
+            ElseIf MyFolderComboBox.Items.Count > 1 Then
                 MyFolderComboBox.SelectedIndex = 1
             Else
                 MyFolderComboBox.SelectedIndex = -1

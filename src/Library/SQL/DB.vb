@@ -175,13 +175,18 @@ Namespace Library.SQL
             TheKeyword = TheKeyword.ToLower
             TheKeyword = TheKeyword.Trim
 
+            ' A phrase is never a keyword itself: it is looked up by its first word, and the
+            ' compound test below keeps only the files holding the whole phrase.
+            Dim TheKey As String = TheKeyword
+            If IsCompound Then TheKey = TheKeyword.Split(TokenSeparators)(0)
+
             ' We don't need to synchronize the ACTUAL search, just based on the Hashtable
             SyncLock MyHash.SyncRoot
 
                 Dim Results As ArrayList
-                If MyHash.Contains(TheKeyword) Then
+                If MyHash.Contains(TheKey) Then
 
-                    Results = DirectCast(MyHash(TheKeyword), ArrayList)
+                    Results = DirectCast(MyHash(TheKey), ArrayList)
                     ' Clone gives the caller its own list, so removals here or by the caller never
                     ' touch the index. The File objects themselves are shared.
                     Results = DirectCast(Results.Clone, ArrayList)
@@ -219,10 +224,11 @@ Namespace Library.SQL
                             Dim InnerCounter As Integer
                             Dim Found As Boolean = False
 
+                            ' A field the schema does not hold reads as "".
                             For InnerCounter = 0 To UseSchemaNames.Length - 1
 
-                                If CType(Results(Counter), File).Schema. _
-                                    GetValue(UseSchemaNames(InnerCounter)).ToLower.IndexOf(TheKeyword) <> -1 Then
+                                If (CType(Results(Counter), File).Schema. _
+                                    GetValue(UseSchemaNames(InnerCounter)) & "").ToLower.IndexOf(TheKeyword) <> -1 Then
 
                                     Found = True
                                     Exit For

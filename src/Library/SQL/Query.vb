@@ -58,9 +58,10 @@ Namespace Library.SQL
             GeneralTokensArray = TheTokens.Split(New Char() {CType("""", Char)})
             Dim OneToken As Query.TokenStruct
 			' Phrases are added before single words, so they come first in Tokens. The processor
-			' narrows results in token order.
+			' narrows results in token order. Each is handed on in its quotes, which makes it
+			' compound.
 			For i = 1 To GeneralTokensArray.Length - 1 Step 2
-                OneToken = MakeToken(GeneralTokensArray(i))
+                OneToken = MakeToken("""" & GeneralTokensArray(i) & """")
                 If OneToken.Token <> "" Then
                     GeneralTokensList.Add(OneToken)
                 End If

@@ -131,14 +131,17 @@ Namespace Library.Schema
                 Dim xmlWriter As New XmlTextWriter(sw)
                 xmlWriter.Namespaces = False
 
-                ' The output is one element named after the lowercased type plus s, with each pair
-                ' as an attribute. For example, Audio with title=x gives <audios title="x" />. No
-                ' XML declaration is written.
+                ' The output is the second form ParseXML reads: a root named after the lowercased
+                ' type plus s, wrapping one element of the type with each pair as an attribute. For
+                ' example, Audio with title=x gives <audios><audio title="x" /></audios>. No XML
+                ' declaration is written.
                 xmlWriter.WriteStartElement(SchemaType.ToLower + "s")
+                xmlWriter.WriteStartElement(SchemaType.ToLower)
                 Dim nvEnum As IDictionaryEnumerator = NameValues.GetEnumerator
                 While nvEnum.MoveNext
                     xmlWriter.WriteAttributeString(CType(nvEnum.Key, String), CType(nvEnum.Value, String))
                 End While
+                xmlWriter.WriteEndElement()
                 xmlWriter.WriteEndElement()
 
                 xmlWriter.Flush()
