@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports DalbeBex
+Namespace LibraryJobs
 
 ''' <summary>
 ''' The library seen from a hub: the query table the program publishes and the hits it gives back
@@ -162,3 +163,4 @@ Public Class HubTests
     End Function
 
 End Class
+End Namespace

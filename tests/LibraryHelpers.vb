@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports DalbeBex
+Namespace LibraryJobs
 
 ''' <summary>
 ''' What the library tests do as a user of the running program: folders of files to share, the
@@ -159,3 +160,4 @@ Public Module LibraryHelpers
     End Function
 
 End Module
+End Namespace

@@ -1,4 +1,5 @@
 Imports DalbeBex
+Namespace LibraryJobs
 
 ''' <summary>
 ''' The library jobs whose result must outlive a restart: the shared folders, and a download's
@@ -92,3 +93,4 @@ Public Class LibraryRestartTests
     End Sub
 
 End Class
+End Namespace

@@ -1,5 +1,6 @@
 Imports DalbeBex
 Imports DalbeBex.Library
+Namespace LibraryJobs
 
 ''' <summary>
 ''' The rules the library jobs rest on: how a query is split into words, phrases and exclusions
@@ -156,3 +157,4 @@ Public Class LibraryRuleTests
     End Sub
 
 End Class
+End Namespace

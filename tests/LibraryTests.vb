@@ -1,4 +1,5 @@
 Imports DalbeBex
+Namespace LibraryJobs
 
 ''' <summary>
 ''' The program started once for the library jobs that need no restart; Dispose quits it.
@@ -191,3 +192,4 @@ Public Class LibraryTests
     End Sub
 
 End Class
+End Namespace

@@ -123,7 +123,7 @@ Public Class NetworkRuleTests
     <Fact>
     Public Sub AnHTTPRequestNamesTheServerAsHost()
         Using Server As New FixedReply(EP("127.0.3.31:16380"), "HTTP/1.1 404 Not Found" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)
-            Dim Socket As New HTTP.HTTPSocket
+            Dim Socket As New DalbeBex.HTTP.HTTPSocket
             Socket.Request.Method = "GET"
             Socket.Request.MyURI = New Uri("http://127.0.3.31:16380/file")
             Socket.DoRequest()
