@@ -6,7 +6,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 cd "$here"
 
 need=""
-for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation nginx xprintidle iproute2; do
+for p in mono-complete xvfb xauth libgdiplus gcc make zlib1g-dev librhash-dev fonts-liberation nginx xprintidle iproute2 xdotool; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then

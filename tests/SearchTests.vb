@@ -1,0 +1,209 @@
+Imports System.Reflection
+Imports DalbeBex
+
+''' <summary>
+''' The search jobs and a download from copy B (CopyB), with the test's program as copy A.
+''' </summary>
+<Collection("Program")>
+Public Class SearchTests
+    Implements IClassFixture(Of CopyB)
+
+    Private ReadOnly B As CopyB
+
+    Public Sub New(ByVal TheB As CopyB)
+        B = TheB
+    End Sub
+
+    <Fact>
+    Public Sub SearchListsBsHitsGroupedAndSortedAndStops()
+        Dim Form As FormMain = StartA()
+        Try
+            SettingsService.ReadWrite("Search.MaxTime", "6000")
+            Search(Form, " ", 0, 0)
+            Assert.Equal("Please enter something to search for.", Answer(Form, "OK"))
+            Assert.Empty(Searches(Form))
+
+            ' By name, then by size: each search a panel under Search in the Go menu.
+            Dim ByName As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", 0, SearchResults.ClassSearchResultsUIDispatcher.EnumSortCriteria.FileName)
+            Dim Hits As List(Of String()) = WaitForHits(Form, ByName, 3)
+            Assert.Equal({"walrus film.avi", "walrus notes.txt", "walrus song.mp3"}, Hits.Select(Function(H) H(0)))
+            Assert.All(Hits, Sub(H) Assert.Equal("Sources: 1", H(1)))
+            Assert.StartsWith("Establishing reliable link.", ByName.LabelStatus.Text)
+            Dim BySize As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", 0, SearchResults.ClassSearchResultsUIDispatcher.EnumSortCriteria.Size)
+            Hits = WaitForHits(Form, BySize, 3)
+            Assert.Equal({"walrus film.avi", "walrus song.mp3", "walrus notes.txt"}, Hits.Select(Function(H) H(0)))
+            Assert.Equal({"Size: " & Util.FriendlyFileSize(90000), "Size: " & Util.FriendlyFileSize(150000), "Size: " & Util.FriendlyFileSize(210000)}, Hits.Select(Function(H) H(2)))
+            Assert.Equal({"Search/New Search", "Search/walrus", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
+            Assert.Contains("There are 2 searches open.", HomeText(Form))
+
+            ' Audio only; then Close ends the first two searches and removes their panels.
+            Dim Audio As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", Library.Schema.Schema.SchemaTypes.Audio, 3)
+            Assert.Equal({"walrus song.mp3"}, WaitForHits(Form, Audio, 1).Select(Function(H) H(0)))
+            Use.Click(Form, ByName.ButtonClose)
+            Use.Click(Form, BySize.ButtonClose)
+            Assert.Equal({Audio}, Searches(Form))
+            Assert.True(ByName.ThePanel.IsDisposed And BySize.ThePanel.IsDisposed)
+            Assert.Equal({"Search/New Search", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
+            Use.WaitFor(Function() SearchService.Searches.Count = 1, 10, "the searches did not end")
+            Assert.Contains("There is 1 search open.", HomeText(Form))
+
+            ' Nothing has this word: no hits, and the search stops; Search More resumes it.
+            Dim None As ClassSearchHelper.ClassGUISearch = Search(Form, "zebra", 0, 3)
+            Use.WaitFor(Function() None.LabelStatus.Text.StartsWith("Search Stopped."), 20, "the search did not stop")
+            Assert.Empty(Rows(Form, None))
+            TapLink(Form, None.LabelStatus, "Search More")
+            Use.WaitFor(Function() None.LabelStatus.Text.StartsWith("Searching "), 10, "Search More did not resume")
+        Finally
+            Program.Quit(Form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DownloadsHitsFromBVerifiedByItsTree()
+        Dim Form As FormMain = StartA()
+        Try
+            Dim Found As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", 0, SearchResults.ClassSearchResultsUIDispatcher.EnumSortCriteria.FileName)
+            WaitForHits(Form, Found, 3)
+            ' The film: the question comes once, and No keeps the search open.
+            User.TapRow(Form, Found.SearchList, 0)
+            Use.Click(Form, Found.ButtonDownload, False)
+            Assert.Equal("Would you like to close the search?", Use.Answer(Form, "No"))
+            Use.WaitFor(Function() TransferService.GetDLSesCount = 1, 10, "no download")
+            Dim Film As Transfers.Downloads.DownloadSession = TransferService.GetDLSesAt(0)
+            ' The song, without the question.
+            User.TapRow(Form, Found.SearchList, 2)
+            Use.Click(Form, Found.ButtonDownload)
+            Use.WaitFor(Function() TransferService.GetDLSesCount = 2, 10, "no second download")
+            Assert.Equal({Found}, Searches(Form))
+
+            TransferTests.GoTo_(Form, "Transfers", "Downloads")
+            Dim List As Controls.AdvListView.AdvListView3 = CType(TransferTests.Field(TransferTests.Field(Form, "DownloadHelper"), "AListViewDownloads"), Controls.AdvListView.AdvListView3)
+            Assert.Equal({"walrus film.avi", "walrus song.mp3"}, {TransferTests.ListRow(Form, List, 0)(0), TransferTests.ListRow(Form, List, 1)(0)})
+            ' The film's Tiger tree comes from B's upload server through THEX.
+            Use.WaitFor(Function() Film.AllDone OrElse CType(TransferTests.Field(Film, "_MyTHEX"), Transfers.THEX.THEX).GotTHEX, 60, "no THEX")
+            Assert.False(Film.AllDone)
+            ' Each arrives whole, with the SHA1 and Tiger tree root B's hit gave.
+            For Each i As Integer In {1, 0}
+                Dim Session As Transfers.Downloads.DownloadSession = TransferService.GetDLSesAt(1 - i)
+                Dim Arrived As String = IO.Path.Combine(Program.AppDir, "Downloads", B.Names(i))
+                Use.WaitFor(Function() Session.AllDone And IO.File.Exists(Arrived), 90, B.Names(i) & " did not arrive")
+                Assert.Equal(IO.File.ReadAllBytes(B.Path(i)), IO.File.ReadAllBytes(Arrived))
+                Assert.Equal(Session.MyFile.SHA1.URNDigest & "." & Session.MyFile.TTR.URNDigest, Hashes(IO.File.ReadAllBytes(Arrived)))
+            Next
+        Finally
+            Program.Quit(Form)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A file's SHA1 and Tiger tree root, by the program's own hashes.
+    ''' </summary>
+    Private Shared Function Hashes(ByVal Data() As Byte) As String
+        Dim SHA1 As New Hash.SHA1, Tree As New Hash.Tiger.Native
+        SHA1.UpdateHash(Data, Data.Length)
+        Tree.UpdateHash(Data)
+        Return ConvertBase.ToBase32String(SHA1.GetHash) & "." & ConvertBase.ToBase32String(Tree.GetHash)
+    End Function
+
+    ''' <summary>
+    ''' Program.Start with the hub in the hub cache; returns once A has joined it.
+    ''' </summary>
+    Private Function StartA() As FormMain
+        Using W As New IO.BinaryWriter(IO.File.Create(IO.Path.Combine(Program.AppDir, "ConHubs.pg2")))
+            W.Write(1) : W.Write(Now.ToString) : W.Write(CopyB.Hub.ToString) : W.Write(Now.ToString)
+        End Using
+        TransferTests.ClearFolders()
+        Dim Form As FormMain = TransferTests.Start()
+        Use.WaitFor(Function() Use.ConnectedTo(CopyB.Hub) IsNot Nothing, 30, "A did not join the hub")
+        Return Form
+    End Function
+
+    Private Shared Function Searches(ByVal Form As FormMain) As ClassSearchHelper.ClassGUISearch()
+        Dim Helper As ClassSearchHelper = CType(GetType(FormMain).GetField("SearchHelper", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ClassSearchHelper)
+        Return Helper.Searches.Cast(Of ClassSearchHelper.ClassGUISearch).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Search > New Search: the text, type and sort, then Search; returns the new search's panel.
+    ''' </summary>
+    Private Shared Function Search(ByVal Form As FormMain, ByVal Text As String, ByVal Type As Integer, ByVal Sort As Integer) As ClassSearchHelper.ClassGUISearch
+        Use.Show(Form, "Search", "New Search")
+        Dim Before As Integer = Searches(Form).Length
+        Program.OnUI(Form, Sub()
+                               Form.TextBoxSearch.Text = Text
+                               Form.ComboBoxSearchType.SelectedIndex = Type
+                               Form.ComboBoxSearchSort.SelectedIndex = Sort
+                           End Sub)
+        Use.Click(Form, Form.ButtonSearch, False)
+        If Text.Trim = "" Then Return Nothing
+        Use.WaitFor(Function() Searches(Form).Length > Before, 10, "no search panel")
+        Dim Made As ClassSearchHelper.ClassGUISearch = Searches(Form).Last
+        Use.WaitFor(Function() Made.ThePanel.Visible, 10, "the search panel is not shown")
+        Return Made
+    End Function
+
+    Private Shared Function WaitForHits(ByVal Form As FormMain, ByVal Search As ClassSearchHelper.ClassGUISearch, ByVal Count As Integer) As List(Of String())
+        Use.WaitFor(Function() Rows(Form, Search).Count >= Count, 30, "no hits")
+        Threading.Thread.Sleep(500)
+        Return Rows(Form, Search)
+    End Function
+
+    ''' <summary>
+    ''' The hits a search lists: each row's cell texts, as the list draws them.
+    ''' </summary>
+    Private Shared Function Rows(ByVal Form As FormMain, ByVal Search As ClassSearchHelper.ClassGUISearch) As List(Of String())
+        Dim Result As New List(Of String())
+        Do
+            Dim Row() As String = TransferTests.ListRow(Form, Search.SearchList, Result.Count)
+            If Row.Length = 0 Then Return Result
+            Result.Add(Row)
+        Loop
+    End Function
+
+    Private Shared Function MenuItems(ByVal Form As FormMain) As List(Of String)
+        Dim Names As New List(Of String)
+        Program.OnUI(Form, Sub()
+                               For Each Top As MenuItem In Form.MainMenu1.MenuItems(0).MenuItems
+                                   For Each Item As MenuItem In Top.MenuItems
+                                       Names.Add(Top.Text & "/" & Item.Text)
+                                   Next
+                               Next
+                           End Sub)
+        Return Names
+    End Function
+
+    ''' <summary>
+    ''' The Home summary's search line, as its runs of text.
+    ''' </summary>
+    Private Shared Function HomeText(ByVal Form As FormMain) As String
+        Dim Text As String = ""
+        Program.OnUI(Form, Sub()
+                               Dim Summary As Control = Form.PanelHome.Controls.OfType(Of Controls.SummaryPanel).First()
+                               For Each Line As Controls.Label In Summary.Controls.OfType(Of Controls.Label)
+                                   Dim Runs As ArrayList = CType(GetType(Controls.Label).GetField("MyText", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Line), ArrayList)
+                                   Dim All As String = String.Concat(Runs.Cast(Of Controls.Label.TextEntreeStruct).Select(Function(R) R.Text))
+                                   If All.StartsWith("Search") Then Text = All
+                               Next
+                           End Sub)
+        Return Text
+    End Function
+
+    ''' <summary>
+    ''' A tap on the link with this text in a label.
+    ''' </summary>
+    Private Shared Sub TapLink(ByVal Form As FormMain, ByVal Label As Controls.Label, ByVal Text As String)
+        Dim Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim Spot As Drawing.Rectangle = Nothing
+        Use.WaitFor(Function()
+                        Program.OnUI(Form, Sub()
+                                               Application.DoEvents()
+                                               For Each Link As Object In CType(GetType(Controls.Label).GetField("MyClickableText", Flags).GetValue(Label), ArrayList)
+                                                   If CStr(Link.GetType.GetField("Text").GetValue(Link)) = Text Then Spot = CType(Link.GetType.GetField("Position").GetValue(Link), Drawing.Rectangle)
+                                               Next
+                                           End Sub)
+                        Return Not Spot.IsEmpty
+                    End Function, 10, "no link " & Text)
+        Use.Tap(Form, Label, Spot.X + Spot.Width \ 2, Spot.Y + Spot.Height \ 2)
+    End Sub
+
+End Class
