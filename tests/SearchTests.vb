@@ -95,6 +95,38 @@ Public Class SearchTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ADownloadWithoutSourcesFindsBByUrn()
+        Dim Form As FormMain = StartA()
+        Try
+            ' The film by its hashes alone, as a download whose sources are gone.
+            Dim Data() As Byte = IO.File.ReadAllBytes(B.Path(1))
+            Dim Hash() As String = Hashes(Data).Split("."c)
+            Dim Film As New MessageServiceNamespace.Payloads.Download
+            Film.FileName = B.Names(1)
+            Film.Size = Data.Length
+            Film.URNSHA1 = New URN("urn:sha1:" & Hash(0))
+            Film.URNTTR = New URN("urn:tree:tiger/:" & Hash(1))
+            MessageService.AddTransferService(TransferService, ClassThreadMessageHandler.tMsgTransferService.DownloadStart, Film)
+            ' SearchMan searches by URN under a GUID of its own, which the hub passes on to B.
+            Dim Man As Object = TransferTests.Field(TransferService, "MySearchMan")
+            Dim Id As Guid
+            Use.WaitFor(Function()
+                            Id = CType(TransferTests.Field(Man, "SearchGUID"), Guid)
+                            Return Id <> Guid.Empty
+                        End Function, 20, "no source search")
+            Use.WaitFor(Function() B.HubStandIn.Log.Contains("Q2 " & Id.ToString & " forwarded to 1 leaves"), 10, "the hub got no search")
+            Dim ByUrn As ClassSearch = SearchService.Searches.Cast(Of ClassSearch).Single(Function(S) S.MySearchGUID = Id)
+            Assert.Equal({Film.URNSHA1.ToString, "urn:bitprint:" & Hash(0) & "." & Hash(1), Film.URNTTR.ToString}, ByUrn.MyURNs.Select(Function(U) U.ToString))
+            Dim Arrived As String = IO.Path.Combine(Program.AppDir, "Downloads", B.Names(1))
+            Use.WaitFor(Function() IO.File.Exists(Arrived), 60, "the film did not arrive")
+            Assert.Equal(Data, IO.File.ReadAllBytes(Arrived))
+            Use.WaitFor(Function() SearchService.Searches.Count = 0, 20, "the source search did not end")
+        Finally
+            Program.Quit(Form)
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A file's SHA1 and Tiger tree root, by the program's own hashes.
     ''' </summary>
@@ -108,7 +140,7 @@ Public Class SearchTests
     ''' <summary>
     ''' Program.Start with the hub in the hub cache; returns once A has joined it.
     ''' </summary>
-    Private Function StartA() As FormMain
+    Friend Shared Function StartA() As FormMain
         Using W As New IO.BinaryWriter(IO.File.Create(IO.Path.Combine(Program.AppDir, "ConHubs.pg2")))
             W.Write(1) : W.Write(Now.ToString) : W.Write(CopyB.Hub.ToString) : W.Write(Now.ToString)
         End Using
@@ -118,7 +150,7 @@ Public Class SearchTests
         Return Form
     End Function
 
-    Private Shared Function Searches(ByVal Form As FormMain) As ClassSearchHelper.ClassGUISearch()
+    Friend Shared Function Searches(ByVal Form As FormMain) As ClassSearchHelper.ClassGUISearch()
         Dim Helper As ClassSearchHelper = CType(GetType(FormMain).GetField("SearchHelper", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ClassSearchHelper)
         Return Helper.Searches.Cast(Of ClassSearchHelper.ClassGUISearch).ToArray()
     End Function
@@ -126,7 +158,7 @@ Public Class SearchTests
     ''' <summary>
     ''' Search > New Search: the text, type and sort, then Search; returns the new search's panel.
     ''' </summary>
-    Private Shared Function Search(ByVal Form As FormMain, ByVal Text As String, ByVal Type As Integer, ByVal Sort As Integer) As ClassSearchHelper.ClassGUISearch
+    Friend Shared Function Search(ByVal Form As FormMain, ByVal Text As String, ByVal Type As Integer, ByVal Sort As Integer) As ClassSearchHelper.ClassGUISearch
         Use.Show(Form, "Search", "New Search")
         Dim Before As Integer = Searches(Form).Length
         Program.OnUI(Form, Sub()
@@ -142,7 +174,7 @@ Public Class SearchTests
         Return Made
     End Function
 
-    Private Shared Function WaitForHits(ByVal Form As FormMain, ByVal Search As ClassSearchHelper.ClassGUISearch, ByVal Count As Integer) As List(Of String())
+    Friend Shared Function WaitForHits(ByVal Form As FormMain, ByVal Search As ClassSearchHelper.ClassGUISearch, ByVal Count As Integer) As List(Of String())
         Use.WaitFor(Function() Rows(Form, Search).Count >= Count, 30, "no hits")
         Threading.Thread.Sleep(500)
         Return Rows(Form, Search)
@@ -204,6 +236,56 @@ Public Class SearchTests
                         Return Not Spot.IsEmpty
                     End Function, 10, "no link " & Text)
         Use.Tap(Form, Label, Spot.X + Spot.Width \ 2, Spot.Y + Spot.Height \ 2)
+    End Sub
+
+End Class
+
+''' <summary>
+''' Copy B behind a firewall: another socket holds its TCP port, so nothing can connect to it.
+''' </summary>
+Public Class FirewalledB
+    Inherits CopyB
+
+    Public Sub New()
+        MyBase.New(True)
+    End Sub
+
+End Class
+
+<Collection("Program")>
+Public Class PushTests
+    Implements IClassFixture(Of FirewalledB)
+
+    Private ReadOnly B As FirewalledB
+
+    Public Sub New(ByVal TheB As FirewalledB)
+        B = TheB
+    End Sub
+
+    <Fact>
+    Public Sub APushThroughTheHubMakesBConnectBack()
+        Dim Form As FormMain = SearchTests.StartA()
+        Try
+            ' A is told it is not firewalled (Network > Home), as a PUSH asks B to connect to it.
+            Use.Show(Form, "Network", "Home")
+            Dim Firewalled As Controls.Label = Use.Find(Of Controls.Label)(Form.PanelNetworkHome, Nothing)
+            Form.BeginInvoke(New MethodInvoker(Sub() Use.Tap(Form, Firewalled, 4, Firewalled.Height \ 2)))
+            Assert.Contains("firewalled status to False", Use.Answer(Form, "Yes"))
+            Dim Found As ClassSearchHelper.ClassGUISearch = SearchTests.Search(Form, "film", 0, 3)
+            SearchTests.WaitForHits(Form, Found, 1)
+            Use.WaitFor(Function() Found.LabelStatus.Text.StartsWith("Searching "), 10, "not searching")
+            ' Download, and Yes closes the search.
+            User.TapRow(Form, Found.SearchList, 0)
+            Use.Click(Form, Found.ButtonDownload, False)
+            Assert.Equal("Would you like to close the search?", Use.Answer(Form, "Yes"))
+            Use.WaitFor(Function() SearchTests.Searches(Form).Length = 0 And Form.PanelDownloads.Visible, 10, "the search is open")
+            Dim Arrived As String = IO.Path.Combine(Program.AppDir, "Downloads", B.Names(1))
+            Use.WaitFor(Function() IO.File.Exists(Arrived), 60, "the film did not arrive")
+            Assert.Equal(IO.File.ReadAllBytes(B.Path(1)), IO.File.ReadAllBytes(Arrived))
+            Assert.Matches("PUSH \(UDP from 10.77.0.1:\d+\) for [-0-9a-f]+ sent to 10.77.0.2:", B.HubStandIn.Log)
+        Finally
+            Program.Quit(Form)
+        End Try
     End Sub
 
 End Class
