@@ -824,12 +824,10 @@ Public Class ClassSearch
 							End If
 						End If
 					End If
-					' The DN payload is read as a 4-byte size followed by the name. When an SZ
-					' child was present, that size is read and discarded so that SZ's value
-					' stands.
+					' Without an SZ child the DN payload is a 4-byte size followed by the name;
+					' with one (as for a file past 2 GB) it is the name alone.
 					If TheDN IsNot Nothing Then
 						If IsSizeIncluded = True Then
-							TheDN.GetPayloadUInt32()
 							TheCurrentResult.DescriptiveName = CStr(TheDN.GetPayloadString())
 						Else
 							Dim theSize As UInteger = CUInt(TheDN.GetPayloadUInt32)

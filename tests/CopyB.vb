@@ -120,6 +120,11 @@ Public Class CopyB
         If HubStandIn IsNot Nothing Then HubStandIn.Dispose()
         Run("ip", "netns del " & NS)
         Run("ip", "link del dbxa")
+        For Each Dir As String In {Folder, Shares}
+            If IO.Directory.Exists(Dir) Then IO.Directory.Delete(Dir, True)
+        Next
+        ' Copy A's hub cache (SearchTests.StartA) names the hub that is gone now.
+        IO.File.Delete(IO.Path.Combine(Program.AppDir, "ConHubs.pg2"))
     End Sub
 
 End Class

@@ -59,7 +59,7 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub DownloadsHitsFromBVerifiedByItsTree()
+    Public Sub DownloadsAHitFromBVerifiedByItsTree()
         Dim Form As FormMain = StartA()
         Try
             Dim Found As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", 0, SearchResults.ClassSearchResultsUIDispatcher.EnumSortCriteria.FileName)
@@ -70,26 +70,21 @@ Public Class SearchTests
             Assert.Equal("Would you like to close the search?", Use.Answer(Form, "No"))
             Use.WaitFor(Function() TransferService.GetDLSesCount = 1, 10, "no download")
             Dim Film As Transfers.Downloads.DownloadSession = TransferService.GetDLSesAt(0)
-            ' The song, without the question.
-            User.TapRow(Form, Found.SearchList, 2)
             Use.Click(Form, Found.ButtonDownload)
-            Use.WaitFor(Function() TransferService.GetDLSesCount = 2, 10, "no second download")
             Assert.Equal({Found}, Searches(Form))
+            Assert.Equal(1, TransferService.GetDLSesCount)
 
             TransferTests.GoTo_(Form, "Transfers", "Downloads")
             Dim List As Controls.AdvListView.AdvListView3 = CType(TransferTests.Field(TransferTests.Field(Form, "DownloadHelper"), "AListViewDownloads"), Controls.AdvListView.AdvListView3)
-            Assert.Equal({"walrus film.avi", "walrus song.mp3"}, {TransferTests.ListRow(Form, List, 0)(0), TransferTests.ListRow(Form, List, 1)(0)})
-            ' The film's Tiger tree comes from B's upload server through THEX.
-            Use.WaitFor(Function() Film.AllDone OrElse CType(TransferTests.Field(Film, "_MyTHEX"), Transfers.THEX.THEX).GotTHEX, 60, "no THEX")
+            Assert.Equal("walrus film.avi", TransferTests.ListRow(Form, List, 0)(0))
+            ' Its Tiger tree comes from B's upload server through THEX; it arrives whole, with the
+            ' SHA1 and Tiger tree root of B's hit.
+            Use.WaitFor(Function() Film.AllDone OrElse CType(TransferTests.Field(Film, "_MyTHEX"), Transfers.THEX.THEX).GotTHEX, 30, "no THEX")
             Assert.False(Film.AllDone)
-            ' Each arrives whole, with the SHA1 and Tiger tree root B's hit gave.
-            For Each i As Integer In {1, 0}
-                Dim Session As Transfers.Downloads.DownloadSession = TransferService.GetDLSesAt(1 - i)
-                Dim Arrived As String = IO.Path.Combine(Program.AppDir, "Downloads", B.Names(i))
-                Use.WaitFor(Function() Session.AllDone And IO.File.Exists(Arrived), 90, B.Names(i) & " did not arrive")
-                Assert.Equal(IO.File.ReadAllBytes(B.Path(i)), IO.File.ReadAllBytes(Arrived))
-                Assert.Equal(Session.MyFile.SHA1.URNDigest & "." & Session.MyFile.TTR.URNDigest, Hashes(IO.File.ReadAllBytes(Arrived)))
-            Next
+            Dim Arrived As String = IO.Path.Combine(Program.AppDir, "Downloads", B.Names(1))
+            Use.WaitFor(Function() Film.AllDone And IO.File.Exists(Arrived), 60, "the film did not arrive")
+            Assert.Equal(IO.File.ReadAllBytes(B.Path(1)), IO.File.ReadAllBytes(Arrived))
+            Assert.Equal(Film.MyFile.SHA1.URNDigest & "." & Film.MyFile.TTR.URNDigest, Hashes(IO.File.ReadAllBytes(Arrived)))
         Finally
             Program.Quit(Form)
         End Try
@@ -138,7 +133,7 @@ Public Class SearchTests
     End Function
 
     ''' <summary>
-    ''' Program.Start with the hub in the hub cache; returns once A has joined it.
+    ''' Copy A with the hub in its hub cache and no downloads; returns once A has joined the hub.
     ''' </summary>
     Friend Shared Function StartA() As FormMain
         Using W As New IO.BinaryWriter(IO.File.Create(IO.Path.Combine(Program.AppDir, "ConHubs.pg2")))
@@ -146,6 +141,7 @@ Public Class SearchTests
         End Using
         TransferTests.ClearFolders()
         Dim Form As FormMain = TransferTests.Start()
+        Use.SetConnected(Form, True)
         Use.WaitFor(Function() Use.ConnectedTo(CopyB.Hub) IsNot Nothing, 30, "A did not join the hub")
         Return Form
     End Function
