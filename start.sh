@@ -51,8 +51,8 @@ if [ "${1:-}" = "--copy" ]; then
   finish() {
     ip netns del $ns; rm -rf /etc/netns/$ns
     if ! ip netns list | grep -v "^$lan" | grep -q '^dalbebex-'; then
-      for pid in $(ip netns pids $lan); do kill $pid; done
-      ip netns del $lan
+      for pid in $(ip netns pids $lan 2>/dev/null); do kill $pid; done
+      ip netns del $lan 2>/dev/null || true
     fi
   }
   trap finish EXIT
