@@ -186,13 +186,17 @@ Public Class ClassSearch
 		If MySearchRequests.Count >= MaxQRequests Then
 			Exit Sub
 		End If
-		Dim TheHub As ClassHubCacheEntree
+		Dim TheHub As ClassHubCacheEntree, FirstHub As ClassHubCacheEntree = Nothing
 		Do
 			'get the next hub
 			TheHub = HubCacheTraversal.GetNextHub(ReliableHubs)
 			If TheHub Is Nothing Then
 				Exit Sub 'no more hubs
 			End If
+			' The traversal starts over after the last hub, so meeting this call's first hub again
+			' means the whole cache has been looked at.
+			If TheHub Is FirstHub Then Exit Sub
+			If FirstHub Is Nothing Then FirstHub = TheHub
 			'we have a hub
 			If Not IsHubSearched(TheHub) Then
 				'not searched yet, check DNRA and DNRU timestamps

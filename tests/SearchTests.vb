@@ -49,6 +49,10 @@ Public Class SearchTests
 
             ' Nothing has this word: no hits, and the search stops; Search More resumes it.
             Dim None As ClassSearchHelper.ClassGUISearch = Search(Form, "zebra", 0, 3)
+            ' Open searches whose hubs are all searched leave the network thread idle.
+            Dim Used As TimeSpan = Process.GetCurrentProcess.TotalProcessorTime
+            Threading.Thread.Sleep(2000)
+            Assert.InRange((Process.GetCurrentProcess.TotalProcessorTime - Used).TotalSeconds, 0, 1)
             Use.WaitFor(Function() None.LabelStatus.Text.StartsWith("Search Stopped."), 20, "the search did not stop")
             Assert.Empty(Rows(Form, None))
             TapLink(Form, None.LabelStatus, "Search More")
