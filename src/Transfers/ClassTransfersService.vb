@@ -198,8 +198,8 @@ Public Class ClassTransfersService
 
     ''' <summary>
     ''' The downloads the last run left in the temp folder go on from their valid parts. A file
-    ''' that failed its check stays there as "_BAD_" and untrusted, and is not resumed. The
-    ''' sessions are numbered after the largest download ID the temp files hold.
+    ''' that failed its check stays there as "_BAD_" and untrusted, and is not resumed. Each keeps
+    ''' its download ID; new downloads are numbered after the largest the temp files hold.
     ''' </summary>
     Private Sub ResumeDownloads()
         Dim TempFolder As Library.Folder = LibraryService.GetTempFolder
@@ -212,8 +212,7 @@ Public Class ClassTransfersService
             End If
         Next
         For Each TheFile As Library.File In ToResume
-            MyDownloadIDIndex += 1
-            AddDLSession(New DownloadSession(TheFile, MyDownloadIDIndex))
+            AddDLSession(New DownloadSession(TheFile, TheFile.DownloadID))
         Next
     End Sub
 
