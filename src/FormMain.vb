@@ -329,11 +329,13 @@ Public Class FormMain
 
         If NetworkCore IsNot Nothing Then
             ' The Quit message has to be queued before resetNetCore is set, so the woken worker
-            ' finds it waiting. WaitOne then blocks the UI thread until the core signals
-            ' QuitEvent.
+            ' finds it waiting. The UI thread then waits until the core signals QuitEvent, still
+            ' running what the network threads hand it (a dispatcher's Invoke) so they can finish.
             MessageService.AddNetCoreMessage(NetworkCore, ClassThreadMessageHandler.tMsgNetCore.Quit, Nothing)
             resetNetCore.Set()
-            NetworkCore.QuitEvent.WaitOne()
+            Do Until NetworkCore.QuitEvent.WaitOne(50, False)
+                Application.DoEvents()
+            Loop
         End If
         If LibraryService IsNot Nothing Then
             ' This blocks until the library service signals it has quit.

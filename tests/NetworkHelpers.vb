@@ -17,6 +17,7 @@ Public Class StandIn
         Dim Info As New ProcessStartInfo("mono", """" & IO.Path.Combine(Program.AppDir, Exe) & """ " & Args)
         Info.UseShellExecute = False
         Info.RedirectStandardOutput = True
+        Info.RedirectStandardError = True
         Proc = Process.Start(Info)
         AddHandler Proc.OutputDataReceived, Sub(S, E)
                                                 SyncLock Output
@@ -180,21 +181,25 @@ Public Module Use
     End Function
 
     ''' <summary>
-    ''' Waits for the input dialog, types Text into it and presses Ok.
+    ''' Waits for the input dialog and types Text into it; presses Ok when Ok is enabled, else
+    ''' Cancel. Returns whether Ok was pressed.
     ''' </summary>
-    Public Sub Enter(ByVal Form As FormMain, ByVal Text As String)
-        Dim Done As Boolean
+    Public Function Enter(ByVal Form As FormMain, ByVal Text As String) As Boolean
+        Dim Done, Pressed As Boolean
         WaitFor(Function()
                     Program.OnUI(Form, Sub()
                                            Dim Dialog As InputDialog = Application.OpenForms.OfType(Of InputDialog).FirstOrDefault()
                                            If Dialog Is Nothing OrElse Not Dialog.Visible Then Exit Sub
                                            Dialog.Text = Text
-                                           Click(Form, Find(Of Controls.AdvButton)(Dialog, "Ok"), False)
+                                           Dim Ok As Controls.AdvButton = Find(Of Controls.AdvButton)(Dialog, "Ok")
+                                           Pressed = Ok.Enabled
+                                           Click(Form, If(Pressed, Ok, Find(Of Controls.AdvButton)(Dialog, "Cancel")), False)
                                            Done = True
                                        End Sub)
                     Return Done
                 End Function, 10, "no input dialog")
-    End Sub
+        Return Pressed
+    End Function
 
 End Module
 

@@ -106,16 +106,16 @@ Public Class NetworkTests
                 Dim Panel As Panel = Form.PanelNetworkDiscovery
                 Dim List As Controls.AdvListView.AdvListView3 = Find(Of Controls.AdvListView.AdvListView3)(Panel, Nothing)
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Add"), False)
-                Enter(Form, "")
+                Assert.False(Enter(Form, ""))
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Add"), False)
-                Enter(Form, "http://127.0.3.9:1/")
+                Assert.True(Enter(Form, "http://127.0.3.9:1/"))
                 WaitFor(Function() Rows(Form, List).Count = 2, 10, "not added")
                 Assert.Equal({CacheUrl, "http://127.0.3.9:1/"}, Rows(Form, List).Select(Function(R) R(0)))
 
                 Tap(Form, List, 20, 24)
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Remove"), False)
                 Assert.Contains("remove http://127.0.3.9:1/", Answer(Form, "Yes"))
-                Assert.Equal({CacheUrl}, Rows(Form, List).Select(Function(R) R(0)))
+                WaitFor(Function() Rows(Form, List).Select(Function(R) R(0)).SequenceEqual({CacheUrl}), 10, "not removed")
 
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Discover"), False)
                 Assert.StartsWith("Started discovery", Answer(Form, "OK"))
