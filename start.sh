@@ -13,11 +13,10 @@ hub="$here/stubs/Hub/bin/Release/net48/Hub.exe"
 [ -f "$app/DalbeBex.exe" ] || dotnet build "$here/src/DalbeBex.vbproj" -c Release -nologo -v q
 [ -f "$cache" ] || dotnet build "$here/stubs/WebCache/WebCache.vbproj" -c Release -nologo -v q
 [ -f "$hub" ] || dotnet build "$here/stubs/Hub/Hub.vbproj" -c Release -nologo -v q
-# The rest runs in network and process namespaces of its own with only loopback, where Mono's
-# address for this host (which the program binds and advertises) is 127.0.0.1, as the stand-ins
-# see it; the stand-ins end with it.
+# The rest runs in a network namespace of its own with only loopback, where Mono's address for
+# this host (which the program binds and advertises) is 127.0.0.1, as the stand-ins see it.
 if [ -z "${DALBEBEX_NETNS:-}" ]; then
-  exec env DALBEBEX_NETNS=1 unshare -n -p -f "$0" "$@"
+  exec env DALBEBEX_NETNS=1 unshare -n "$0" "$@"
 fi
 ip link set lo up
 if [ ! -f "$app/Discovery.pg2" ]; then

@@ -20,10 +20,9 @@ runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.
 results=$(mktemp -d)/results.xml
 export MONO_IOMAP=all FONTCONFIG_FILE="$here/stubs/fonts.conf"
 set +e
-# In network and process namespaces of their own with only loopback: nothing the tests start can
-# reach past this machine, Mono's address for this host (which the program binds) is 127.0.0.1,
-# and whatever the tests started ends with the run.
-unshare -n -p -f sh -c 'ip link set lo up && "$@"' sh \
+# In a network namespace of its own with only loopback: nothing the tests start can reach past this
+# machine, and Mono's address for this host (which the program binds) is 127.0.0.1.
+unshare -n sh -c 'ip link set lo up && exec "$@"' sh \
   xvfb-run -a -s "-screen 0 1024x768x24" mono "$runner" tests/bin/Release/net48/DalbeBex.Tests.dll \
   -noshadow -parallel none -xml "$results"
 code=$?

@@ -329,13 +329,11 @@ Public Class FormMain
 
         If NetworkCore IsNot Nothing Then
             ' The Quit message has to be queued before resetNetCore is set, so the woken worker
-            ' finds it waiting. The UI thread then waits until the core signals QuitEvent, still
-            ' running what the network threads hand it (a dispatcher's Invoke) so they can finish.
+            ' finds it waiting. WaitOne then blocks the UI thread until the core signals
+            ' QuitEvent.
             MessageService.AddNetCoreMessage(NetworkCore, ClassThreadMessageHandler.tMsgNetCore.Quit, Nothing)
             resetNetCore.Set()
-            Do Until NetworkCore.QuitEvent.WaitOne(50, False)
-                Application.DoEvents()
-            Loop
+            NetworkCore.QuitEvent.WaitOne()
         End If
         If LibraryService IsNot Nothing Then
             ' This blocks until the library service signals it has quit.

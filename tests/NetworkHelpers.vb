@@ -177,6 +177,14 @@ Public Module Use
                                        End Sub)
                     Return Text IsNot Nothing
                 End Function, 10, "no message box with " & ButtonText)
+        ' The box's own message loop must have ended before the test goes on: a Quit run inside it
+        ' would end that loop and not the program's.
+        WaitFor(Function()
+                    Dim Open As Boolean
+                    Program.OnUI(Form, Sub() Open = Application.OpenForms.Cast(Of Form).Any(Function(F) F.GetType.Name = "MessageBoxForm"))
+                    Return Not Open
+                End Function, 10, "the message box stayed")
+        Thread.Sleep(300)
         Return Text
     End Function
 
