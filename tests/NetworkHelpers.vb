@@ -48,9 +48,9 @@ End Class
 ''' What the network tests do to the program as a user would: its lists, console, buttons and
 ''' message boxes, read and clicked on the form's thread.
 ''' </summary>
-Public Module Use
+Public NotInheritable Class Use
 
-    Public Sub WaitFor(ByVal Condition As Func(Of Boolean), ByVal Seconds As Integer, ByVal What As String)
+    Public Shared Sub WaitFor(ByVal Condition As Func(Of Boolean), ByVal Seconds As Integer, ByVal What As String)
         Dim Until As DateTime = Now.AddSeconds(Seconds)
         Do Until Condition()
             If Now > Until Then Throw New TimeoutException(What)
@@ -58,7 +58,7 @@ Public Module Use
         Loop
     End Sub
 
-    Public Function EP(ByVal Text As String) As IPEndPoint
+    Public Shared Function EP(ByVal Text As String) As IPEndPoint
         Dim Parts() As String = Text.Split(":"c)
         Return New IPEndPoint(IPAddress.Parse(Parts(0)), Integer.Parse(Parts(1)))
     End Function
@@ -67,7 +67,7 @@ Public Module Use
     ''' Starts the program with nothing in its hub cache and, in place of Program.Start's
     ''' unreachable cache, the given web cache as its only discovery service.
     ''' </summary>
-    Public Function StartWith(ByVal CacheUrl As String) As FormMain
+    Public Shared Function StartWith(ByVal CacheUrl As String) As FormMain
         IO.File.Delete(IO.Path.Combine(Program.AppDir, "ConHubs.pg2"))
         Dim Form As FormMain = Program.Start()
         DiscoveryService.AddService(CacheUrl)
@@ -79,22 +79,22 @@ Public Module Use
     ''' Clicks Connect (or Disconnect) on Network > Home when the connected state is not the one
     ''' wanted.
     ''' </summary>
-    Public Sub SetConnected(ByVal Form As FormMain, ByVal Wanted As Boolean)
+    Public Shared Sub SetConnected(ByVal Form As FormMain, ByVal Wanted As Boolean)
         If G2ConnectionService.IsConnected <> Wanted Then Program.OnUI(Form, Sub() Form.ButtonConnect_Click(Form.ButtonConnect, EventArgs.Empty))
     End Sub
 
-    Public Function ConnectedTo(ByVal Hub As IPEndPoint) As ClassConnectionSession
+    Public Shared Function ConnectedTo(ByVal Hub As IPEndPoint) As ClassConnectionSession
         Return G2ConnectionService.GetConnectedSessions().Cast(Of ClassConnectionSession).FirstOrDefault(Function(S) S.pHost.Equals(Hub))
     End Function
 
-    Private Function Field(ByVal Target As Object, ByVal Name As String) As Object
+    Private Shared Function Field(ByVal Target As Object, ByVal Name As String) As Object
         Return Target.GetType.GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Target)
     End Function
 
     ''' <summary>
     ''' The rows a list shows: each row's cell texts, as its dispatcher builds them.
     ''' </summary>
-    Public Function Rows(ByVal Form As FormMain, ByVal List As Controls.AdvListView.AdvListView3) As List(Of String())
+    Public Shared Function Rows(ByVal Form As FormMain, ByVal List As Controls.AdvListView.AdvListView3) As List(Of String())
         Dim Result As New List(Of String())
         Program.OnUI(Form, Sub()
                                Dim Dispatcher As Controls.Dispatchers.Dispatcher = CType(Field(List, "MyDispatcher"), Controls.Dispatchers.Dispatcher)
@@ -110,7 +110,7 @@ Public Module Use
     ''' <summary>
     ''' The messages the console shows in its current section.
     ''' </summary>
-    Public Function ConsoleLines(ByVal Form As FormMain) As List(Of String)
+    Public Shared Function ConsoleLines(ByVal Form As FormMain) As List(Of String)
         Dim Result As New List(Of String)
         Program.OnUI(Form, Sub()
                                For Each Line As ClassTextList.TextEntree In CType(Field(Form.TextListConsole, "TextCol"), ArrayList)
@@ -120,14 +120,14 @@ Public Module Use
         Return Result
     End Function
 
-    Public Function Find(Of T As Control)(ByVal Parent As Control, ByVal Text As String) As T
+    Public Shared Function Find(Of T As Control)(ByVal Parent As Control, ByVal Text As String) As T
         Return Parent.Controls.OfType(Of T).First(Function(C) Text Is Nothing OrElse C.Text = Text)
     End Function
 
     ''' <summary>
     ''' Go > Top > Area, as the menu does; then lets the area paint.
     ''' </summary>
-    Public Sub Show(ByVal Form As FormMain, ByVal Top As String, ByVal Area As String)
+    Public Shared Sub Show(ByVal Form As FormMain, ByVal Top As String, ByVal Area As String)
         Program.OnUI(Form, Sub()
                                Dim Go As New UIHelpers.Go.MenuArea("Go")
                                Go.Child = New UIHelpers.Go.MenuArea(Top)
@@ -141,7 +141,7 @@ Public Module Use
     ''' <summary>
     ''' A tap on a control at X, Y: mouse down and up.
     ''' </summary>
-    Public Sub Tap(ByVal Form As FormMain, ByVal Target As Control, ByVal X As Integer, ByVal Y As Integer)
+    Public Shared Sub Tap(ByVal Form As FormMain, ByVal Target As Control, ByVal X As Integer, ByVal Y As Integer)
         Dim E As New MouseEventArgs(MouseButtons.Left, 1, X, Y, 0)
         Dim Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Program.OnUI(Form, Sub()
@@ -153,7 +153,7 @@ Public Module Use
     ''' <summary>
     ''' Clicks an owner-drawn button. A click that opens a modal box must not be waited for.
     ''' </summary>
-    Public Sub Click(ByVal Form As FormMain, ByVal Button As Control, Optional ByVal Wait As Boolean = True)
+    Public Shared Sub Click(ByVal Form As FormMain, ByVal Button As Control, Optional ByVal Wait As Boolean = True)
         Dim Action As MethodInvoker = Sub() GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Button, New Object() {EventArgs.Empty})
         If Wait Then Form.Invoke(Action) Else Form.BeginInvoke(Action)
     End Sub
@@ -161,7 +161,7 @@ Public Module Use
     ''' <summary>
     ''' Waits for a message box, presses the named button and returns its text.
     ''' </summary>
-    Public Function Answer(ByVal Form As FormMain, ByVal ButtonText As String) As String
+    Public Shared Function Answer(ByVal Form As FormMain, ByVal ButtonText As String) As String
         Dim Text As String = Nothing
         WaitFor(Function()
                     Program.OnUI(Form, Sub()
@@ -192,7 +192,7 @@ Public Module Use
     ''' Waits for the input dialog and types Text into it; presses Ok when Ok is enabled, else
     ''' Cancel. Returns whether Ok was pressed.
     ''' </summary>
-    Public Function Enter(ByVal Form As FormMain, ByVal Text As String) As Boolean
+    Public Shared Function Enter(ByVal Form As FormMain, ByVal Text As String) As Boolean
         Dim Done, Pressed As Boolean
         WaitFor(Function()
                     Program.OnUI(Form, Sub()
@@ -209,7 +209,7 @@ Public Module Use
         Return Pressed
     End Function
 
-End Module
+End Class
 
 ''' <summary>
 ''' Another leaf of a hub, played by the test with the program's own packet classes: it takes the

@@ -1,3 +1,4 @@
+Imports DalbeBex.Tests.Use
 Imports System.Net
 Imports System.Net.Sockets
 Imports DalbeBex
@@ -38,7 +39,7 @@ Public Class NetworkRuleTests
                 Next
                 resetNetCore.Set()
                 For Each At As String In {Full, NotG2, Leaf}
-                    WaitFor(Function() ConsoleLines(Form).Any(Function(L) L.EndsWith("Closed: " & At)), 30, At & " not closed")
+                    Use.WaitFor(Function() ConsoleLines(Form).Any(Function(L) L.EndsWith("Closed: " & At)), 30, At & " not closed")
                     Assert.Contains(ConsoleLines(Form), Function(L) L.EndsWith("Connecting: " & At))
                     Assert.DoesNotContain(ConsoleLines(Form), Function(L) L.EndsWith("Connected: " & At))
                 Next
@@ -97,12 +98,12 @@ Public Class NetworkRuleTests
             Dim Form As FormMain = Program.Start()
             Try
                 SetConnected(Form, False)
-                WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
+                Use.WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
                 NetworkCore.HubCacheService.ClearHubCache()
                 DiscoveryService.AddService(Url)
                 Call New Discovery.DiscoverySession(Url).StartUp()
                 Assert.StartsWith("GET /?client=PGII&version=", Cache.Request)
-                WaitFor(Function() NetworkCore.HubCacheService.IsIPInCache(IPAddress.Parse("127.0.3.22")), 10, "no hub taken")
+                Use.WaitFor(Function() NetworkCore.HubCacheService.IsIPInCache(IPAddress.Parse("127.0.3.22")), 10, "no hub taken")
                 Dim Taken As ClassHubCacheEntree = NetworkCore.HubCacheService.GetHubAtIPAddress(IPAddress.Parse("127.0.3.22"))
                 Assert.InRange(Now.Subtract(Taken.LastSeen).TotalSeconds, 4, 9)
                 Assert.Equal(Url, Taken.Origin.FromWhatDiscovery)
@@ -123,11 +124,11 @@ Public Class NetworkRuleTests
     <Fact>
     Public Sub AnHTTPRequestNamesTheServerAsHost()
         Using Server As New FixedReply(EP("127.0.3.31:16380"), "HTTP/1.1 404 Not Found" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)
-            Dim Socket As New HTTP.HTTPSocket
+            Dim Socket As New DalbeBex.HTTP.HTTPSocket
             Socket.Request.Method = "GET"
             Socket.Request.MyURI = New Uri("http://127.0.3.31:16380/file")
             Socket.DoRequest()
-            WaitFor(Function() Server.Request IsNot Nothing, 10, "no request")
+            Use.WaitFor(Function() Server.Request IsNot Nothing, 10, "no request")
             Assert.Contains("Host: 127.0.3.31:16380" & vbCrLf, Server.Request)
             Socket.Close()
         End Using

@@ -1,3 +1,4 @@
+Imports DalbeBex.Tests.Use
 Imports System.Net
 Imports System.Net.NetworkInformation
 Imports DalbeBex
@@ -26,11 +27,11 @@ Public Class NetworkTests
     ''' </summary>
     Private Function ConnectFromNothing(ByVal Form As FormMain) As ClassConnectionSession
         SetConnected(Form, False)
-        WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
+        Use.WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
         NetworkCore.HubCacheService.ClearHubCache()
         NetworkCore.HubCacheService.ClearConnectionCache()
         SetConnected(Form, True)
-        WaitFor(Function() ConnectedTo(EP(HubAt)) IsNot Nothing, 30, "not connected to the hub")
+        Use.WaitFor(Function() ConnectedTo(EP(HubAt)) IsNot Nothing, 30, "not connected to the hub")
         Return ConnectedTo(EP(HubAt))
     End Function
 
@@ -41,15 +42,15 @@ Public Class NetworkTests
             Try
                 ConnectFromNothing(Form)
                 Assert.Contains("GET /?client=PGII&version=", C.Log)
-                WaitFor(Function() Rows(Form, Form.AListViewNeighbours).Any(Function(R) R.SequenceEqual({"DalbeBex Hub Stand-in 1.0", "Connected"})), 10, "no neighbour row")
-                WaitFor(Function() ConsoleLines(Form).Any(Function(L) L.EndsWith("Connected: " & HubAt)), 10, "not logged")
+                Use.WaitFor(Function() Rows(Form, Form.AListViewNeighbours).Any(Function(R) R.SequenceEqual({"DalbeBex Hub Stand-in 1.0", "Connected"})), 10, "no neighbour row")
+                Use.WaitFor(Function() ConsoleLines(Form).Any(Function(L) L.EndsWith("Connected: " & HubAt)), 10, "not logged")
                 Assert.Contains(ConsoleLines(Form), Function(L) L.EndsWith("Connecting: " & HubAt))
                 ' What Home's network label shows.
-                WaitFor(Function() CType(G2ConnectionService.Status.GetItemAt(0), G2Connection.Status.NetworkStatusStruct).ConnectedCount = 1, 10, "Home not told")
+                Use.WaitFor(Function() CType(G2ConnectionService.Status.GetItemAt(0), G2Connection.Status.NetworkStatusStruct).ConnectedCount = 1, 10, "Home not told")
 
                 SetConnected(Form, False)
-                WaitFor(Function() Rows(Form, Form.AListViewNeighbours).Count = 0, 10, "the list kept the hub")
-                WaitFor(Function() H.Log.Contains("left, 0 leaves"), 10, "the hub kept the leaf")
+                Use.WaitFor(Function() Rows(Form, Form.AListViewNeighbours).Count = 0, 10, "the list kept the hub")
+                Use.WaitFor(Function() H.Log.Contains("left, 0 leaves"), 10, "the hub kept the leaf")
             Finally
                 Program.Quit(Form)
             End Try
@@ -69,11 +70,11 @@ Public Class NetworkTests
             Dim Form As FormMain = StartWith(CacheUrl)
             Try
                 Dim Session As ClassConnectionSession = ConnectFromNothing(Form)
-                WaitFor(Function() Session.pConSessionRef.ConnectionMaintenance.NodeVendorCode = "DBHS", 10, "no LNI")
+                Use.WaitFor(Function() Session.pConSessionRef.ConnectionMaintenance.NodeVendorCode = "DBHS", 10, "no LNI")
                 Show(Form, "Network", "Neighbors")
-                Tap(Form, Form.AListViewNeighbours, 20, 8)
+                Use.Tap(Form, Form.AListViewNeighbours, 20, 8)
                 Click(Form, Form.ButtonMoreInfoNeighbours, False)
-                Dim Info As String = Answer(Form, "OK")
+                Dim Info As String = Use.Answer(Form, "OK")
                 Assert.Contains("Node Address: " & HubAt, Info)
                 Assert.Contains("Vendor: DBHS", Info)
                 Assert.Contains("Files In Lib: 0", Info)
@@ -91,7 +92,7 @@ Public Class NetworkTests
     ''' </summary>
     Private Sub Offline(ByVal Form As FormMain)
         SetConnected(Form, False)
-        WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
+        Use.WaitFor(Function() G2ConnectionService.GetItemCount = 0, 20, "sessions still open")
         NetworkCore.HubCacheService.ClearHubCache()
         NetworkCore.HubCacheService.ClearConnectionCache()
     End Sub
@@ -109,17 +110,17 @@ Public Class NetworkTests
                 Assert.False(Enter(Form, ""))
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Add"), False)
                 Assert.True(Enter(Form, "http://127.0.3.9:1/"))
-                WaitFor(Function() Rows(Form, List).Count = 2, 10, "not added")
+                Use.WaitFor(Function() Rows(Form, List).Count = 2, 10, "not added")
                 Assert.Equal({CacheUrl, "http://127.0.3.9:1/"}, Rows(Form, List).Select(Function(R) R(0)))
 
-                Tap(Form, List, 20, 24)
+                Use.Tap(Form, List, 20, 24)
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Remove"), False)
-                Assert.Contains("remove http://127.0.3.9:1/", Answer(Form, "Yes"))
-                WaitFor(Function() Rows(Form, List).Select(Function(R) R(0)).SequenceEqual({CacheUrl}), 10, "not removed")
+                Assert.Contains("remove http://127.0.3.9:1/", Use.Answer(Form, "Yes"))
+                Use.WaitFor(Function() Rows(Form, List).Select(Function(R) R(0)).SequenceEqual({CacheUrl}), 10, "not removed")
 
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Discover"), False)
-                Assert.StartsWith("Started discovery", Answer(Form, "OK"))
-                WaitFor(Function() NetworkCore.HubCacheService.IsIPInCache(EP(HubAt).Address), 20, "nothing discovered")
+                Assert.StartsWith("Started discovery", Use.Answer(Form, "OK"))
+                Use.WaitFor(Function() NetworkCore.HubCacheService.IsIPInCache(EP(HubAt).Address), 20, "nothing discovered")
             Finally
                 Program.Quit(Form)
             End Try
@@ -140,21 +141,21 @@ Public Class NetworkTests
                 Dim Panel As Panel = Form.PanelNetworkHubCache
                 Dim Shown As Func(Of String, Boolean) = Function(Text) Panel.Controls.OfType(Of Controls.Label).Any(Function(L) L.Text = Text)
                 DiscoveryService.BeginDiscovery()
-                WaitFor(Function() Shown("Hub Cache Count: 1") And Shown("Connection Cache Count: 1"), 20, "counters not shown")
+                Use.WaitFor(Function() Shown("Hub Cache Count: 1") And Shown("Connection Cache Count: 1"), 20, "counters not shown")
 
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Clear Hub Cache"), False)
-                Answer(Form, "Yes")
-                WaitFor(Function() Shown("Hub Cache Count: 0") And Shown("Connection Cache Count: 1"), 5, "hub cache not cleared")
+                Use.Answer(Form, "Yes")
+                Use.WaitFor(Function() Shown("Hub Cache Count: 0") And Shown("Connection Cache Count: 1"), 5, "hub cache not cleared")
                 Click(Form, Find(Of Controls.AdvButton)(Panel, "Clear Connection Cache"), False)
-                Answer(Form, "Yes")
-                WaitFor(Function() Shown("Connection Cache Count: 0"), 5, "connection cache not cleared")
+                Use.Answer(Form, "Yes")
+                Use.WaitFor(Function() Shown("Connection Cache Count: 0"), 5, "connection cache not cleared")
 
                 Program.OnUI(Form, Sub() Find(Of TrackBar)(Panel, Nothing).Value = 7)
                 Assert.Equal(7.0, NetworkCore.HubCacheService.ExpireTimeoutMinutes)
                 Assert.True(Shown("Expire hubs in 7 min."))
 
                 DiscoveryService.BeginDiscovery()
-                WaitFor(Function() NetworkCore.HubCacheService.GetConnectionCacheHubCount = 1, 20, "nothing discovered")
+                Use.WaitFor(Function() NetworkCore.HubCacheService.GetConnectionCacheHubCount = 1, 20, "nothing discovered")
             Finally
                 Program.Quit(Form)
             End Try
@@ -176,7 +177,7 @@ Public Class NetworkTests
 
                 Section(1)
                 SetConnected(Form, True)
-                WaitFor(Function() Logs(HubAt & " > LNI") And Logs("LNI > " & HubAt), 30, "no TCP packets")
+                Use.WaitFor(Function() Logs(HubAt & " > LNI") And Logs("LNI > " & HubAt), 30, "no TCP packets")
 
                 Section(3)
                 Using Leaf As New FakeLeaf(EP(HubAt))
@@ -187,19 +188,19 @@ Public Class NetworkTests
                     DN.Parent = Q2
                     Q2.ChildPackets.Add(DN)
                     Leaf.Send(Q2)
-                    WaitFor(Function() Logs("blue whale"), 10, "no search")
+                    Use.WaitFor(Function() Logs("blue whale"), 10, "no search")
                 End Using
 
                 Section(2)
                 Using Udp As New Sockets.UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
                     Dim PI() As Byte = {71, 78, 68, 0, 0, 7, 1, 1, &H8, 80, 73}
                     Udp.Send(PI, PI.Length, New IPEndPoint(IPAddress.Loopback, NetworkCore.LocalIPEndPoint.Port))
-                    WaitFor(Function() Logs(" > PI") And Logs("PO > 127.0.0.1"), 10, "no UDP packets")
+                    Use.WaitFor(Function() Logs(" > PI") And Logs("PO > 127.0.0.1"), 10, "no UDP packets")
                 End Using
 
                 Section(0)
                 SetConnected(Form, False)
-                WaitFor(Function() Logs("Closed: " & HubAt), 10, "no connection line")
+                Use.WaitFor(Function() Logs("Closed: " & HubAt), 10, "no connection line")
             Finally
                 Program.Quit(Form)
             End Try
@@ -213,25 +214,25 @@ Public Class NetworkTests
             Dim Leaves As New List(Of FakeLeaf)
             Try
                 Offline(Form)
-                WaitFor(Function() NetworkCore.UPnPProcessor.MyDevices.Count = 1 AndAlso NetworkCore.UPnPProcessor.MyDevices.Item(0).ExternalIP <> UPnP.Device.Unknown, 20, "no UPnP")
+                Use.WaitFor(Function() NetworkCore.UPnPProcessor.MyDevices.Count = 1 AndAlso NetworkCore.UPnPProcessor.MyDevices.Item(0).ExternalIP <> UPnP.Device.Unknown, 20, "no UPnP")
                 Dim Port As Integer = NetworkCore.LocalIPEndPoint.Port
                 NetworkCore.LocalIPEndPoint = New IPEndPoint(IPAddress.Parse("127.0.0.9"), Port)
-                WaitFor(Function() Form.LabelNetworkHomeIP.Text = "127.0.0.9:" & Port, 10, "address not shown")
+                Use.WaitFor(Function() Form.LabelNetworkHomeIP.Text = "127.0.0.9:" & Port, 10, "address not shown")
                 For i As Integer = 1 To 5
                     Leaves.Add(New FakeLeaf(EP(HubAt)))
                 Next
                 SetConnected(Form, True)
-                WaitFor(Function() Form.LabelNetworkHomeIP.Text = "127.0.0.1:" & Port, 30, "the hub's address not taken")
+                Use.WaitFor(Function() Form.LabelNetworkHomeIP.Text = "127.0.0.1:" & Port, 30, "the hub's address not taken")
 
                 Dim Firewalled As Controls.Label = Find(Of Controls.Label)(Form.PanelNetworkHome, Nothing)
                 Assert.Equal("_Yes_", Firewalled.Text)
                 NetworkCore.NetworkMaintenance.ResetUDPRelay()
-                WaitFor(Function() NetworkCore.CanGetUDP And Firewalled.Text = "_No [UPnP]_", 30, "the relays did not count")
+                Use.WaitFor(Function() NetworkCore.CanGetUDP And Firewalled.Text = "_No [UPnP]_", 30, "the relays did not count")
 
                 Show(Form, "Network", "Home")
-                Form.BeginInvoke(New MethodInvoker(Sub() Tap(Form, Firewalled, 4, Firewalled.Height \ 2)))
-                Assert.Contains("firewalled status to True", Answer(Form, "Yes"))
-                WaitFor(Function() Firewalled.Text = "_Yes_", 10, "not overridden")
+                Form.BeginInvoke(New MethodInvoker(Sub() Use.Tap(Form, Firewalled, 4, Firewalled.Height \ 2)))
+                Assert.Contains("firewalled status to True", Use.Answer(Form, "Yes"))
+                Use.WaitFor(Function() Firewalled.Text = "_Yes_", 10, "not overridden")
                 Assert.False(NetworkCore.CanGetUDP Or NetworkCore.NetworkMaintenance.ShouldPingRelay)
             Finally
                 Leaves.ForEach(Sub(L) L.Dispose())
@@ -246,13 +247,13 @@ Public Class NetworkTests
         Try
             Dim Devices As UPnP.Devices = NetworkCore.UPnPProcessor.MyDevices
             Dim Started As DateTime = Now
-            WaitFor(Function() Devices.Count = 1 AndAlso Devices.Item(0).ExternalIP <> UPnP.Device.Unknown, 20, "no external address")
+            Use.WaitFor(Function() Devices.Count = 1 AndAlso Devices.Item(0).ExternalIP <> UPnP.Device.Unknown, 20, "no external address")
             ' The router's answers are not held up while the mapping waits for them.
             Assert.InRange(Now.Subtract(Started).TotalSeconds, 0, 3)
             Assert.Equal(Devices.Item(0).ExternalIP, NetworkCore.LocalIPEndPoint.Address.ToString)
             NetworkCore.CanGetUDP = True
             Dim Firewalled As Controls.Label = Find(Of Controls.Label)(Form.PanelNetworkHome, Nothing)
-            WaitFor(Function() Firewalled.Text = "_No [UPnP]_", 10, "UPnP not shown")
+            Use.WaitFor(Function() Firewalled.Text = "_No [UPnP]_", 10, "UPnP not shown")
         Finally
             Program.Quit(Form)
         End Try
