@@ -1,3 +1,4 @@
+Imports DalbeBex.Tests.Use
 Imports System.Reflection
 Imports DalbeBex
 
