@@ -58,7 +58,7 @@ Namespace Library
         Private IsDisposed As Boolean
 
         ''' <summary>
-        ''' Sorted by File.CompareTo (name, ignoring case). A list index is the dispatcher index.
+        ''' Sorted by File.CompareTo (name, ignoring case).
         ''' </summary>
         Private MyFiles As New ArrayList
         ''' <summary>
@@ -72,6 +72,13 @@ Namespace Library
         ''' amount even if the size became known in between.
         ''' </summary>
         Private MyReportedSizes As New Hashtable
+        ''' <summary>
+        ''' MyFiles as the list view has been told of it, which GetItemAt and Register read. While a
+        ''' list is registered it changes on the form's thread together with the list's count, so a
+        ''' paint between a change of MyFiles and its notice never asks for a row the list does not
+        ''' know of (a row it cannot fetch stays blank).
+        ''' </summary>
+        Private MyShown As New ArrayList
         Private MyDispatcher As Dispatcher
         Private DispSync As New Object
 
@@ -591,11 +598,7 @@ Namespace Library
 
             RaiseHashes(TheFile, True)
 
-            Dim TheDispatcher As Dispatcher
-            SyncLock DispSync
-                TheDispatcher = MyDispatcher
-            End SyncLock
-            If TheDispatcher IsNot Nothing AndAlso Index <> -1 Then TheDispatcher.ItemAdded(Index)
+            If Index <> -1 Then Show(TheFile, True)
 
         End Sub
 
@@ -608,11 +611,53 @@ Namespace Library
 
             RaiseHashes(TheFile, False)
 
+            If Index <> -1 Then Show(TheFile, False)
+
+        End Sub
+
+        ''' <summary>
+        ''' Adds the file to MyShown or takes it out, and tells the registered list at the index it
+        ''' had there; on the form's thread while a list is registered.
+        ''' </summary>
+        Private Sub Show(ByVal TheFile As File, ByVal IsAdded As Boolean)
+
+            Dim TheForm As FormMain = FormMain.FormInstance
+            Dim OnThisThread As Boolean
+            SyncLock DispSync
+                OnThisThread = MyDispatcher Is Nothing OrElse TheForm Is Nothing OrElse TheForm.Exiting OrElse Not TheForm.InvokeRequired
+            End SyncLock
+
+            If OnThisThread Then
+                ShowNow(TheFile, IsAdded)
+            Else
+                TheForm.Invoke(New MethodInvoker(Sub() ShowNow(TheFile, IsAdded)))
+            End If
+
+        End Sub
+
+        Private Sub ShowNow(ByVal TheFile As File, ByVal IsAdded As Boolean)
+
+            Dim Index As Integer
             Dim TheDispatcher As Dispatcher
             SyncLock DispSync
+                If IsAdded Then
+                    Index = MyShown.BinarySearch(TheFile)
+                    If Index < 0 Then Index = Not Index
+                    MyShown.Insert(Index, TheFile)
+                Else
+                    Index = MyShown.IndexOf(TheFile)
+                    If Index = -1 Then Return
+                    MyShown.RemoveAt(Index)
+                End If
                 TheDispatcher = MyDispatcher
             End SyncLock
-            If TheDispatcher IsNot Nothing AndAlso Index <> -1 Then TheDispatcher.ItemRemoved(Index)
+
+            If TheDispatcher Is Nothing Then Return
+            If IsAdded Then
+                TheDispatcher.ItemAdded(Index)
+            Else
+                TheDispatcher.ItemRemoved(Index)
+            End If
 
         End Sub
 
@@ -803,7 +848,7 @@ Namespace Library
         Public Function GetItemAt(ByVal Index As Integer) As Object Implements IDispatchable.GetItemAt
 
             SyncLock DispSync
-                Return MyFiles(Index)
+                Return MyShown(Index)
             End SyncLock
 
         End Function
@@ -811,7 +856,7 @@ Namespace Library
         Public Function GetItemCount() As Integer Implements IDispatchable.GetItemCount
 
             SyncLock DispSync
-                Return MyFiles.Count
+                Return MyShown.Count
             End SyncLock
 
         End Function
@@ -829,7 +874,7 @@ Namespace Library
             Dim Index As Integer = 0
             Do
                 SyncLock DispSync
-                    If MyDispatcher IsNot TheDispatcher OrElse Index >= MyFiles.Count Then Exit Do
+                    If MyDispatcher IsNot TheDispatcher OrElse Index >= MyShown.Count Then Exit Do
                 End SyncLock
 
                 TheDispatcher.ItemAdded(Index)
