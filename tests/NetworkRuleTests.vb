@@ -121,6 +121,30 @@ Public Class NetworkRuleTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A web cache that takes the connection and never answers: at Quit the session's request is
+    ''' cancelled and its thread ends (else the runtime waits for it at exit, for ever).
+    ''' </summary>
+    <Fact>
+    Public Sub ADiscoveryTheWebCacheNeverAnswersEndsAtQuit()
+        Dim Silent As New TcpListener(EP("127.0.3.41:16348"))
+        Silent.Start()
+        Dim Form As FormMain = Program.Start()
+        Try
+            Dim Session As New Discovery.DiscoverySession("http://127.0.3.41:16348/")
+            Dim Worker As New Threading.Thread(AddressOf Session.StartUp)
+            Worker.Start()
+            Using Taken As TcpClient = Silent.AcceptTcpClient()
+                Threading.Thread.Sleep(1000)
+                Session.Quit = True
+                Assert.True(Worker.Join(5000))
+            End Using
+        Finally
+            Silent.Stop()
+            Program.Quit(Form)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AnHTTPRequestNamesTheServerAsHost()
         Using Server As New FixedReply(EP("127.0.3.31:16380"), "HTTP/1.1 404 Not Found" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf)

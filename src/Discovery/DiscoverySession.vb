@@ -99,9 +99,12 @@ Public Class DiscoverySession
             _Module.DiscoveryService.FailedDiscoverySession(DiscoveryHost)
         Finally
             If WebResponse IsNot Nothing Then WebResponse.Close()
+            ' A request still pending (no answer in 20 seconds, or Quit) is cancelled, which ends it
+            ' through ResponseCallback; at Quit the thread does not wait for that.
+            If WebRequest IsNot Nothing AndAlso Not ResponseDone Then WebRequest.Abort()
             Do
                 Threading.Thread.Sleep(500)
-            Loop Until ResponseDone = True
+            Loop Until ResponseDone = True Or Quit = True
         End Try
     End Sub
     Private Function URLencode(ByVal EncodeString As String) As String
