@@ -8,7 +8,7 @@ Imports DalbeBex
 ''' </summary>
 Public Class PacketTests
 
-    Private Shared Function Child(ByVal Parent As ClassPacket, ByVal Name As String) As ClassPacket
+    Friend Shared Function Child(ByVal Parent As ClassPacket, ByVal Name As String) As ClassPacket
         Dim C As New ClassPacket(Name)
         C.Parent = Parent
         Parent.ChildPackets.Add(C)

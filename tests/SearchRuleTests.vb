@@ -1,3 +1,4 @@
+Imports DalbeBex.Tests.PacketTests
 Imports System.Net
 Imports DalbeBex
 Imports DalbeBex.SearchResults
@@ -16,13 +17,6 @@ Public Class SearchRuleTests
     Public Sub New(ByVal Running As LibraryJobs.RunningProgram)
         Form = Running.Form
     End Sub
-
-    Private Shared Function Child(ByVal Parent As ClassPacket, ByVal Name As String) As ClassPacket
-        Dim C As New ClassPacket(Name)
-        C.Parent = Parent
-        Parent.ChildPackets.Add(C)
-        Return C
-    End Function
 
     Private Shared Function Bytes(ByVal Count As Integer, ByVal Value As Byte) As Byte()
         Return Enumerable.Repeat(Value, Count).ToArray()
