@@ -12,12 +12,7 @@ Public Module LibraryHelpers
     Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
     Public Function WaitFor(ByVal Condition As Func(Of Boolean), Optional ByVal Seconds As Integer = 20) As Boolean
-        Dim Until As DateTime = Now.AddSeconds(Seconds)
-        Do While Now < Until
-            If Condition() Then Return True
-            Threading.Thread.Sleep(100)
-        Loop
-        Return Condition()
+        Return User.WaitFor(Condition, Seconds)
     End Function
 
     ''' <summary>
@@ -126,22 +121,6 @@ Public Module LibraryHelpers
 
     Public Function DialogButton(ByVal Dialog As InputDialog, ByVal Text As String) As Control
         Return Dialog.Controls.OfType(Of Controls.AdvButton).First(Function(B) B.Text = Text)
-    End Function
-
-    ''' <summary>
-    ''' The Home summary's library line, as its runs of text.
-    ''' </summary>
-    Public Function HomeLibraryText(ByVal Form As FormMain) As String
-        Dim Text As String = ""
-        Program.OnUI(Form, Sub()
-                               Dim Summary As Control = Form.PanelHome.Controls.OfType(Of Controls.SummaryPanel).First()
-                               For Each Line As Controls.Label In Summary.Controls.OfType(Of Controls.Label)
-                                   Dim Runs As ArrayList = DirectCast(GetType(Controls.Label).GetField("MyText", Hidden).GetValue(Line), ArrayList)
-                                   Dim All As String = String.Concat(Runs.Cast(Of Controls.Label.TextEntreeStruct).Select(Function(R) R.Text))
-                                   If All.StartsWith("Library") Then Text = All
-                               Next
-                           End Sub)
-        Return Text
     End Function
 
     ''' <summary>

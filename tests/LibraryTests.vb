@@ -182,10 +182,10 @@ Public Class LibraryTests
         Dim Path As String = NewFolder("h1.txt", New String("h"c, 1000), "h2.txt", New String("h"c, 3000))
         Try
             LibraryService.AddFolder(Path)
-            Assert.True(WaitFor(Function() HomeLibraryText(Form) = Line(Before.SharedFileSize + 4000, Before.SharedFolders + 1, Before.SharedFiles + 2)), HomeLibraryText(Form))
+            Assert.True(WaitFor(Function() TransferTests.HomeText(Form, "LibraryLabel") = Line(Before.SharedFileSize + 4000, Before.SharedFolders + 1, Before.SharedFiles + 2)), TransferTests.HomeText(Form, "LibraryLabel"))
 
             LibraryService.RemoveFolder(Path)
-            Assert.True(WaitFor(Function() HomeLibraryText(Form) = Line(Before.SharedFileSize, Before.SharedFolders, Before.SharedFiles)), HomeLibraryText(Form))
+            Assert.True(WaitFor(Function() TransferTests.HomeText(Form, "LibraryLabel") = Line(Before.SharedFileSize, Before.SharedFolders, Before.SharedFiles)), TransferTests.HomeText(Form, "LibraryLabel"))
         Finally
             Unshare(Path)
         End Try

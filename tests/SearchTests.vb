@@ -35,7 +35,7 @@ Public Class SearchTests
             Assert.Equal({"walrus film.avi", "walrus song.mp3", "walrus notes.txt"}, Hits.Select(Function(H) H(0)))
             Assert.Equal({"Size: " & Util.FriendlyFileSize(90000), "Size: " & Util.FriendlyFileSize(150000), "Size: " & Util.FriendlyFileSize(210000)}, Hits.Select(Function(H) H(2)))
             Assert.Equal({"Search/New Search", "Search/walrus", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
-            Assert.Contains("There are 2 searches open.", HomeText(Form))
+            Assert.Contains("There are 2 searches open.", TransferTests.HomeText(Form, "SearchLabel"))
 
             ' Audio only; then Close ends the first two searches and removes their panels.
             Dim Audio As ClassSearchHelper.ClassGUISearch = Search(Form, "walrus", Library.Schema.Schema.SchemaTypes.Audio, 3)
@@ -46,7 +46,7 @@ Public Class SearchTests
             Assert.True(ByName.ThePanel.IsDisposed And BySize.ThePanel.IsDisposed)
             Assert.Equal({"Search/New Search", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
             Use.WaitFor(Function() SearchService.Searches.Count = 1, 10, "the searches did not end")
-            Assert.Contains("There is 1 search open.", HomeText(Form))
+            Assert.Contains("There is 1 search open.", TransferTests.HomeText(Form, "SearchLabel"))
 
             ' Nothing has this word: no hits, and the search stops; Search More resumes it.
             Dim None As ClassSearchHelper.ClassGUISearch = Search(Form, "zebra", 0, 3)
@@ -203,22 +203,6 @@ Public Class SearchTests
                                Next
                            End Sub)
         Return Names
-    End Function
-
-    ''' <summary>
-    ''' The Home summary's search line, as its runs of text.
-    ''' </summary>
-    Private Shared Function HomeText(ByVal Form As FormMain) As String
-        Dim Text As String = ""
-        Program.OnUI(Form, Sub()
-                               Dim Summary As Control = Form.PanelHome.Controls.OfType(Of Controls.SummaryPanel).First()
-                               For Each Line As Controls.Label In Summary.Controls.OfType(Of Controls.Label)
-                                   Dim Runs As ArrayList = CType(GetType(Controls.Label).GetField("MyText", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Line), ArrayList)
-                                   Dim All As String = String.Concat(Runs.Cast(Of Controls.Label.TextEntreeStruct).Select(Function(R) R.Text))
-                                   If All.StartsWith("Search") Then Text = All
-                               Next
-                           End Sub)
-        Return Text
     End Function
 
     ''' <summary>
