@@ -180,6 +180,7 @@ Public Class FormMain
 
         If SettingsService.ReadWrite("License.Agreed") <> Boolean.TrueString Then
             Dim TheAgreement As New Indemnification
+            TheAgreement.ClientSize = Me.ClientSize
             If TheAgreement.ShowDialog() = Windows.Forms.DialogResult.Yes Then
                 SettingsService.ReadWrite("License.Agreed", Boolean.TrueString)
             Else

@@ -98,12 +98,13 @@ Public Class CopyB
     End Function
 
     ''' <summary>
-    ''' Clicks "I Agree" in B's "Share Responsibly" window while it shows; True once it has gone.
+    ''' Clicks "I Agree", bottom left in B's 240 x 268 "Share Responsibly" window, while it shows; True
+    ''' once it has gone.
     ''' </summary>
     Private Function Agree() As Boolean
         Dim Window As String = Run("xdotool", "search --name ""^Share Responsibly$""").Trim
         If Window = "" Then Return Clicked
-        Run("xdotool", "mousemove --window " & Window.Split(CChar(vbLf))(0) & " 56 49 click 1")
+        Run("xdotool", "mousemove --window " & Window.Split(CChar(vbLf))(0) & " 56 253 click 1")
         Clicked = True
         Return False
     End Function

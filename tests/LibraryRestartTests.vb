@@ -29,11 +29,11 @@ Public Class LibraryRestartTests
             PickFolder(Form, Array.IndexOf(FolderBox(Form), Root))
             Assert.True(WaitFor(Function() ListedFiles(Form).SequenceEqual({"one.txt 3B", "two.bin 2KB"})))
 
-            ' A folder that is not there is made when the user agrees.
+            ' A folder that is not there is made when the user agrees; a trailing separator goes.
             PickFolder(Form, 0)
             Answer(Form, "OK")
             Dialog = PathDialog(Form)
-            Program.OnUI(Form, Sub() Dialog.Text = Made)
+            Program.OnUI(Form, Sub() Dialog.Text = Made & "/")
             Tap(Form, DialogButton(Dialog, "Ok"))
             Assert.Contains("does not exist", Answer(Form, "Yes"))
             Assert.True(WaitFor(Function() FolderBox(Form).Contains(Made)))

@@ -54,7 +54,7 @@ Public Class Program
     Private Shared Sub ClickIAgree()
         For Each Open As Form In Application.OpenForms
             If TypeOf Open Is DalbeBex.Indemnification Then
-                SawAgreement = True
+                SawAgreement = Open.ClientSize = DalbeBex.FormMain.FormInstance.ClientSize
                 DirectCast(Open, DalbeBex.Indemnification).ButtonAccept.PerformClick()
                 Exit Sub
             End If

@@ -35,6 +35,11 @@ Public Class SearchTests
             Assert.Equal({"walrus film.avi", "walrus song.mp3", "walrus notes.txt"}, Hits.Select(Function(H) H(0)))
             Assert.Equal({"Size: " & Util.FriendlyFileSize(90000), "Size: " & Util.FriendlyFileSize(150000), "Size: " & Util.FriendlyFileSize(210000)}, Hits.Select(Function(H) H(2)))
             Assert.Equal({"Search/New Search", "Search/walrus", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
+            ' Each item opens its own search.
+            For Each Item As Integer In {1, 2}
+                Program.OnUI(Form, Sub() Form.MainMenu1.MenuItems(0).MenuItems(1).MenuItems(Item).PerformClick())
+                Assert.True(If(Item = 1, ByName, BySize).ThePanel.Visible)
+            Next
             Assert.Contains("There are 2 searches open.", TransferTests.HomeText(Form, "SearchLabel"))
 
             ' Audio only; then Close ends the first two searches and removes their panels.

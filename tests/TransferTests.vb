@@ -144,6 +144,15 @@ Public Class TransferTests
                 Dim Cells() As String = Row(Form, 0)
                 Assert.Equal(New String() {"big.bin", "3MB", "100%"}, {Cells(0), Cells(1), Cells(3)})
                 Assert.Contains("1 file", HomeText(Form, "DownloadLabel"))
+
+                ' Added while its site is down: the refused source is asked again once it is up.
+                AddDownload(Form, "URL", "http://127.0.0.1:" & WebPort + 1 & "/late.bin")
+                Threading.Thread.Sleep(3000)
+                Using Late As New WebSite(WebPort + 1)
+                    Data = Late.AddFile("late.bin", 1000, 10)
+                    Assert.True(User.WaitFor(Function() Done("late.bin"), 30))
+                End Using
+                Assert.Equal(Data, IO.File.ReadAllBytes(IO.Path.Combine(AppFolder("Downloads"), "late.bin")))
             Finally
                 Program.Quit(Form)
             End Try
@@ -191,8 +200,17 @@ Public Class TransferTests
         ClearFolders()
         Using Site As New WebSite(WebPort)
             Site.AddFile("slow/c.bin", 3 * 1024 * 1024, 4)
+            Site.AddFile("f.bin", 1000, 9)
             Dim Form As FormMain = Start()
             Try
+                ' A finished download leaves the list, and its file stays.
+                AddDownload(Form, "URL", Site.Url("f.bin"))
+                Assert.True(User.WaitFor(Function() Done("f.bin")))
+                User.TapRow(Form, Helper(Form).AListViewDownloads, 0)
+                User.Tap(Form, "Cancel")
+                Assert.True(User.WaitFor(Function() TransferService.GetDLSesCount = 0))
+                Assert.True(IO.File.Exists(IO.Path.Combine(AppFolder("Downloads"), "f.bin")))
+
                 AddDownload(Form, "URL", Site.Url("slow/c.bin"))
                 Dim TempFile As String = IO.Path.Combine(AppFolder("Temp"), "c.bin")
                 Assert.True(User.WaitFor(Function() Session("c.bin") IsNot Nothing AndAlso Session("c.bin").MyStatus.DownloadedPercent > 0))

@@ -224,10 +224,10 @@ Namespace UIHelpers
                         Exit Sub
                     End If
 
-                    ' A trailing backslash is dropped unless the path is only "\". For example,
-                    ' "\Storage Card\Music\" becomes "\Storage Card\Music". Mid is 1-based, so
-                    ' Mid(s, s.Length, 1) is the last character.
-                    If Mid(NewFolder, NewFolder.Length, 1) = "\" And Not NewFolder.Length = 1 Then
+                    ' A trailing backslash, or this system's separator, is dropped unless the path
+                    ' is only that. For example, "\Storage Card\Music\" becomes "\Storage Card\Music".
+                    ' Mid is 1-based, so Mid(s, s.Length, 1) is the last character.
+                    If (Mid(NewFolder, NewFolder.Length, 1) = "\" Or Mid(NewFolder, NewFolder.Length, 1) = IO.Path.DirectorySeparatorChar) And Not NewFolder.Length = 1 Then
                         NewFolder = Mid(NewFolder, 1, NewFolder.Length - 1)
                     End If
 

@@ -328,7 +328,7 @@ Namespace Transfers.Downloads
                         If Not SendPUSH() Then
                             DebugWrite("PUSH not sent, impossible")
                             MyStatus.RemoveConnecting()
-                            DoAbort(SourceStatesEnum.Dead)
+                            DoAbort(If(MySource.IsWWW, SourceStatesEnum.Timeout, SourceStatesEnum.Dead)) 'A web source is retried, as on a timeout
                         End If
                     Else
                         DebugWrite(vbTab & "REQUESTING STATE: Error Connecting")

@@ -561,8 +561,8 @@ Namespace Transfers.Downloads
             End If
         End Function
         ''' <summary>
-        ''' Abort deletes the partial file. Quit below closes the stream but keeps the file so the
-        ''' download can resume.
+        ''' Abort deletes the partial file; a finished one, moved to the download folder, stays.
+        ''' Quit below closes the stream but keeps the file so the download can resume.
         ''' </summary>
         Public Sub Abort()
             ' Stop Connects
@@ -579,7 +579,7 @@ Namespace Transfers.Downloads
                 MyOutputStream.Close()
                 MyOutputStream = Nothing
             End If
-            MyFile.Delete()
+            If MyFile.Type <> Library.FileTypeEnum.Complete Then MyFile.Delete()
             MyPartManager = Nothing
             MyTiger = Nothing
             MyTHEX = Nothing

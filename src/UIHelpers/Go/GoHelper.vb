@@ -38,7 +38,7 @@ Public Class GoHelper
   ''' <summary>
   ''' Mirrors the Area tree into menu items. Existing items are cleared first, so calling it again
   ''' replaces the menu instead of appending to it. Every item, branch or leaf, gets the click
-  ''' handler.
+  ''' handler and its area as Tag.
   ''' </summary>
   Private Sub UpdateMenu(GoArea As Area, TheMenuItem As MenuItem)
     TheMenuItem.Text = GoArea.Name
@@ -46,28 +46,16 @@ Public Class GoHelper
     For i As Integer = 0 To GoArea.SubAreas.Count - 1
       Dim MI As New MenuItem
       AddHandler MI.Click, AddressOf MenuItem_Click
+      MI.Tag = GoArea.SubAreas(i)
       TheMenuItem.MenuItems.Add(MI)
       UpdateMenu(DirectCast(GoArea.SubAreas(i), Area), MI)
     Next
   End Sub
 
   Private Sub MenuItem_Click(s As Object, e As System.EventArgs)
-    Dim MI = DirectCast(s, MenuItem)
-    Dim TheMenuArea As MenuArea = GetMenuArea(MI)
-    SwitchToArea(TheMenuArea)
+    ' Each item holds its own area: sibling searches may share a name.
+    SwitchToArea(DirectCast(DirectCast(s, MenuItem).Tag, Area))
   End Sub
-
-  ''' <summary>
-  ''' Walks up through the parent MenuItems, wrapping each level around the chain built so far. It
-  ''' stops at the first parent that is not a MenuItem, so tapping "Downloads" gives Go -&gt;
-  ''' Transfers -&gt; Downloads.
-  ''' </summary>
-  Private Function GetMenuArea(TheMI As MenuItem, Optional Child As MenuArea = Nothing) As MenuArea
-    Dim MenuArea As New MenuArea(TheMI.Text)
-    If Child Is Nothing = False Then MenuArea.Child = Child
-    If TheMI.Parent Is Nothing = False AndAlso TypeOf TheMI.Parent Is MenuItem Then Return GetMenuArea(DirectCast(TheMI.Parent, MenuItem), MenuArea)
-    Return MenuArea
-  End Function
 
   Public Sub SwitchToArea(TheMenuArea As MenuArea)
     Dim Area = GetArea(TheMenuArea)
