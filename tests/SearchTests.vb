@@ -50,8 +50,7 @@ Public Class SearchTests
             Assert.Equal({Audio}, Searches(Form))
             Assert.True(ByName.ThePanel.IsDisposed And BySize.ThePanel.IsDisposed)
             Assert.Equal({"Search/New Search", "Search/walrus"}, MenuItems(Form).Where(Function(M) M.StartsWith("Search/")))
-            Use.WaitFor(Function() SearchService.Searches.Count = 1, 10, "the searches did not end")
-            Assert.Contains("There is 1 search open.", TransferTests.HomeText(Form, "SearchLabel"))
+            Use.WaitFor(Function() TransferTests.HomeText(Form, "SearchLabel").Contains("There is 1 search open."), 10, "Home did not count 1 open search")
 
             ' Nothing has this word: no hits, and the search stops; Search More resumes it.
             Dim None As ClassSearchHelper.ClassGUISearch = Search(Form, "zebra", 0, 3)
