@@ -22,7 +22,8 @@ Public Class Program
     End Sub
 
     ''' <summary>
-    ''' Returns the main form once its start has set ServicesLoaded.
+    ''' Returns the main form once its start has set ServicesLoaded and its Load has ended, with
+    ''' the Home area shown: Load sets ServicesLoaded a few lines before its end.
     ''' </summary>
     Public Shared Function Start() As DalbeBex.FormMain
         WriteDiscovery("http://127.0.0.1:9/")
@@ -36,7 +37,12 @@ Public Class Program
             Thread.Sleep(100)
             AnswerAgreement()
             Dim Form As DalbeBex.FormMain = DalbeBex.FormMain.FormInstance
-            If Form IsNot Nothing AndAlso ServicesLoaded(Form) Then Return Form
+            If Form IsNot Nothing AndAlso ServicesLoaded(Form) Then
+                ' A call through the form's queue runs only once Load has returned.
+                OnUI(Form, Sub()
+                           End Sub)
+                Return Form
+            End If
         Loop
         Throw New TimeoutException("The program did not start.")
     End Function
