@@ -222,7 +222,7 @@ Public Class ParamTypeResolver
                     'Align the param type to 32-bit
                     Dim TypeAdd As Integer
                     TypeAdd = 4 - (ParamTypesIndex Mod 4)
-                    If TypeAdd <> 2 Then
+                    If TypeAdd <> 4 Then
                         ParamTypesIndex += TypeAdd
                     End If
                     'Read next 4 bytes to get size
