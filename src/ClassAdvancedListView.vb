@@ -230,6 +230,8 @@ Public Class ClassAdvancedListView
 
         ' Both bitmaps track ClientSize and are reallocated only when it changes.
         If OffscreenBMP Is Nothing OrElse OffscreenBMP.Width <> Me.ClientSize.Width OrElse OffscreenBMP.Height <> Me.ClientSize.Height Then
+            If OffscreenBMP IsNot Nothing Then OffscreenBMP.Dispose()
+            If OffscreenBMP2 IsNot Nothing Then OffscreenBMP2.Dispose()
             OffscreenBMP = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
             OffscreenBMP2 = New Bitmap(Me.ClientSize.Width, Me.ClientSize.Height)
         End If
@@ -261,7 +263,7 @@ Public Class ClassAdvancedListView
         ' Pulls the index back when fewer than a screenful of rows remain. Example: with 30 rows
         ' and 10 per screen, index 25 becomes 20. Index 0 is never changed.
         If (pItemsPerScreen <> 0 AndAlso pListItems.Count - pScrollIndex < pItemsPerScreen) And pScrollIndex <> 0 Then
-            pScrollIndex = pListItems.Count - pItemsPerScreen
+            pScrollIndex = Math.Max(0, pListItems.Count - pItemsPerScreen)
             Me.MyScrollBar.Value = pScrollIndex
         End If
 
@@ -530,6 +532,8 @@ Public Class ClassAdvancedListView
         ' A single copy to the screen avoids flicker. OnPaintBackground can stay empty because
         ' this image covers the whole client area.
         e.Graphics.DrawImage(OffscreenBMP2, 0, 0)
+        g1.Dispose()
+        g2.Dispose()
         MyBase.OnPaint(e)
     End Sub
 
@@ -791,6 +795,7 @@ Public Class ClassAdvancedListView
                                                 retval = CInt(OtherIP(3)) - CInt(thsiIP(3))
                                                 Return retval
                                             End If
+                                            Return retval
                                         Else
                                             Return retval
                                         End If
@@ -845,6 +850,9 @@ Public Class ClassAdvancedListView
 
     Public Sub ResetHeaderDefinition()
         pHeaderDefinition = New ArrayList
+        For i As Integer = SortMenu.MenuItems.Count - 1 To 1 Step -1
+            SortMenu.MenuItems.RemoveAt(i)
+        Next
         Invalidate()
     End Sub
 
