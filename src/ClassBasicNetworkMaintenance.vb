@@ -258,7 +258,9 @@ Public Class ClassBasicNetworkMaintenance
                     Case "PO"
                         'check for/process relay
                         If GotPacket.Packet.HasChild("RELAY") Then
-                            If MyPingRelay IsNot Nothing Then MyPingRelay.GotRelay()
+                            SyncLock Me
+                                If MyPingRelay IsNot Nothing Then MyPingRelay.GotRelay()
+                            End SyncLock
                         End If
 
                     Case "PI"
