@@ -209,14 +209,14 @@ Public Class ClassConnectionSession
     End Function
 
     Public Function Get2ndHandshake() As Boolean
-        Dim pHandshakeBuffer As String
+        Static pHandshakeBuffer As String
         Dim pTimer As DateTime
         Dim pDone As Boolean
         Dim pString As String
         Dim FinalStruct As NegotiateStruct
 
         SyncLock SyncPublic
-            pHandshakeBuffer = ""
+            If pHandshakeBuffer Is Nothing Then pHandshakeBuffer = ""
 
             ' Static locals in an instance method are kept per instance. They persist across
             ' calls, so the 30 second limit counts from the first call, and pResponse gathers
@@ -237,7 +237,7 @@ Public Class ClassConnectionSession
 
                 ' ReadLineFromSocket returns only complete lines. A chunk that ends with an empty
                 ' line means the hub has finished its reply.
-                If pString.EndsWith(vbCrLf & vbCrLf) Then pDone = True
+                If pResponse.EndsWith(vbCrLf & vbCrLf) Then pDone = True
 
             End If
 
@@ -537,10 +537,11 @@ Public Class ClassConnectionSession
     End Function
 
     Public Sub SendPacket(ByVal ThePacket As ClassPacket)
-        ' The state is checked before the lock is taken.
+        ' The state is checked before the lock is taken, and again once it is held.
         If OperatingState <> OperatingStates.Connected Then Exit Sub
 
         SyncLock SyncPublic
+            If OperatingState <> OperatingStates.Connected Then Exit Sub
             Dim TheBytes() As Byte
             Dim ThePacketMaker As ClassPacketMaker
 
@@ -748,7 +749,7 @@ Public Class ClassConnectionSession
     Private Sub ExitSession()
         SyncLock SyncPublic
             OperatingState = OperatingStates.Disconnected
-            MySocket.Close()
+            If Not MySocket Is Nothing Then MySocket.Close()
             MySearchPerformance.Dispose()
         End SyncLock
     End Sub
