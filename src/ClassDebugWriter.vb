@@ -18,7 +18,7 @@ Public Class ClassDebugWriter : Implements IDisposable
         Debug = Boolean.Parse(SettingsService.ReadWrite("Debug", Nothing))
         Performance = Boolean.Parse(SettingsService.ReadWrite("Debug.Performance", Nothing))
         Critical = Boolean.Parse(SettingsService.ReadWrite("Debug.Critical", Nothing))
-        If Debug = True Or Performance = True Then
+        If Debug = True Or Performance = True Or Critical = True Then
             If System.IO.Directory.Exists(FormMain.FormInstance.GetAppPath() & "\Debug") = False Then
                 System.IO.Directory.CreateDirectory(FormMain.FormInstance.GetAppPath() & "\Debug")
             End If
@@ -71,7 +71,7 @@ Public Class ClassDebugWriter : Implements IDisposable
 #Region " IDisposable Support "
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Disposed Then
-            If Debug = False And Performance = False Then Exit Sub
+            If Debug = False And Performance = False And Critical = False Then Exit Sub
             Disposed = True
             Dim Keys As ICollection = Streams.Keys
             Dim CurrentKey As String
