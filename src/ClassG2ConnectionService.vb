@@ -368,7 +368,7 @@ Public Class ClassG2ConnectionService
             If ConnectedSessions > ConnectionsNeededTemp Then
                 Dim RemoveIndex As New ArrayList(5)
                 Dim CurrentRemoveSession As ClassConnectionSession = Nothing
-                Dim HighestScore As Single = 0
+                Dim HighestScore As Single = Single.MaxValue
                 Dim Score As Single
                 ' Runs once for each connection above the target, e.g. 5 connected against 3
                 ' needed gives two passes.
@@ -376,7 +376,7 @@ Public Class ClassG2ConnectionService
                     Dim n As Integer
                     For n = ConnectionSessions.Count - 1 To 0 Step -1
                         TempConnectionSession = CType(ConnectionSessions.Item(n), ClassConnectionSession)
-                        If TempConnectionSession.OperatingState = ClassConnectionSession.OperatingStates.Connected Then
+                        If TempConnectionSession.OperatingState = ClassConnectionSession.OperatingStates.Connected AndAlso Not RemoveIndex.Contains(TempConnectionSession) Then
                             Score = 0.0!
                             If TempConnectionSession.MySearchPerformance.IsReliableCalculated Then
                                 Score += 100.0!
@@ -394,7 +394,8 @@ Public Class ClassG2ConnectionService
                         ' Quit only starts the close. The session is unhooked and removed from
                         ' the list on a later run, once it reports Disconnected.
                         CurrentRemoveSession.Quit()
-                        HighestScore = 0.0!
+                        RemoveIndex.Add(CurrentRemoveSession)
+                        HighestScore = Single.MaxValue
                         CurrentRemoveSession = Nothing
                     End If
                 Next
