@@ -28,6 +28,7 @@ Public Class ClassSearchService
         Me.ProcessMessages()
 
         If (Now.Subtract(LastProcessed).TotalSeconds >= 1) Then
+            LastProcessed = Now
 
             For Each ts In Me.Searches
                 ts.Process()
