@@ -76,15 +76,18 @@ Public Class ClassSettings
 
             ' A truncated pair makes ReadString throw EndOfStreamException, and a repeated key
             ' makes Add throw ArgumentException.
-            While br.BaseStream.Position <> br.BaseStream.Length
-                Dim TempKey As String = br.ReadString()
-                Dim TempValue As String = br.ReadString()
+            Try
+                While br.BaseStream.Position <> br.BaseStream.Length
+                    Dim TempKey As String = br.ReadString()
+                    Dim TempValue As String = br.ReadString()
 
-                Me.MySettings.Add(TempKey, TempValue)
-            End While
+                    Me.MySettings.Add(TempKey, TempValue)
+                End While
+            Finally
+                br.Close()
+                fs.Close()
+            End Try
 
-            br.Close()
-            fs.Close()
             br = Nothing
             fs = Nothing
         Else
