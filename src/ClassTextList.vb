@@ -75,6 +75,7 @@ Public Class ClassTextList
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 
         ' Get the offscreen buffer
+        If Not offscreenGFX Is Nothing Then offscreenGFX.Dispose()
         offscreenGFX = System.Drawing.Graphics.FromImage(BackBuffer.GetBitmap())
 
         ' Set the clip region
@@ -92,7 +93,7 @@ Public Class ClassTextList
         ' Draws a border Scale.X(1) pixels thick as nested one-pixel rectangles, each inset by one
         ' pixel.
         For IntCounter = 0 To _Module.Scale.X(1) - 1
-            offscreenGFX.DrawRectangle(New Pen(Color.Black), _
+            offscreenGFX.DrawRectangle(Pens.Black, _
              (0 + IntCounter), (0 + IntCounter), _
              (Me.ClientSize.Width - (IntCounter * 2)) - 1, _
              (Me.ClientSize.Height - (IntCounter * 2)) - 1)
@@ -111,15 +112,17 @@ Public Class ClassTextList
         CurrentPosition = 2
 
         For Counter = MyScrollBar.Value To WrappedTextLines.Count - 1
+            Dim LineBrush As New SolidBrush(CType(WrappedTextLines.Item(Counter), TextEntree).Color)
             offscreenGFX.DrawString(CType(WrappedTextLines.Item(Counter), TextEntree).Text, _
                                     Font, _
-                                    New SolidBrush(CType(WrappedTextLines.Item(Counter), TextEntree).Color), _
+                                    LineBrush, _
                                     pHMargin, _
                                     CurrentPosition)
+            LineBrush.Dispose()
             ' Each line advances by its measured height plus pVMargin.
             CurrentPosition += CInt(CharacterSizing.SizeOf(CType(WrappedTextLines.Item(Counter), TextEntree).Text).Height) + pVMargin
             If Separator Then
-                offscreenGFX.DrawRectangle(New Pen(Color.Gray), _
+                offscreenGFX.DrawRectangle(Pens.Gray, _
                     _Module.Scale.X(1), _
                     CurrentPosition, _
                     Me.ClientSize.Width - MyScrollBar.Width, _
@@ -201,12 +204,13 @@ Public Class ClassTextList
                 WrappedTextLines.Remove(CType(TextCol.Item(0), TextEntree).Lines.Item(CurrentPosition))
             Next
 
+            Dim RemovedLineCount As Integer = CType(TextCol.Item(0), TextEntree).Lines.Count
             TextCol.RemoveAt(0)
 
             If Not pInternalAutoScroll Then
 
-                If MyScrollBar.Value - CType(TextCol.Item(0), TextEntree).Lines.Count > MyScrollBar.Minimum Then
-                    MyScrollBar.Value -= CType(TextCol.Item(0), TextEntree).Lines.Count
+                If MyScrollBar.Value - RemovedLineCount > MyScrollBar.Minimum Then
+                    MyScrollBar.Value -= RemovedLineCount
                 ElseIf MyScrollBar.Value <> MyScrollBar.Minimum Then
                     MyScrollBar.Value = MyScrollBar.Minimum
                 End If
@@ -263,9 +267,12 @@ Public Class ClassTextList
         ' Rewraps every stored message for the new width.
         WrappedTextLines = New ArrayList
         For Each TempEntree In TextCol
+            TempEntree.Lines = New Collection
             TempLines = CharacterSizing.WrapString(TempEntree.Text, Width - MyScrollBar.Width - pHMargin)
             For CurrentPosition = 0 To UBound(TempLines)
-                WrappedTextLines.Add(New TextEntree(TempLines(CurrentPosition), TempEntree.Color))
+                Dim NewLine As New TextEntree(TempLines(CurrentPosition), TempEntree.Color)
+                WrappedTextLines.Add(NewLine)
+                TempEntree.Lines.Add(NewLine)
             Next
         Next
 
