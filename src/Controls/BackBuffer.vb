@@ -8,6 +8,7 @@ Namespace Controls
 
 		Public Sub SetSize(ByVal X As Integer, ByVal Y As Integer)
 			' This replaces the bitmap, so callers must call GetBitmap again after a resize.
+			If MyBMP IsNot Nothing Then MyBMP.Dispose()
 			MyBMP = New Bitmap(X, Y)
 		End Sub
 
