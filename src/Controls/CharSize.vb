@@ -30,7 +30,7 @@ Namespace Controls
 				If CharSizes.Contains(TheKey) = True Then
 					Sizes = CType(CharSizes(TheKey), SizeF())
 				Else
-					' The array has slots 0 to 255, indexed by Asc of the character. It is stored
+					' The array has slots 0 to 255, indexed by AscW of the character. It is stored
 					' so later instances with the same key reuse it.
 					ReDim Sizes(255)
 					CharSizes.Add(TheKey, Sizes)
@@ -66,15 +66,16 @@ Namespace Controls
 
 		Private Function SizeOf(ByVal C As Char) As SizeF
 			If Cached = True Then
-				If Sizes.GetUpperBound(0) < Asc(C) Then
-					ReDim Preserve Sizes(Sizes.GetUpperBound(0) + 10)
+				If Sizes.GetUpperBound(0) < AscW(C) Then
+					ReDim Preserve Sizes(AscW(C))
+					CharSizes(pMyFont.Name & pMyFont.Size.ToString & pMyFont.Style.ToString) = Sizes
 				End If
 				' A zero by zero entry means the character has not been measured yet, so a
 				' character that measures zero is measured again on every call.
-				If Sizes(Asc(C)).Width = 0 And Sizes(Asc(C)).Height = 0 Then
-					Sizes(Asc(C)) = offscreenGFX.MeasureString(C.ToString, pMyFont)
+				If Sizes(AscW(C)).Width = 0 And Sizes(AscW(C)).Height = 0 Then
+					Sizes(AscW(C)) = offscreenGFX.MeasureString(C.ToString, pMyFont)
 				End If
-				Return Sizes(Asc(C))
+				Return Sizes(AscW(C))
 			Else
 				Return offscreenGFX.MeasureString(C.ToString, pMyFont)
 			End If
@@ -175,8 +176,7 @@ Namespace Controls
 			' character spacing, please refer to Microsft's article on the subject:
 			' http://support.microsoft.com/default.aspx?scid=kb;en-us;307208
 
-			S &= "..."
-			Dim SS As SizeF = SizeOf(S)
+			Dim SS As SizeF = SizeOf(S & "...")
 			' This guesses the fitting length by proportion. For example, 40 characters measuring
 			' 200 against a Width of 100 give MayFit 20.
 			Dim SF As Single = Width / SS.Width
@@ -201,7 +201,7 @@ Namespace Controls
 					Loop Until ShouldContinue = False Or MayFit >= Len(S)
 					Return Working
 				Else
-					Return ""
+					Return S
 				End If
 			Else
 				If Len(Working) > 4 Then
