@@ -59,7 +59,7 @@ Public Class SetRange  'Annotated Set
         'Applies First Set minus the second sets elements FROM the first
         'Medium Overlap
         If High < OtherSetRange.Low Or OtherSetRange.High < Low Then
-            Difference = Nothing
+            Difference = New SetRange(Low, High)
             Exit Function
         ElseIf Low < OtherSetRange.Low And High <= OtherSetRange.High Then
             NewSemiGroupRange.Low = Low
@@ -71,7 +71,7 @@ Public Class SetRange  'Annotated Set
             'Exact Overlap
             Difference = Nothing
             Exit Function
-        ElseIf Low > OtherSetRange.Low And High < OtherSetRange.High Then
+        ElseIf Low >= OtherSetRange.Low And High <= OtherSetRange.High Then
             'Complete Coverage
             Difference = Nothing
             Exit Function
@@ -228,6 +228,8 @@ Public Class ASet
                         DoDifference = InHighSetTwo And InLowSetOne
                     Case SetOpsEnum.Difference
                         DoDifference = InLowSetOne And (InLowSetOne Xor InHighSetTwo)
+                    Case SetOpsEnum.Complement
+                        DoDifference = Not InLowSetOne
                 End Select
                 If DoDifference = True And TheHighLimit >= TheLowLimit Then
                     If RangeResult.SetRanges.Count > 0 Then
