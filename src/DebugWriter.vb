@@ -196,7 +196,13 @@ Public Class ClassNodeRouteCache
             For i = 0 To TargetLastHitNode.Items.Count - 1
                 If CType(TargetLastHitNode.Items(i), ClassNodeRouteCacheEntree).GUID.Equals(TheGUID) Then
                     TargetLastHitNode.Items.RemoveAt(i)
-                    CacheTreeLastHit.Add(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit, TargetGUIDNode.Items(0))
+                    CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit = Now
+                    TargetLastHitNode = CacheTreeLastHit.FindNode(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit)
+                    If TargetLastHitNode Is Nothing Then
+                        CacheTreeLastHit.Add(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit, TargetGUIDNode.Items(0))
+                    Else
+                        TargetLastHitNode.Items.Add(TargetGUIDNode.Items(0))
+                    End If
                     Exit For
                 End If
 
