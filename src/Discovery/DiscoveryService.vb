@@ -63,6 +63,10 @@ Public Class DiscoveryService
             End If
         Catch Err As Exception
             DebugWriteCritical("new() failed.")
+            If DiscFileStream IsNot Nothing Then
+                DiscFileStream.Close()
+                DiscFileStream = Nothing
+            End If
             ' A bunch of lame default entries until I get the community discovery server running
             CleanDiscovery()
         End Try
@@ -75,7 +79,7 @@ Public Class DiscoveryService
 
     Public Sub SucceededDiscoverySession(ByVal TheURL As String)
         ' DispSync is released around each dispatcher call so threads reading through GetItemAt or
-        ' GetItemCount can proceed. Me stays held.
+        ' GetItemCount can proceed. Me is released and retaken with it, keeping the lock order.
         System.Threading.Monitor.Enter(DispSync)
         SyncLock Me
             Dim Index As Integer = FindDiscoveryEnreeIndex(TheURL)
@@ -88,9 +92,12 @@ Public Class DiscoveryService
                 SaveToDisk()
                 ' Only dispatch if its not removed from DiscoveryEntries while in critical secion
                 If MyDispatcher IsNot Nothing And Index <> -1 Then
+                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                    System.Threading.Monitor.Exit(Me)
                     System.Threading.Monitor.Exit(DispSync)
-                    MyDispatcher.ItemChanged(Index)
+                    Disp.ItemChanged(Index)
                     System.Threading.Monitor.Enter(DispSync)
+                    System.Threading.Monitor.Enter(Me)
                 End If
             End If
             ' The flag is cleared even when the host is no longer in the list.
@@ -108,9 +115,12 @@ Public Class DiscoveryService
                 CType(DiscoveryEntries(Index), DiscoveryEntreeClass).Discovering = False
                 SaveToDisk()
                 If MyDispatcher IsNot Nothing Then
+                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                    System.Threading.Monitor.Exit(Me)
                     System.Threading.Monitor.Exit(DispSync)
-                    MyDispatcher.ItemChanged(Index)
+                    Disp.ItemChanged(Index)
                     System.Threading.Monitor.Enter(DispSync)
+                    System.Threading.Monitor.Enter(Me)
                 End If
             End If
             isDiscovering = False
@@ -147,9 +157,13 @@ Public Class DiscoveryService
             DiscoverySessionThread.IsBackground = True
             DiscoverySessionThread.Start()
             If MyDispatcher IsNot Nothing Then
+                Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                Dim Index As Integer = DiscoveryEntries.IndexOf(Chosen)
+                System.Threading.Monitor.Exit(Me)
                 System.Threading.Monitor.Exit(DispSync)
-                MyDispatcher.ItemChanged(DiscoveryEntries.IndexOf(Chosen))
+                Disp.ItemChanged(Index)
                 System.Threading.Monitor.Enter(DispSync)
+                System.Threading.Monitor.Enter(Me)
             End If
         End SyncLock
         System.Threading.Monitor.Exit(DispSync)
@@ -178,9 +192,12 @@ Public Class DiscoveryService
                 SaveToDisk()
                 ' MyDispatcher could have gone to nothing in the SaveDisk() proc
                 If (MyDispatcher IsNot Nothing) Then
+                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                    System.Threading.Monitor.Exit(Me)
                     System.Threading.Monitor.Exit(DispSync)
-                    MyDispatcher.ItemAdded(Index)
+                    Disp.ItemAdded(Index)
                     System.Threading.Monitor.Enter(DispSync)
+                    System.Threading.Monitor.Enter(Me)
                 End If
             End If
         End SyncLock
@@ -255,10 +272,13 @@ Public Class DiscoveryService
             If Index <> -1 Then
                 DiscoveryEntries.RemoveAt(Index)
             End If
-            If MyDispatcher IsNot Nothing Then
+            If MyDispatcher IsNot Nothing And Index <> -1 Then
+                Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                System.Threading.Monitor.Exit(Me)
                 System.Threading.Monitor.Exit(DispSync)
-                MyDispatcher.ItemRemoved(Index)
+                Disp.ItemRemoved(Index)
                 System.Threading.Monitor.Enter(DispSync)
+                System.Threading.Monitor.Enter(Me)
             End If
             SaveToDisk()
         End SyncLock
@@ -278,9 +298,12 @@ Public Class DiscoveryService
                 blockedService.Blocked = True
                 DiscoveryEntries.RemoveAt(Index)
                 If MyDispatcher IsNot Nothing Then
+                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+                    System.Threading.Monitor.Exit(Me)
                     System.Threading.Monitor.Exit(DispSync)
-                    MyDispatcher.ItemRemoved(Index)
+                    Disp.ItemRemoved(Index)
                     System.Threading.Monitor.Enter(DispSync)
+                    System.Threading.Monitor.Enter(Me)
                 End If
                 Dim BIndex As Integer = FindDiscoveryEnreeIndex(TheURL, BlockedDiscoveryEntries)
                 If BIndex = -1 Then
@@ -297,8 +320,9 @@ Public Class DiscoveryService
     ''' list in memory is kept.
     ''' </summary>
     Private Sub SaveToDisk()
+        Dim DiscFileStream2 As System.IO.FileStream = Nothing
         Try
-            Dim DiscFileStream2 As System.IO.FileStream = System.IO.File.Open(AppPath & "\Discovery.pg2", IO.FileMode.Create)
+            DiscFileStream2 = System.IO.File.Open(AppPath & "\Discovery.pg2", IO.FileMode.Create)
             Dim writer As System.IO.BinaryWriter = New System.IO.BinaryWriter(DiscFileStream2)
             writer.Write(DiscoveryVersion)
             writer.Write(DiscoveryEntries.Count)
@@ -313,6 +337,12 @@ Public Class DiscoveryService
             writer = Nothing
         Catch Err As Exception
             DebugWriteCritical("SaveToDisk() failed")
+            If DiscFileStream2 IsNot Nothing Then
+                Try
+                    DiscFileStream2.Close()
+                Catch
+                End Try
+            End If
         End Try
     End Sub
 
