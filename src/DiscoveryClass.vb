@@ -22,7 +22,7 @@ Public Class ClassDiscoverySession
             Interlocked.Exchange(pWebResponse, pResponse)
             Interlocked.Exchange(pResponseSuccess, True)
         Catch ex As Exception 'Timeout, err got null.
-
+            Interlocked.Exchange(pResponseFalure, True)
         Finally
             ' Set in Finally so StartUp can tell the callback has finished, whether EndGetResponse
             ' succeeded or threw.
@@ -84,11 +84,13 @@ Public Class ClassDiscoverySession
             MessageService.AddDiscoveryMessage(DiscoveryService, ClassThreadMessageHandler.tMsgDiscovery.FailedDiscoverySession, DiscoveryHost)
         Finally
             If pResponse IsNot Nothing Then pResponse.Close()
+            If pRequest IsNot Nothing AndAlso ResponseDone = False Then pRequest.Abort()
             ' Do not return until the callback has run, so it never writes into a session that has
             ' already finished.
             Do
                 Thread.Sleep(500)
             Loop Until ResponseDone = True
+            If pWebResponse IsNot Nothing AndAlso pWebResponse IsNot pResponse Then pWebResponse.Close()
         End Try
     End Sub
 
