@@ -17,7 +17,7 @@ Public Class FormExiting
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
         MyBase.OnPaintBackground(e)
         For I As Integer = 0 To _Module.Scale.X(1) - 1
-            e.Graphics.DrawRectangle(New System.Drawing.Pen(System.Drawing.Color.Black), 0 + I, 0 + I, Me.ClientSize.Width - (I * 2) - 1, Me.ClientSize.Height - (I * 2) - 1)
+            e.Graphics.DrawRectangle(System.Drawing.Pens.Black, 0 + I, 0 + I, Me.ClientSize.Width - (I * 2) - 1, Me.ClientSize.Height - (I * 2) - 1)
         Next
     End Sub
 
