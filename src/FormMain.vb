@@ -503,7 +503,7 @@ Public Class FormMain
 
         'RunResizeAssignment of the Debug Panel
         LabelSettingsDebug.Location = New Point(Scale.X(4), Scale.Y(4))
-        LabelSettingsDebug.Size = New Size(Scale.X(200), Scale.X(16))
+        LabelSettingsDebug.Size = New Size(Scale.X(200), Scale.Y(16))
         LabelMemory.Location = New Point(Scale.X(4), LabelSettingsDebug.Bottom + Scale.Y(5))
         LabelMemory.Size = New Size(PanelSettingsDebug.Width - Scale.X(10), Scale.Y(28))
         'End of Debug
@@ -541,7 +541,7 @@ Public Class FormMain
             With LabelSearchFor
                 .Size = New Size(Scale.X(100), Scale.Y(20))
                 .Left = TextBoxSearch.Left
-                .Top = TextBoxSearch.Bottom + Scale.X(10)
+                .Top = TextBoxSearch.Bottom + Scale.Y(10)
             End With
         End If
         If ComboBoxSearchType IsNot Nothing Then
@@ -557,7 +557,7 @@ Public Class FormMain
                 ' first.
                 .Size = New Size(LabelSearchFor.Width, LabelSearchFor.Height)
                 .Left = TextBoxSearch.Left
-                .Top = LabelSearchFor.Bottom + Scale.X(10)
+                .Top = LabelSearchFor.Bottom + Scale.Y(10)
             End With
         End If
         If ComboBoxSearchSort IsNot Nothing Then
@@ -590,7 +590,7 @@ Public Class FormMain
             ButtonLibRemove.Size = New Size(Scale.X(60), Scale.Y(20))
 
             LabelFreeSpace.Location = New Point(Scale.X(10), ComboBoxLibFolders.Bottom + Scale.Y(2))
-            LabelFreeSpace.Size = New Size(Scale.X(PanelLibraryFiles.Width - Scale.X(20)), Scale.Y(15))
+            LabelFreeSpace.Size = New Size(PanelLibraryFiles.Width - Scale.X(20), Scale.Y(15))
 
             SeparatorLib.Location = New Point(0, LabelFreeSpace.Bottom + Scale.Y(3))
             SeparatorLib.Size = New Size(PanelLibraryFiles.Width, Scale.Y(8))
