@@ -73,12 +73,14 @@ Namespace G2Connection
             Set(ByVal Value As Boolean)
                 ' The shared count moves only when the value actually changes, so setting the same
                 ' value twice never counts twice.
-                If Not IsReliableProp And Value Then
-                    HowManyReliable += 1
-                ElseIf IsReliableProp And Not Value Then
-                    HowManyReliable -= 1
-                End If
-                IsReliableProp = Value
+                SyncLock SharedSync
+                    If Not IsReliableProp And Value Then
+                        HowManyReliable += 1
+                    ElseIf IsReliableProp And Not Value Then
+                        HowManyReliable -= 1
+                    End If
+                    IsReliableProp = Value
+                End SyncLock
             End Set
         End Property
 
