@@ -33,13 +33,13 @@ Public Class Upload
         Dim ListWidth As Int32
         'position label
         MyForm.LabelUploads.Location = New Point(Scale.X(4), Scale.Y(4))
-        MyForm.LabelUploads.Size = New Size(Scale.X(200), Scale.X(16))
+        MyForm.LabelUploads.Size = New Size(Scale.X(200), Scale.Y(16))
 
         'size listview
         'set the listview columns
         AEntryDef = New Controls.AdvListView.EntryDefinition(Scale.Y(30))
-        ' Cell widths follow PanelDownloads' width, so that panel must be sized before this runs.
-        ListWidth = MyForm.PanelDownloads.Width - Scale.X(27)
+        ' Cell widths follow PanelUploads' width, so that panel must be sized before this runs.
+        ListWidth = MyForm.PanelUploads.Width - Scale.X(27)
         'Add filename cell
         ADef = New Controls.AdvListView.CellDefinition(Scale.X(1), Scale.Y(1), ListWidth - Scale.X(75), Scale.Y(14))
         AEntryDef.AddCell(ADef)
