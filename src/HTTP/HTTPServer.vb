@@ -17,9 +17,14 @@ Namespace HTTP
         Public Sub New(ByVal TheLocalIPEndPoint As IPEndPoint)
             MyPort = TheLocalIPEndPoint.Port
             MySocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            MySocket.Bind(TheLocalIPEndPoint)
-            ' The backlog of 2 limits how many connections can queue before Process accepts them.
-            MySocket.Listen(2)
+            Try
+                MySocket.Bind(TheLocalIPEndPoint)
+                ' The backlog of 2 limits how many connections can queue before Process accepts them.
+                MySocket.Listen(2)
+            Catch
+                MySocket.Close()
+                Throw
+            End Try
         End Sub
 
         Public MyPort As Integer
