@@ -29,9 +29,9 @@ Namespace HTTP
         Public Overloads Overrides ReadOnly Property CanRead() As Boolean
             Get
                 Try
-                    ' A timeout of -1 waits with no limit, so reading this property blocks until
-                    ' data arrives, the socket closes or an error occurs.
-                    Return MySocket.Poll(-1, SelectMode.SelectRead)
+                    ' Readable while initial data remains or the socket is connected; this does
+                    ' not wait for data to arrive.
+                    Return (MyInitialData IsNot Nothing) OrElse MySocket.Connected
                 Catch ex As Exception
                     Return False
                 End Try
@@ -122,6 +122,7 @@ Namespace HTTP
                         ReadBytes += MySocket.Receive(buffer, offset, count, SocketFlags.None)
                     End If
                 Catch ex As Exception
+                    If ReadBytes = 0 Then Throw New IOException(ex.Message, ex)
                 End Try
 
             End If
@@ -146,8 +147,7 @@ Namespace HTTP
 
         ''' <summary>
         ''' Initial data is copied synchronously and counted in ReadBytes. The socket receive only
-        ''' covers what remains. Nothing is returned here, so EndRead must be given the IAsyncResult
-        ''' passed to the callback.
+        ''' covers what remains. The socket's IAsyncResult is returned for EndRead.
         ''' </summary>
         Public Overloads Overrides Function BeginRead(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult
             ReadBytes = 0
@@ -165,9 +165,7 @@ Namespace HTTP
                 If MyInitialDataPos >= MyInitialData.Length Then MyInitialData = Nothing
             End If
 
-            MySocket.BeginReceive(buffer, offset, count, SocketFlags.None, callback, state)
-
-            Return Nothing
+            Return MySocket.BeginReceive(buffer, offset, count, SocketFlags.None, callback, state)
         End Function
 
 
@@ -178,11 +176,10 @@ Namespace HTTP
 
 
         ''' <summary>
-        ''' Returns Nothing as BeginRead does, so EndWrite needs the IAsyncResult from the callback.
+        ''' Returns the socket's IAsyncResult, as BeginRead does, for EndWrite.
         ''' </summary>
         Public Overloads Overrides Function BeginWrite(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult
-            MySocket.BeginSend(buffer, offset, count, SocketFlags.None, callback, state)
-            Return Nothing
+            Return MySocket.BeginSend(buffer, offset, count, SocketFlags.None, callback, state)
         End Function
 
 
