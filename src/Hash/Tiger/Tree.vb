@@ -601,7 +601,7 @@ Namespace Hash.Tiger
             Dim numwant As New Integer
 
             ' do we want the full block, or just what is left ?
-            Dim length As Integer = CInt(MyInputLength - StreamPos)
+            Dim length As Long = MyInputLength - StreamPos
 
             If length < G2BlockSize Then
                 numwant = CInt(length)
@@ -876,7 +876,7 @@ Namespace Hash.Tiger
             End While
             ' Low is the first byte of the leftmost leaf. Example: leaf 4 with BlockSize 1024
             ' gives 4096.
-            ChangedPart.Low = TheNode.BlockIndex * BlockSize
+            ChangedPart.Low = CLng(TheNode.BlockIndex) * BlockSize
 
             ' calculate the right end of the high block
 
@@ -887,7 +887,7 @@ Namespace Hash.Tiger
                 TheNode = TheNode.RightChild
             End While
             ' Inclusive end of that leaf's block. Example: leaf 5 with BlockSize 1024 gives 6143.
-            ChangedPart.High = (TheNode.BlockIndex * BlockSize) + Me.BlockSize - 1
+            ChangedPart.High = (CLng(TheNode.BlockIndex) * BlockSize) + Me.BlockSize - 1
 
             ' now, pass through all nodes below the startnode to mark them as valid
             tempq = New Queue
@@ -999,7 +999,7 @@ Namespace Hash.Tiger
                     TheNode = TheNode.RightChild
                 End If
             End While
-            ChangedPart.Low = TheNode.BlockIndex * BlockSize
+            ChangedPart.Low = CLng(TheNode.BlockIndex) * BlockSize
 
             ' calculate the right end of the high block
 
@@ -1007,7 +1007,7 @@ Namespace Hash.Tiger
             While TheNode.RightChild IsNot Nothing
                 TheNode = TheNode.RightChild
             End While
-            ChangedPart.High = (TheNode.BlockIndex * BlockSize) + Me.BlockSize - 1
+            ChangedPart.High = (CLng(TheNode.BlockIndex) * BlockSize) + Me.BlockSize - 1
 
             ' now, pass through all nodes below the startnode to mark them for revalidation (effectively clearing the hashed status 
             ' and all external hash status as well ; that tells us that we can forget about the external flags reversions in the working
@@ -1105,7 +1105,7 @@ Namespace Hash.Tiger
         Public Function Hash(ByVal StreamPosition As Long, Optional ByVal Cached() As Byte = Nothing, Optional ByVal CachedPosition As Long = -1, Optional ByVal CachedLength As Integer = -1) As HashResultStruct
             ' Any position inside a block maps to that block's leaf. Example: position 5120 with
             ' BlockSize 1024 is leaf 5.
-            Dim n As Node = MyNodesByBlock(CInt(StreamPosition) \ BlockSize)
+            Dim n As Node = MyNodesByBlock(CInt(StreamPosition \ BlockSize))
 
             ' A leaf that is already trusted is not hashed again.
             If (n.Flags And Node.NodeFlagsEnum.Valid) = Node.NodeFlagsEnum.Valid Then Return New HashResultStruct(False)
@@ -1122,6 +1122,7 @@ Namespace Hash.Tiger
                 ' The cache starts at or before the block. The block is hashed from the cache at
                 ' offset StreamPosition - CachedPosition, with CachedLength used as the end offset
                 ' in the cache.
+                If CachedLength = -1 Then CachedLength = Cached.Length
                 TigerHash = Me.HashBlock(Cached, CInt(StreamPosition - CachedPosition), CachedLength)
             Else
                 ' The cache starts after the block begins and cannot supply its first bytes, so
@@ -1168,7 +1169,7 @@ Namespace Hash.Tiger
                 ' Only leaves with no flags are hashed. Leaves that are already hashed, external
                 ' or valid are skipped.
                 If n.Flags = Node.NodeFlagsEnum.None Then
-                    TigerHash = HashBlock(block * BlockSize)
+                    TigerHash = HashBlock(CLng(block) * BlockSize)
                     Dim Part As DataStructures.Sets.SetRange = Validate(n, TigerHash)
                     If Part IsNot Nothing Then
                         ValidTree = False
