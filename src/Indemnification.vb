@@ -70,6 +70,7 @@ Public Class Indemnification
             Me.MyTextList.AddText(TextLine, Color.Red)
             TextLine = sr.ReadLine()
         Loop Until TextLine Is Nothing
+        sr.Close()
         Me.MyTextList.AddText("DalbeBex Pro does not condone copyright infringement. " & _
             "We ask anyone who shares files to promote authorized and legal use only. " & _
             "We can all try to show the world the awesome potential of filesharing " & _
