@@ -50,6 +50,7 @@ Public Class InputDialog
 
         Ok = New DalbeBex.Controls.AdvButton
         Ok.Text = "Ok"
+        Ok.Enabled = False
         Me.Controls.Add(Ok)
 
         Cancel = New DalbeBex.Controls.AdvButton
