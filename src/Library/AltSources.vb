@@ -1,5 +1,6 @@
 Imports System.Text
 Imports System.IO
+Imports System.Globalization
 
 Namespace Library
 
@@ -37,7 +38,7 @@ Namespace Library
                 MyURL = TheURL
                 ' The format drops seconds, so two times within the same minute compare equal
                 ' after a round trip.
-                MyTime = TheTime.ToString(DateFormat)
+                MyTime = TheTime.ToString(DateFormat, CultureInfo.InvariantCulture)
             End Sub
 
             Public Sub New(ByVal TheURL As String, ByVal TheTime As String)
@@ -50,14 +51,14 @@ Namespace Library
             End Sub
 
             Public Sub SetTime(ByVal TheTime As Date)
-                MyTime = TheTime.ToString(DateFormat)
+                MyTime = TheTime.ToString(DateFormat, CultureInfo.InvariantCulture)
             End Sub
 
             ''' <summary>
             ''' Throws FormatException if MyTime is not in DateFormat.
             ''' </summary>
             Public Function GetTime() As Date
-                Return Date.ParseExact(MyTime, DateFormat, Nothing)
+                Return Date.ParseExact(MyTime, DateFormat, CultureInfo.InvariantCulture)
             End Function
 
             Public Sub Deserialize(ByVal FileObjStream As System.IO.Stream) Implements ISerializable.Deserialize
@@ -127,7 +128,7 @@ Namespace Library
 
         Public Sub Update(ByVal TheURL As String, ByVal TheTime As String)
             ' Throws FormatException if TheTime is not in DateFormat.
-            Me.Update(TheURL, Date.ParseExact(TheTime, DateFormat, Nothing))
+            Me.Update(TheURL, Date.ParseExact(TheTime, DateFormat, CultureInfo.InvariantCulture))
         End Sub
 
         ''' <summary>
@@ -170,7 +171,7 @@ Namespace Library
                     'Add a source to ourselves if we can give *any* data out
                     StringData.Append(MyFile.GetRequestURL)
                     StringData.Append(" "c)
-                    StringData.Append(Date.UtcNow.ToString(DateFormat))
+                    StringData.Append(Date.UtcNow.ToString(DateFormat, CultureInfo.InvariantCulture))
                     FirstEntry = False
                 End If
 
