@@ -39,6 +39,8 @@ Public Class File
 
     Private MyIsTrusted As Boolean
 
+    Private Shared ReadOnly MoveLock As New Object
+
     Private MyTigerTree As Hash.Tiger.Tree
 
     Private MySortBy As SortByEnum
@@ -515,10 +517,11 @@ Public Class File
     End Sub
 
     Public Sub Move(ByVal TheNewFolder As Folder, Optional ByVal TheNewFileType As FileTypeEnum = FileTypeEnum.Undefined, Optional ByVal TheNewFileName As String = "")
-        ' This is decided before any locks are taken. Locks go old folder, new folder, then
-        ' SyncWrite.
+        ' This is decided before any locks are taken. Locks go the shared move lock, old folder,
+        ' new folder, then SyncWrite.
         Dim SameFolder As Boolean = MyFolder Is TheNewFolder
 
+        SyncLock MoveLock
         SyncLock MyFolder
             SyncLock TheNewFolder
                 SyncLock SyncWrite
@@ -556,6 +559,7 @@ Public Class File
                 If SameFolder = False Then MyFolder.AddFile(Me)
 
             End SyncLock
+        End SyncLock
         End SyncLock
     End Sub
 
