@@ -131,6 +131,8 @@ Namespace Library
 
             End While
 
+            If MyQuitFlag And Not HashInfo.File Is Nothing Then HashInfo.Close()
+
             ' True means no file is queued or in progress. LibraryService then sleeps its full
             ' interval.
             If ToHash.Count = 0 And HashInfo.File Is Nothing Then
@@ -144,7 +146,7 @@ Namespace Library
         Private Sub FailedToHash(ByVal FileName As String)
 
             ' Paths recorded here are never queued again by BuildHash.
-            FailedHashes.Add(FileName, Nothing)
+            FailedHashes(FileName) = Nothing
 
         End Sub
 
