@@ -484,7 +484,6 @@ Public Class ClassHubCache
 
                         If MyNode.Items.Count = 0 Then
                             MyHubCacheBTree.Remove(MyHub.LastSeenOld)
-                            MyHub.LastSeenOld = TheHub.LastSeen
                         End If
                     End If
                 End If
@@ -495,41 +494,24 @@ Public Class ClassHubCache
                 End If
                 If ChangeNeeded = True Then
                     MyHubCacheBTree.Add(MyHub.LastSeen, MyHub)
+                    MyHub.LastSeenOld = MyHub.LastSeen
                 End If
             End If
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' The hash entry goes first and the counter counts it even if no tree node is found.
+    ''' Removes the entry stored for this hub's address, whose LastSeen may have changed since it
+    ''' was filed.
     ''' </summary>
     Public Sub RemvoeHub(ByVal TheHub As ClassHubCacheEntree)
-        SyncLock SyncHubCacheUpdates
-            If IsHubInCache(TheHub) = False Then Exit Sub
-            MyHubCacheHASH.Remove(GetIPString(TheHub.HostEndPoint.Address))
-            HubRemoveCount += 1
-            Dim MyNode As ClassRBTree.ClassRBTreeNode
-            MyNode = MyHubCacheBTree.FindNode(TheHub.LastSeen)
-            If MyNode Is Nothing Then Exit Sub
-            ' If this hub is the only item under its key, the whole key is dropped instead of
-            ' emptying the node.
-            If MyNode.Items.Count = 1 Then
-                MyHubCacheBTree.Remove(TheHub.LastSeen)
-                Exit Sub
-            End If
-            For TheInt As Integer = 0 To MyNode.Items.Count - 1
-                Dim CycleObj As ClassHubCacheEntree = CType(MyNode.Items(TheInt), ClassHubCacheEntree)
-                If CycleObj.HostEndPoint.Address.Equals(TheHub.HostEndPoint.Address) Then
-                    MyNode.Items.Remove(CycleObj)
-                    Exit Sub
-                End If
-            Next
-        End SyncLock
+        RemvoeHub(TheHub.HostEndPoint.Address)
     End Sub
 
     ''' <summary>
-    ''' Same as the overload above, but the entry is looked up from the hash, so the stored LastSeen
-    ''' is used to find the tree node.
+    ''' The entry is looked up from the hash, so the key under which it is filed (LastSeenOld) is
+    ''' used to find the tree node. The hash entry goes first and the counter counts it even if no
+    ''' tree node is found.
     ''' </summary>
     Public Sub RemvoeHub(ByVal IPAddress As IPAddress)
         SyncLock SyncHubCacheUpdates
@@ -538,10 +520,10 @@ Public Class ClassHubCache
             MyHubCacheHASH.Remove(GetIPString(IPAddress))
             HubRemoveCount += 1
             Dim MyNode As ClassRBTree.ClassRBTreeNode
-            MyNode = MyHubCacheBTree.FindNode(TheHub.LastSeen)
+            MyNode = MyHubCacheBTree.FindNode(TheHub.LastSeenOld)
             If MyNode Is Nothing Then Exit Sub
             If MyNode.Items.Count = 1 Then
-                MyHubCacheBTree.Remove(TheHub.LastSeen)
+                MyHubCacheBTree.Remove(TheHub.LastSeenOld)
                 Exit Sub
             End If
             For TheInt As Integer = 0 To MyNode.Items.Count - 1
@@ -712,10 +694,13 @@ Public Class ClassHubCache
         ' skips the date entirely. A file saved more than MaxConHubsDays (2) days ago is
         ' discarded. For example, one saved 3 days ago fails 3 <= 2.
         If Not ConnectHubsFile.Length = 0 Then
-            If TheReader.ReadInt32 = HubCacheVersion Then
-                Dim FileSaveDate As TimeSpan = Now.Subtract(DateTime.Parse(TheReader.ReadString))
-                If FileSaveDate.TotalDays <= MaxConHubsDays Then GoTo Process
-            End If
+            Try
+                If TheReader.ReadInt32 = HubCacheVersion Then
+                    Dim FileSaveDate As TimeSpan = Now.Subtract(DateTime.Parse(TheReader.ReadString))
+                    If FileSaveDate.TotalDays <= MaxConHubsDays Then GoTo Process
+                End If
+            Catch ex As Exception
+            End Try
             TheReader.Close()
             ConnectHubsFile.Close()
             TheReader = Nothing
