@@ -254,7 +254,7 @@ Namespace SearchResults
                     If SortCriteria = EnumSortCriteria.Sources Or SortCriteria = EnumSortCriteria.Availability Then RepositionNeeded = True
                     .Sources += 1
                     If Int32.Parse(TheSearchResult.UploadSpeed.ToString) > .Speed Then
-                        If SortCriteria = EnumSortCriteria.Availability Then RepositionNeeded = True
+                        If SortCriteria = EnumSortCriteria.Availability Or SortCriteria = EnumSortCriteria.Speed Then RepositionNeeded = True
                         .Speed = Int32.Parse(TheSearchResult.UploadSpeed.ToString)
                         .SpeedStr = Util.FriendlySpeed(.Speed, False)
                     End If
