@@ -221,7 +221,11 @@ Public Class ClassPacketMaker
         If Header.ControlByte.Len_Len > 0 Then
             Len = BitConverter.GetBytes(Header.Length)
             If System.BitConverter.IsLittleEndian = Header.ControlByte.be_BigEndian Then
-                Array.Reverse(Len, 0, Len.Length)
+                If System.BitConverter.IsLittleEndian Then
+                    Array.Reverse(Len, 0, Header.ControlByte.Len_Len)
+                Else
+                    Array.Reverse(Len, 0, Len.Length)
+                End If
             End If
         End If
         'now the NameString is easy
@@ -580,6 +584,7 @@ Public Class ClassPacket
         'IP endpoints always contain IPV4 addresses, which are 32-bits (4 bytes).
         Dim TempPayload(0 To 3) As Byte
         Array.Copy(PayLoad, PayLoadIdx, TempPayload, 0, 4)
+        PayLoadIdx += 4
         Dim RetVal As String = TempPayload(0).ToString + "." + TempPayload(1).ToString + "." + TempPayload(2).ToString + "." + TempPayload(3).ToString
         Return RetVal
 
@@ -604,6 +609,7 @@ Public Class ClassPacket
         'Wow, we get a GUID to work with for free...
         Dim TempPayload(0 To 15) As Byte
         Array.Copy(PayLoad, PayLoadIdx, TempPayload, 0, 16)
+        PayLoadIdx += 16
         Dim RetVal As New System.Guid(TempPayload)
         Return RetVal
 
@@ -720,7 +726,7 @@ Public Class ClassPacket
     End Function
 
     Private Function GetUTCUNIXTime(ByVal MyDateTime As DateTime) As Integer
-        Return CInt((System.DateTime.UtcNow.Ticks - Ticks1970) / 10000000)
+        Return CInt((MyDateTime.ToUniversalTime().Ticks - Ticks1970) / 10000000)
     End Function
 
     Private Function GetLocalDateTime(ByVal UTCUNIXTime As Integer) As DateTime
