@@ -70,14 +70,16 @@ Public Class ConnectionThrottle
             Return False
         End If
 
-        ' reset wait time
-        LastOpenTime = Now
-        DidOpen = True
-
         ' Connecting and downloading sources share one limit: with a limit of 4, two of each
         ' blocks another connection.
-        Return MyStatus.ConnectingSources + MyStatus.DownloadingSources < MaxOpenConnections And _
-            MyStatus.QueuedSources < MaxQueuedConnections
+        If MyStatus.ConnectingSources + MyStatus.DownloadingSources < MaxOpenConnections And _
+            MyStatus.QueuedSources < MaxQueuedConnections Then
+            ' reset wait time
+            LastOpenTime = Now
+            DidOpen = True
+            Return True
+        End If
+        Return False
     End Function
 
 
