@@ -554,7 +554,11 @@ Namespace Transfers.Downloads
                         DoAbort(SourceStatesEnum.Dead)
                         Exit Sub
                     End If
-                    ResponseInfo.ContentLength = Long.Parse(TheResponseStruct.Headers.Get("Content-Length"))
+                    If TheResponseStruct.Headers.Get("Content-Length") Is Nothing Then
+                        ResponseInfo.ContentLength = (TheContentRange.High - TheContentRange.Low) + 1
+                    Else
+                        ResponseInfo.ContentLength = Long.Parse(TheResponseStruct.Headers.Get("Content-Length"))
+                    End If
                     ResponseInfo.TheContentRange = TheContentRange
                     ResponseInfo.ResponseStream = TheResponseStruct.ResponseStream
                     If MySize = -1 Then
@@ -717,6 +721,12 @@ Namespace Transfers.Downloads
                     End If
                     DebugWrite("Good Response, Download THEX")
 
+                    If TheResponseStruct.Headers("Content-Length") Is Nothing Then
+                        DebugWrite("Content-Length is nothing, abort")
+                        MyStatus.RemoveConnecting()
+                        DoAbort(SourceStatesEnum.Dead)
+                        Exit Sub
+                    End If
                     ResponseInfo.ContentLength = Long.Parse(TheResponseStruct.Headers("Content-Length"))
                     ResponseInfo.ResponseStream = TheResponseStruct.ResponseStream
                     MyState = MyStatesEnum.DownloadFile
@@ -979,8 +989,8 @@ Namespace Transfers.Downloads
                     MySource.MySpeed.EndedDownload()
                     MyPartMan.RemoveGetting(ResponseInfo.GettingRange) 'Ok, the asking for more parts stuff is done
                     If Not DownloadFileInfo.ReadBytes = 0 Then 'We actually read at least 1 byte
-                        If Not ResponseInfo.GettingRange Is Nothing Then
-                            MyPartMan.AddGot(New SetRange(ResponseInfo.GettingRange.Low, ResponseInfo.GettingRange.Low + (DownloadFileInfo.ReadBytes - 1)))
+                        If Not ResponseInfo.GettingRange Is Nothing AndAlso DownloadFileInfo.WritePos > ResponseInfo.GettingRange.Low Then
+                            MyPartMan.AddGot(New SetRange(ResponseInfo.GettingRange.Low, DownloadFileInfo.WritePos - 1))
                         End If
                         MySource.MySpeed.CalculateSpeed(DownloadFileInfo.ReadBytes)
                     End If
