@@ -211,6 +211,9 @@ Namespace Transfers.Downloads
                 If QueuedSources = 0 Then
                     LowestQueuePosition = Int32.MaxValue
                     LowestQueueLength = Int32.MaxValue
+                Else
+                    LowestQueuePosition = CType(QueuePositions(0), QueueItem).Position
+                    LowestQueueLength = CType(QueuePositions(0), QueueItem).Length
                 End If
             End If
 
