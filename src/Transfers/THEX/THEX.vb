@@ -214,6 +214,7 @@ Public Class THEX
 
         If TTRTree Is Nothing Then
             Dim fStream As Stream = TheFile.BaseFileStream.GetFileStream()
+            Try
             TTRTree = New Hash.Tiger.Tree(fStream.Length, fStream)
 
             ' Set its root hash if we know it
@@ -222,9 +223,11 @@ Public Class THEX
             ' Hash the file
             If Not (TTRTree.Hash) Then Return Nothing
 
+            Finally
             ' Hashing has probably taken a long time.  Clean up our
             ' file handle.
             fStream.Close()
+            End Try
             fStream = Nothing
         End If
         Dim ValidTiger As IO.MemoryStream = TTRTree.GetValidHashes(TheDepth)
