@@ -161,10 +161,16 @@ Public Class Status
     ''' This runs even within the one-second window. It also restarts that window.
     ''' </summary>
     Public Sub ProcessForce()
-        LastProcess = Now
-        If StatusWasChanged Then
-            RaiseEvent StatusChanged(GetCurrentStatus)
+        Dim Changed As Boolean
+        Dim TheStatus As String = ""
+        SyncLock Me
+            LastProcess = Now
+            Changed = StatusWasChanged
             StatusWasChanged = False
+            If Changed Then TheStatus = GetCurrentStatus()
+        End SyncLock
+        If Changed Then
+            RaiseEvent StatusChanged(TheStatus)
         End If
     End Sub
 
