@@ -81,7 +81,7 @@ Public Class Discovery
         ' Help sits at the top right, level with the label rather than below the list.
         MyHelp.Location = New Point(MyDiscoveryList.Right - MyHelp.Width, Scale.Y(2))
 
-        MyAdd.Location = New Point(MyDiscoveryList.Left, MyDiscoveryList.Bottom + Scale.X(4))
+        MyAdd.Location = New Point(MyDiscoveryList.Left, MyDiscoveryList.Bottom + Scale.Y(4))
         MyAdd.Size = New Size(Scale.X(75), Scale.Y(20))
 
         MyRemove.Location = New Point(MyAdd.Right + Scale.X(2), MyAdd.Top)
