@@ -31,7 +31,7 @@ Public Class SettingsNetwork
         MyPanel.Controls.Add(LabelPort)
         MyPort = New NumericUpDown
         MyPort.Minimum = 0
-        MyPort.Maximum = 32767
+        MyPort.Maximum = 65535
         AddHandler MyPort.ValueChanged, AddressOf Change
         MyPanel.Controls.Add(MyPort)
 
