@@ -235,6 +235,11 @@ Namespace UIHelpers
                         If MsgBox("That folder does not exist, would you like to create it?", MsgBoxStyle.YesNo, "DalbeBex Pro") = MsgBoxResult.Yes Then
                             IO.Directory.CreateDirectory(NewFolder)
                         Else
+                            If MyFolderComboBox.Items.Count > 1 Then
+                                MyFolderComboBox.SelectedIndex = 1
+                            Else
+                                MyFolderComboBox.SelectedIndex = -1
+                            End If
                             Exit Sub
                         End If
                     End If
