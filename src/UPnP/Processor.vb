@@ -153,19 +153,23 @@ Public Class Processor
 				MyDevice = MyDevices.Item(I)
 
 				If Not TheNewPort = MyPort And Not MyPort = -1 Then
+					MyCallbacks.PortMappingDeletedEvent.Reset()
 					DeletePortMapping(MyDevice.ServicePtr, CType(MyPort, UInt16), "TCP")
 					RunEventTimer()
 					MyCallbacks.PortMappingDeletedEvent.WaitOne()
 					EventTimer.Dispose()
+					MyCallbacks.PortMappingDeletedEvent.Reset()
 					DeletePortMapping(MyDevice.ServicePtr, CType(MyPort, UInt16), "UDP")
 					RunEventTimer()
 					MyCallbacks.PortMappingDeletedEvent.WaitOne()
 					EventTimer.Dispose()
 				End If
+				MyCallbacks.PortMappingAddedEvent.Reset()
 				AddPortMapping(MyDevice.ServicePtr, CType(TheNewPort, UInt16), "TCP", MyDevice.InterfaceToHost, "DalbeBex Pro")
 				RunEventTimer()
 				MyCallbacks.PortMappingAddedEvent.WaitOne()
 				EventTimer.Dispose()
+				MyCallbacks.PortMappingAddedEvent.Reset()
 				AddPortMapping(MyDevice.ServicePtr, CType(TheNewPort, UInt16), "UDP", MyDevice.InterfaceToHost, "DalbeBex Pro")
 				RunEventTimer()
 				MyCallbacks.PortMappingAddedEvent.WaitOne()
@@ -197,10 +201,12 @@ Public Class Processor
 				For I As Integer = 0 To MyDevices.Count - 1
 					MyDevice = MyDevices.Item(I)
 
+					MyCallbacks.PortMappingDeletedEvent.Reset()
 					DeletePortMapping(MyDevice.ServicePtr, CType(MyPort, UInt16), "TCP")
 					RunEventTimer()
 					MyCallbacks.PortMappingDeletedEvent.WaitOne()
 					EventTimer.Dispose()
+					MyCallbacks.PortMappingDeletedEvent.Reset()
 					DeletePortMapping(MyDevice.ServicePtr, CType(MyPort, UInt16), "UDP")
 					RunEventTimer()
 					MyCallbacks.PortMappingDeletedEvent.WaitOne()
@@ -434,7 +440,9 @@ Public Class Callbacks
 
         Dim MyDevice As Device = MyProcessor.MyDevices.FindByService(CType(UPNPService, IntPtr))
 
-        MyDevice.ExternalIP = NewExternalIPAddress
+        If MyDevice IsNot Nothing Then
+            MyDevice.ExternalIP = NewExternalIPAddress
+        End If
 
     End Sub
 
@@ -453,7 +461,7 @@ Public Class Callbacks
 
 		Dim MyDevice As Device = MyProcessor.MyDevices.FindByDevice(CType(Device, IntPtr))
 
-        MyProcessor.MyDevices.Remove(MyDevice)
+        If MyDevice IsNot Nothing Then MyProcessor.MyDevices.Remove(MyDevice)
 
     End Sub
 
