@@ -15,7 +15,7 @@ Public Class Power
         Dim SPC As SYSTEM_POWER_STATUS
 
         SPC = New SYSTEM_POWER_STATUS
-        GetSystemPowerStatusEx(SPC)
+        GetSystemPowerStatusEx(SPC, True)
         Return SPC
     End Function
 
@@ -44,7 +44,7 @@ Public Class Power
     End Sub
 
     <DllImport("coredll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Private Shared Function GetSystemPowerStatusEx(ByRef lpSystemPowerStatus As SYSTEM_POWER_STATUS) As Int32
+    Private Shared Function GetSystemPowerStatusEx(ByRef lpSystemPowerStatus As SYSTEM_POWER_STATUS, ByVal fUpdate As Boolean) As Int32
     End Function
 End Class
 
