@@ -35,6 +35,10 @@ Module Process
     Private Function GetLastError() As Int32
     End Function
 
+    <DllImport("CoreDll.dll")> _
+    Private Function CloseHandle(ByVal hObject As IntPtr) As Int32
+    End Function
+
 
     '2006-10-29 - changed to have proc info as a default value
     Public Function CreateProcess(ByVal ExeName As String, Optional ByVal CmdLine As String = "", Optional ByVal PI As ProcessInfo = Nothing) As Boolean
@@ -42,6 +46,7 @@ Module Process
         Dim ReturnValue As Int32
         ' Startup information is passed as a zeroed 128-byte buffer.
         si = New Byte(127) {}
+        Dim OwnsPI As Boolean = (PI Is Nothing)
         If PI Is Nothing Then
             PI = New ProcessInfo
         End If
@@ -58,6 +63,10 @@ Module Process
                                    IntPtr.Zero, _
                                    si, _
                                    PI)
+        If ReturnValue <> 0 AndAlso OwnsPI Then
+            CloseHandle(PI.hThread)
+            CloseHandle(PI.hProcess)
+        End If
         Return ReturnValue <> 0
 
     End Function
