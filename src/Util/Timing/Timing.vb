@@ -2,19 +2,18 @@ Namespace Util.Timing
 
 Module Timing
     ''' <summary>
-    ''' Handles a tick counter that wraps and restarts from zero. Moving T1 back by MaxValue+1 keeps
-    ''' T2 - T1 as elapsed time. Example: T1 = MaxValue-10 and T2 = 5 give T1 = -11 and 16 ms
-    ''' elapsed.
+    ''' Handles a tick counter that wraps from MaxValue to MinValue. On a wrap, T2 becomes the
+    ''' elapsed time and T1 becomes zero, so T2 - T1 stays the elapsed time. Example:
+    ''' T1 = MaxValue-10 and T2 = MinValue+5 give T1 = 0, T2 = 16 and 16 ms elapsed.
     ''' </summary>
     Public Sub NormalizeSysTicks(ByRef T1 As Int32, ByRef T2 As Int32)
         If T2 < T1 Then
-            'the maximum T2 can be is system ticks since StartTime
-            'so lets take T1 + t2 where t2 is system ticks after
-            'the wrap around. Then since only time since start is
-            'wanted instead of ticks since start, then the negative
-            'of t1 will be the comparison value on T2
-            T1 -= Int32.MaxValue
-            T1 -= 1
+            'the counter passed MaxValue and went on from MinValue,
+            'so the ticks since T1 are T2 - T1 plus the full range
+            'of the counter. Only time since start is wanted, so
+            'T2 carries the elapsed time, at most MaxValue, and T1 is set to zero
+            T2 = CInt(Math.Min(CLng(T2) - CLng(T1) + CLng(UInt32.MaxValue) + 1L, Int32.MaxValue))
+            T1 = 0
         End If
     End Sub
 
@@ -30,8 +29,8 @@ Module Timing
     End Function
 
     ''' <summary>
-    ''' Sums in Int64 so the addition cannot overflow, then wraps past MaxValue the same way
-    ''' NormalizeSysTicks expects. Example: MaxValue + 5 gives 4.
+    ''' Sums in Int64 so the addition cannot overflow, then wraps past MaxValue on to MinValue, as
+    ''' the tick counter does and NormalizeSysTicks expects. Example: MaxValue + 5 gives MinValue + 4.
     ''' </summary>
     Public Function Add(ByVal T1MS As Int32, ByVal T2MS As Int32) As Int32
         Dim T1 As Int64
@@ -41,7 +40,7 @@ Module Timing
         T2 = T2MS
         TTotal = T1 + T2
         If TTotal > Int32.MaxValue Then
-            TTotal -= Int32.MaxValue
+            TTotal -= UInt32.MaxValue
             TTotal -= 1
         End If
         Return TTotal
