@@ -57,7 +57,7 @@ Partial Public Class DownloadHelper
     Public Sub Resize()
         With MyForm.LabelDownloads
             .Location = New Point(Scale.X(4), Scale.Y(4))
-            .Size = New Size(Scale.X(200), Scale.X(16))
+            .Size = New Size(Scale.X(200), Scale.Y(16))
         End With
         Dim ed As New Controls.AdvListView.EntryDefinition(Scale.Y(30))
         Dim width As Integer = MyForm.PanelDownloads.Width - Scale.X(27)
