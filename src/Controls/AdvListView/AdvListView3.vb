@@ -141,7 +141,7 @@ Public Class AdvListView3
                     MyItemYoffsets.Add(NewItem)
 
                     If ListSeparatorProp = True Then
-                        GX.FillRectangle(New SolidBrush(Color.LightGray), 1, MyRect.Bottom + ItemMarginYProp, Me.ClientSize.Width - MyScrollBar.Width, _Module.Scale.Y(1))
+                        GX.FillRectangle(Brushes.LightGray, 1, MyRect.Bottom + ItemMarginYProp, Me.ClientSize.Width - MyScrollBar.Width, _Module.Scale.Y(1))
                         MyRect.Y = MyRect.Y + _Module.Scale.Y(1)
                     End If
 
@@ -164,10 +164,11 @@ Public Class AdvListView3
         End If
         ' One nested 1 pixel rectangle per scaled pixel, so the border is Scale.X(1) pixels thick.
         For X As Integer = 0 To _Module.Scale.X(1) - 1
-            GX.DrawRectangle(New Pen(Color.Black), 0 + X, 0 + X, Me.ClientSize.Width - (X * 2) - 1, Me.ClientSize.Height - (X * 2) - 1)
+            GX.DrawRectangle(Pens.Black, 0 + X, 0 + X, Me.ClientSize.Width - (X * 2) - 1, Me.ClientSize.Height - (X * 2) - 1)
         Next
 
         e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap, 0, 0)
+        GX.Dispose()
         MyBase.OnPaint(e)
     End Sub
 
@@ -209,7 +210,7 @@ Public Class AdvListView3
             ' When scrolled so far that fewer than ItemsPerScreen - 1 items remain below the top,
             ' pull the top back to that bound. Setting ScrollIndex drops the cache and
             ' invalidates, so another paint follows this one.
-            If MyEntries.TotalCount - MyEntries.TopIndex < MyEntries.ItemsPerScreen - 1 Then ScrollIndex = MyEntries.TotalCount - MyEntries.ItemsPerScreen + 1
+            If MyEntries.TotalCount - MyEntries.TopIndex < MyEntries.ItemsPerScreen - 1 Then ScrollIndex = Math.Max(0, MyEntries.TotalCount - MyEntries.ItemsPerScreen + 1)
 
             ' Each scroll bar property is written only when it differs, because this runs on every
             ' paint.
