@@ -64,6 +64,7 @@ Public Class AdvButton
         DrawButtonText(g)
 
         e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap(), 0, 0)
+        g.Dispose()
 
         MyBase.OnPaint(e)
     End Sub
