@@ -210,7 +210,10 @@ Namespace Controls
             ' The picture is drawn before the text so the text sits on top.
             If Not BackPictureProp.Picture Is Nothing Then Me.PaintBackPicture(GX)
             Me.PaintText(GX, New Point(0, 0))
-            If DoubleBuffered Then e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap, 0, 0)
+            If DoubleBuffered Then
+                e.Graphics.DrawImage(_Module.BackBuffer.GetBitmap, 0, 0)
+                GX.Dispose()
+            End If
             ' Raises Paint after the label is drawn, so handlers draw over it.
             MyBase.OnPaint(e)
         End Sub
