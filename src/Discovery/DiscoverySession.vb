@@ -105,6 +105,7 @@ Public Class DiscoverySession
             Do
                 Threading.Thread.Sleep(500)
             Loop Until ResponseDone = True Or Quit = True
+            If pWebResponse IsNot Nothing AndAlso pWebResponse IsNot WebResponse Then pWebResponse.Close()
         End Try
     End Sub
     Private Function URLencode(ByVal EncodeString As String) As String
