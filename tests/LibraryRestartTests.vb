@@ -29,7 +29,20 @@ Public Class LibraryRestartTests
             PickFolder(Form, Array.IndexOf(FolderBox(Form), Root))
             Assert.True(WaitFor(Function() ListedFiles(Form).SequenceEqual({"one.txt 3B", "two.bin 2KB"})))
 
-            ' A folder that is not there is made when the user agrees; a trailing separator goes.
+            ' A folder that is not there is left unmade when the user declines, and the box moves
+            ' off "Add New Folder..."; it is made when the user agrees; a trailing separator goes.
+            PickFolder(Form, 0)
+            Answer(Form, "OK")
+            Dialog = PathDialog(Form)
+            Program.OnUI(Form, Sub() Dialog.Text = Made)
+            Tap(Form, DialogButton(Dialog, "Ok"))
+            Assert.Contains("does not exist", Answer(Form, "No"))
+            Assert.True(WaitFor(Function()
+                                    Dim Index As Integer
+                                    Program.OnUI(Form, Sub() Index = Form.ComboBoxLibFolders.SelectedIndex)
+                                    Return Index <> 0
+                                End Function))
+            Assert.False(IO.Directory.Exists(Made))
             PickFolder(Form, 0)
             Answer(Form, "OK")
             Dialog = PathDialog(Form)

@@ -162,6 +162,20 @@ Public Class NetworkTests
             Dim Kept As New ClassHubCache
             Assert.Equal(1, Kept.GetConnectionCacheHubCount)
             Assert.True(Kept.IsIPInCache(EP(HubAt).Address))
+
+            ' A hub filed beside another stays filed once as its time changes, and goes once removed.
+            Dim Before As Integer = Kept.GetHubList().Length
+            Dim Seen As Date = Now
+            Dim A As New ClassHubCacheEntree With {.HostEndPoint = EP("127.0.9.1:6346"), .LastSeen = Seen}
+            Kept.AddOrUpdateHub(A)
+            Kept.AddOrUpdateHub(New ClassHubCacheEntree With {.HostEndPoint = EP("127.0.9.2:6346"), .LastSeen = Seen})
+            A.LastSeen = Seen.AddSeconds(1)
+            Kept.AddOrUpdateHub(A)
+            Kept.AddOrUpdateHub(A)
+            Assert.Equal(Before + 2, Kept.GetHubList().Length)
+            A.LastSeen = Seen.AddSeconds(2)
+            Kept.RemvoeHub(A.HostEndPoint.Address)
+            Assert.Equal(Before + 1, Kept.GetHubList().Length)
         End Using
     End Sub
 
@@ -264,7 +278,7 @@ Public Class NetworkTests
         Dim Form As FormMain = Program.Start()
         Dim Values As Func(Of Decimal()) = Function() Form.PanelSettingsNetwork.Controls.OfType(Of NumericUpDown).Select(Function(N) N.Value).ToArray()
         Dim OldPort As Integer = CInt(Values()(0))
-        Dim NewPort As Integer = If(OldPort = 23456, 23457, 23456)
+        Dim NewPort As Integer = If(OldPort = 43456, 43457, 43456)
         Dim Apply As Action(Of Integer, Integer, Integer, Boolean) =
             Sub(Port, Hubs, FWHubs, Compat)
                 Program.OnUI(Form, Sub()

@@ -60,6 +60,18 @@ Public Class PacketTests
     End Sub
 
     <Fact>
+    Public Sub PayloadFieldsAreReadInTurnAndATimeIsTheOneGiven()
+        Dim P As New ClassPacket("QA")
+        Dim Node As Guid = Guid.NewGuid
+        P.AddPayloadGUID(Node)
+        P.AddPayloadBytes(New Byte() {10, 0, 0, 1})
+        P.AddPayloadUnixUTCTime(New DateTime(2020, 1, 1, 0, 0, 0, DateTimeKind.Utc))
+        Assert.Equal(Node, P.GetPayloadGUID())
+        Assert.Equal("10.0.0.1", P.GetPayloadIP())
+        Assert.Equal(1577836800, P.GetPayloadInteger())
+    End Sub
+
+    <Fact>
     Public Sub APacketIsReadOnlyWhenWhollyThereItsPayloadFollowsTheChildrenAndAChildCannotOutgrowIt()
         Dim QA As New ClassPacket("QA")
         Dim Search As Guid = Guid.NewGuid

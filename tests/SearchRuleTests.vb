@@ -150,7 +150,11 @@ Public Class SearchRuleTests
         BySources.Add(R("nameless", 0, "10.0.0.1:1"))
         Assert.Equal(6, BySources.GetResultGroupCount)
         Assert.Equal({"alpha", "beta", "delta", "gamma"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.FileName)))
-        Assert.Equal({"alpha", "gamma", "beta", "delta"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Speed)))
+        Dim BySpeed As ClassSearchResultsUIDispatcher = Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Speed)
+        Assert.Equal({"alpha", "gamma", "beta", "delta"}, Order(BySpeed))
+        ' A faster source moves its group up.
+        BySpeed.Add(R("delta", 4, "10.0.0.2:1", Speed:=2000))
+        Assert.Equal({"delta", "alpha", "gamma", "beta"}, Order(BySpeed))
         ' Not fake first, then neither firewalled nor busy, then more sources.
         Assert.Equal({"beta", "alpha", "gamma", "delta"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Availability)))
         Assert.Equal({"delta", "alpha", "beta", "gamma"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Size)))

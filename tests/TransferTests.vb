@@ -305,6 +305,14 @@ Public Class TransferTests
                 For I As Integer = 1 To Times.Length - 1
                     Assert.True(Times(I) - Times(I - 1) >= 2, "polled after " & (Times(I) - Times(I - 1)) & " s")
                 Next
+
+                ' Once the first in the queue leaves, the next one's place is shown.
+                Dim Queue As New Transfers.Downloads.Status
+                Dim First As New Transfers.Downloads.Source(Nothing, Now)
+                Queue.AddQueued(First, 2, 3)
+                Queue.AddQueued(New Transfers.Downloads.Source(Nothing, Now), 5, 9)
+                Queue.RemoveQueued(First)
+                Assert.Equal({5, 9}, {Queue.LowestQueuePosition, Queue.LowestQueueLength})
             Finally
                 Program.Quit(Form)
             End Try
