@@ -13,7 +13,7 @@ hub="$here/stubs/Hub/bin/Release/net48/Hub.exe"
 [ -f "$app/DalbeBex.exe" ] || dotnet build "$here/src/DalbeBex.vbproj" -c Release -nologo -v q
 [ -f "$cache" ] || dotnet build "$here/stubs/WebCache/WebCache.vbproj" -c Release -nologo -v q
 [ -f "$hub" ] || dotnet build "$here/stubs/Hub/Hub.vbproj" -c Release -nologo -v q
-# --copy NAME: one of several copies, each on an address of its own (GAPS.md section 8), as root.
+# --copy NAME: one of several copies, each on an address of its own (a copy will not download from its own), as root.
 # A copy runs in the network namespace dalbebex-NAME from the app folder copies/NAME (the built
 # files copied in; its settings, shares and downloads its own), joined by a veth pair to a bridge
 # in the namespace dalbebex-lan (10.77.0.1/24), where the hub (10.77.0.1:6346) and the web cache

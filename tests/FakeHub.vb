@@ -3,8 +3,8 @@ Imports System.Net.Sockets
 Imports DalbeBex
 
 ''' <summary>
-''' A G2 hub played by a test, on loopback: it takes one leaf, answers its handshake as GAPS.md
-''' section 8 says, keeps the packets the leaf sends, sends it packets, and rebuilds the leaf's query
+''' A G2 hub played by a test, on loopback: it takes one leaf, answers its handshake as a G2 hub
+''' does, keeps the packets the leaf sends, sends it packets, and rebuilds the leaf's query
 ''' table from its QHT packets. Packets are read and written with the program's own parser and
 ''' maker.
 ''' </summary>

@@ -146,7 +146,7 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub HashingGivesTheSha1AndTigerTreeRootOfEachFile()
-        ' The Tiger tree roots of GAPS.md section 2 for the same bytes.
+        ' The known Tiger tree roots of these bytes.
         Dim Roots As New Dictionary(Of String, String) From {
             {"empty.dat", "LWPNACQDBZRYXW3VHJVCJ64QBZNGHOHHHZWCLNQ"},
             {"a1024.dat", "L66Q4YVNAFWVS23X2HJIRA5ZJ7WXR3F26RSASFA"},
