@@ -422,7 +422,7 @@ Public Class ClassConnectionSession
             End If
 
             Dim StartDateTime As DateTime = Now()
-            Dim DroppingPackets As Boolean
+            Dim TimeUp As Boolean
 
             Do
                 DidProcessPacket = False
@@ -490,13 +490,13 @@ Public Class ClassConnectionSession
                 Dim DateNow As DateTime = Now()
                 Dim DateSpan As TimeSpan = DateNow.Subtract(StartDateTime)
 
-                ' Despite its name, DroppingPackets only ends this loop after more than 1000 ms.
+                ' TimeUp ends this loop after more than 1000 ms.
                 ' With 24000 or more bytes waiting on the socket, the loop keeps going.
-                If DateSpan.TotalMilliseconds > MaxPacketProcessing And AvailableData < NeverTimeoutOnPacketDropThreshold Then DroppingPackets = True
+                If DateSpan.TotalMilliseconds > MaxPacketProcessing And AvailableData < NeverTimeoutOnPacketDropThreshold Then TimeUp = True
                 If WritePosition = ReadPosition Then DidProcessPacket = False
 
 
-            Loop Until DroppingPackets Or WritePosition = ReadPosition
+            Loop Until TimeUp Or WritePosition = ReadPosition
 
             ' When the buffer is drained, the next receive starts at offset 0, so no compaction is
             ' needed.
@@ -514,7 +514,7 @@ Public Class ClassConnectionSession
 
             ' False asks the caller to come back at once, because data is pending or the time
             ' limit cut the loop short.
-            If AvailableData > 0 Or DroppingPackets Then Return False
+            If AvailableData > 0 Or TimeUp Then Return False
 
             Return True
 

@@ -368,7 +368,7 @@ Public Class ClassG2ConnectionService
             If ConnectedSessions > ConnectionsNeededTemp Then
                 Dim RemoveIndex As New ArrayList(5)
                 Dim CurrentRemoveSession As ClassConnectionSession = Nothing
-                Dim HighestScore As Single = Single.MaxValue
+                Dim LowestScore As Single = Single.MaxValue
                 Dim Score As Single
                 ' Runs once for each connection above the target, e.g. 5 connected against 3
                 ' needed gives two passes.
@@ -384,9 +384,9 @@ Public Class ClassG2ConnectionService
                             ' The score is QuerySuccessRate (0 to 1) plus 100 when
                             ' IsReliableCalculated, so a reliable hub at 0.5 scores 100.5.
                             Score += TempConnectionSession.MySearchPerformance.QuerySuccessRate
-                            If Score <= HighestScore Then
+                            If Score <= LowestScore Then
                                 CurrentRemoveSession = TempConnectionSession
-                                HighestScore = Score
+                                LowestScore = Score
                             End If
                         End If
                     Next
@@ -395,7 +395,7 @@ Public Class ClassG2ConnectionService
                         ' the list on a later run, once it reports Disconnected.
                         CurrentRemoveSession.Quit()
                         RemoveIndex.Add(CurrentRemoveSession)
-                        HighestScore = Single.MaxValue
+                        LowestScore = Single.MaxValue
                         CurrentRemoveSession = Nothing
                     End If
                 Next

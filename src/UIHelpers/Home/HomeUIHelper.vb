@@ -136,12 +136,12 @@ Public Class Home
       MyForm.PanelWelcome.Visible = False
       ' Stored as "False" so Boolean.Parse leaves the welcome screen out at the next start.
       Core.SettingsService.ReadWrite("Welcome.Show", False.ToString)
-      ' Despite its name, this is the Home area, the root's first sub-area.
-      Dim GoArea As UIHelpers.Go.Area = DirectCast(MyForm.GoHelper.MyGoArea.SubAreas(0), UIHelpers.Go.Area)
-      Dim SummaryArea As UIHelpers.Go.Area = DirectCast(GoArea.SubAreas(1), UIHelpers.Go.Area)
+      ' The Home area, the root's first sub-area.
+      Dim HomeArea As UIHelpers.Go.Area = DirectCast(MyForm.GoHelper.MyGoArea.SubAreas(0), UIHelpers.Go.Area)
+      Dim SummaryArea As UIHelpers.Go.Area = DirectCast(HomeArea.SubAreas(1), UIHelpers.Go.Area)
       ' Replaces Home in place with a leaf that holds the summary panel, keeping it first under
       ' the root. Its FullName stays "/Go/Home".
-      MyForm.GoHelper.MyGoArea.SubAreas(0) = New UIHelpers.Go.Area("Home", SummaryArea.Panel, GoArea.Parent)
+      MyForm.GoHelper.MyGoArea.SubAreas(0) = New UIHelpers.Go.Area("Home", SummaryArea.Panel, HomeArea.Parent)
       ' Rebuilds the menu so the Welcome and Summary entries under Home disappear.
       MyForm.GoHelper.UpdateAreas()
       MyForm.GoHelper.SwitchToArea(DefaultAreas.Areas.Home)
