@@ -10,7 +10,7 @@ Namespace Hash.Tiger
 	Public Class Native
 		Implements IDisposable
 		''' <summary>
-		''' Tiger digests are 24 bytes. GetHash allocates its buffer with ReDim TheHash(23), which
+		''' Tiger digests are 24 bytes. GetHash allocates its buffer with ReDim TheHash(TIGERSIZE - 1), which
 		''' is the same length.
 		''' </summary>
 		Private Const TIGERSIZE As Byte = 24
@@ -89,7 +89,7 @@ Namespace Hash.Tiger
 			' The digest is computed once. Data passed to UpdateHash after the first GetHash does
 			' not change the result until Reset is called.
 			If MyHash Is Nothing Then
-				ReDim TheHash(23)
+				ReDim TheHash(TIGERSIZE - 1)
 				Call DLL.TigerTreeDLL.tt_digest(MyContext, TheHash)
 				MyHash = TheHash
 				Return TheHash

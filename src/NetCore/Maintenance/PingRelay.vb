@@ -17,7 +17,7 @@ Namespace NetCore.Maintenance
         End Sub
 
         Public Sub UDPRelayCheck()
-            If GotCount < 5 And CurrentRetryCount < 3 Then
+            If GotCount < Minimum And CurrentRetryCount < RetryCount Then
                 If Now.Subtract(LastCheck).TotalMilliseconds > TimeoutMS Then
                     'Check to make sure we are not firewalled
                     IsChecking = True
@@ -51,7 +51,7 @@ Namespace NetCore.Maintenance
 
             ' Failure is declared only after the third send has also had its full 30000 ms to
             ' collect relays.
-            If GotCount < 5 And CurrentRetryCount >= 3 And Now.Subtract(LastCheck).TotalMilliseconds > TimeoutMS Then
+            If GotCount < Minimum And CurrentRetryCount >= RetryCount And Now.Subtract(LastCheck).TotalMilliseconds > TimeoutMS Then
                 DebugWrite.Invoke("ConMaintenance", "PING RELAY Failure, Firewalled")
                 NetworkCore.CanGetUDP = False
                 IsChecking = False
@@ -59,7 +59,7 @@ Namespace NetCore.Maintenance
                 ' Backdating by TimeoutMS means the next round's 30000 ms check passes only after
                 ' RetryMS, so the next check starts 600000 ms from now.
                 LastCheck = Now.AddMilliseconds(RetryMS).Subtract(TimeSpan.FromMilliseconds(TimeoutMS))
-            ElseIf GotCount >= 5 Then
+            ElseIf GotCount >= Minimum Then
                 DebugWrite.Invoke("ConMaintenance", "PING RELAY Success, Not-Firewalled")
                 NetworkCore.CanGetUDP = True
                 IsChecking = False

@@ -82,7 +82,7 @@ Public Class THEX
         ' The first record must not end the message, because the tree record has to follow it.
         If Record.EndOfMessage Then Return New THEXResultStruct(False)
         'THEX XML should have been sent with absolute URI as id
-        If Record.TypeFormat <> &H10 Then Return New THEXResultStruct(False)
+        If Record.TypeFormat <> dime.TypeFormatEnum.MediaType Then Return New THEXResultStruct(False)
         If Record.Type <> "text/xml" Then Return New THEXResultStruct(False)
         Dim XMLStream As Stream = Record.BodyStream
         Dim xmlResult As THEXResultStruct = ParseXML(XMLStream)
@@ -102,7 +102,7 @@ Public Class THEX
         ' The tree record's id must equal the uri attribute of the XML. That is what ties the two
         ' records together.
         If Record.Id.AbsoluteUri <> xmlResult.TheUri Then Return New THEXResultStruct(False)
-        If Record.TypeFormat <> &H20 Then Return New THEXResultStruct(False)
+        If Record.TypeFormat <> dime.TypeFormatEnum.AbsoluteUri Then Return New THEXResultStruct(False)
         If Record.Type <> "http://open-content.net/spec/thex/breadthfirst" Then Return New THEXResultStruct(False)
         Dim TheBytes As New BinaryReader(Record.BodyStream)
         xmlResult.TheTTree = TheBytes.ReadBytes(Record.ContentLength)
@@ -252,7 +252,7 @@ Public Class THEX
         TheXML = Nothing
         ' XmlTextWriter with Encoding.UTF8 writes a 3-byte byte order mark first. It is skipped so
         ' the record holds only the XML.
-        TheRecord = TheWriter.NewRecord(Nothing, "text/xml", CType(&H10, dime.TypeFormatEnum), TheLength - 3)
+        TheRecord = TheWriter.NewRecord(Nothing, "text/xml", dime.TypeFormatEnum.MediaType, TheLength - 3)
         TheBodyStream = TheRecord.BodyStream
         TheBodyStream.Write(TheBytes, 3, TheLength - 3)
         TheBodyStream.Close()
@@ -260,7 +260,7 @@ Public Class THEX
         TheRecord.Close()
         ' LastRecord sets end-of-message, which ParseDIME requires on the tree record. Both
         ' records use the same uuid, through the XML uri and this id.
-        TheRecord = TheWriter.LastRecord("uuid:" & TheUUID.ToString, "http://open-content.net/spec/thex/breadthfirst", CType(&H20, dime.TypeFormatEnum), CType(ValidTigerTree.Length, Integer))
+        TheRecord = TheWriter.LastRecord("uuid:" & TheUUID.ToString, "http://open-content.net/spec/thex/breadthfirst", dime.TypeFormatEnum.AbsoluteUri, CType(ValidTigerTree.Length, Integer))
         TheBodyStream = TheRecord.BodyStream
         TheBodyStream.Write(ValidTigerTree.GetBuffer, 0, CType(ValidTigerTree.Length, Integer))
         TheBodyStream.Close()

@@ -533,7 +533,7 @@ Public Class UploadConnection
                 Dim TheRetryMetrics As AccessControl.QueueRetryMetrics = MyAccessControl.GetQueueRetryMetrics(TheQueuePos)
                 Dim QueueLength As Integer = MyAccessControl.GetQueueLength
 
-                SendResponse.StatusCode = CType(503, Net.HttpStatusCode)
+                SendResponse.StatusCode = Net.HttpStatusCode.ServiceUnavailable
                 SendResponse.StatusText = "Queued"
                 ' For example: "position=2,length=5,pollMin=30,pollMax=120".
                 SendResponse.Headers("X-Queue") = "position=" & TheQueuePos.ToString _
@@ -552,7 +552,7 @@ Public Class UploadConnection
                 Return False
             ElseIf MyBusyState = BusyStates.Busy Then
                 'Closing normally-ish (docs standard)
-                SendResponse.StatusCode = CType(503, Net.HttpStatusCode)
+                SendResponse.StatusCode = Net.HttpStatusCode.ServiceUnavailable
                 SendResponse.StatusText = "Busy servicing other requests, retry in 600 seconds."
 
                 MySocket.DoSendResponse(SendResponse)
