@@ -92,12 +92,7 @@ Public Class DiscoveryService
                 SaveToDisk()
                 ' Only dispatch if its not removed from DiscoveryEntries while in critical secion
                 If MyDispatcher IsNot Nothing And Index <> -1 Then
-                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
-                    System.Threading.Monitor.Exit(Me)
-                    System.Threading.Monitor.Exit(DispSync)
-                    Disp.ItemChanged(Index)
-                    System.Threading.Monitor.Enter(DispSync)
-                    System.Threading.Monitor.Enter(Me)
+                    Dispatch(Sub(Disp) Disp.ItemChanged(Index))
                 End If
             End If
             ' The flag is cleared even when the host is no longer in the list.
@@ -115,12 +110,7 @@ Public Class DiscoveryService
                 CType(DiscoveryEntries(Index), DiscoveryEntreeClass).Discovering = False
                 SaveToDisk()
                 If MyDispatcher IsNot Nothing Then
-                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
-                    System.Threading.Monitor.Exit(Me)
-                    System.Threading.Monitor.Exit(DispSync)
-                    Disp.ItemChanged(Index)
-                    System.Threading.Monitor.Enter(DispSync)
-                    System.Threading.Monitor.Enter(Me)
+                    Dispatch(Sub(Disp) Disp.ItemChanged(Index))
                 End If
             End If
             isDiscovering = False
@@ -157,13 +147,8 @@ Public Class DiscoveryService
             DiscoverySessionThread.IsBackground = True
             DiscoverySessionThread.Start()
             If MyDispatcher IsNot Nothing Then
-                Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
                 Dim Index As Integer = DiscoveryEntries.IndexOf(Chosen)
-                System.Threading.Monitor.Exit(Me)
-                System.Threading.Monitor.Exit(DispSync)
-                Disp.ItemChanged(Index)
-                System.Threading.Monitor.Enter(DispSync)
-                System.Threading.Monitor.Enter(Me)
+                Dispatch(Sub(Disp) Disp.ItemChanged(Index))
             End If
         End SyncLock
         System.Threading.Monitor.Exit(DispSync)
@@ -192,12 +177,7 @@ Public Class DiscoveryService
                 SaveToDisk()
                 ' MyDispatcher could have gone to nothing in the SaveDisk() proc
                 If (MyDispatcher IsNot Nothing) Then
-                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
-                    System.Threading.Monitor.Exit(Me)
-                    System.Threading.Monitor.Exit(DispSync)
-                    Disp.ItemAdded(Index)
-                    System.Threading.Monitor.Enter(DispSync)
-                    System.Threading.Monitor.Enter(Me)
+                    Dispatch(Sub(Disp) Disp.ItemAdded(Index))
                 End If
             End If
         End SyncLock
@@ -273,12 +253,7 @@ Public Class DiscoveryService
                 DiscoveryEntries.RemoveAt(Index)
             End If
             If MyDispatcher IsNot Nothing And Index <> -1 Then
-                Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
-                System.Threading.Monitor.Exit(Me)
-                System.Threading.Monitor.Exit(DispSync)
-                Disp.ItemRemoved(Index)
-                System.Threading.Monitor.Enter(DispSync)
-                System.Threading.Monitor.Enter(Me)
+                Dispatch(Sub(Disp) Disp.ItemRemoved(Index))
             End If
             SaveToDisk()
         End SyncLock
@@ -298,12 +273,7 @@ Public Class DiscoveryService
                 blockedService.Blocked = True
                 DiscoveryEntries.RemoveAt(Index)
                 If MyDispatcher IsNot Nothing Then
-                    Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
-                    System.Threading.Monitor.Exit(Me)
-                    System.Threading.Monitor.Exit(DispSync)
-                    Disp.ItemRemoved(Index)
-                    System.Threading.Monitor.Enter(DispSync)
-                    System.Threading.Monitor.Enter(Me)
+                    Dispatch(Sub(Disp) Disp.ItemRemoved(Index))
                 End If
                 Dim BIndex As Integer = FindDiscoveryEnreeIndex(TheURL, BlockedDiscoveryEntries)
                 If BIndex = -1 Then
@@ -386,6 +356,20 @@ Public Class DiscoveryService
         System.Threading.Monitor.Enter(DispSync)
         MyDispatcher = Nothing
         System.Threading.Monitor.Exit(DispSync)
+    End Sub
+
+    ''' <summary>
+    ''' Calls the dispatcher with Me and DispSync released, so a call that waits on the UI thread
+    ''' holds neither, then takes both again in the usual order, DispSync first. Callers hold both
+    ''' and have checked that MyDispatcher is set.
+    ''' </summary>
+    Private Sub Dispatch(ByVal Notify As Action(Of DalbeBex.Controls.Dispatchers.Dispatcher))
+        Dim Disp As DalbeBex.Controls.Dispatchers.Dispatcher = MyDispatcher
+        System.Threading.Monitor.Exit(Me)
+        System.Threading.Monitor.Exit(DispSync)
+        Notify(Disp)
+        System.Threading.Monitor.Enter(DispSync)
+        System.Threading.Monitor.Enter(Me)
     End Sub
 
     Private Sub DebugWriteCritical(ByVal Text As String)
