@@ -197,12 +197,7 @@ Public Class ClassNodeRouteCache
                 If CType(TargetLastHitNode.Items(i), ClassNodeRouteCacheEntree).GUID.Equals(TheGUID) Then
                     TargetLastHitNode.Items.RemoveAt(i)
                     CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit = Now
-                    TargetLastHitNode = CacheTreeLastHit.FindNode(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit)
-                    If TargetLastHitNode Is Nothing Then
-                        CacheTreeLastHit.Add(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit, TargetGUIDNode.Items(0))
-                    Else
-                        TargetLastHitNode.Items.Add(TargetGUIDNode.Items(0))
-                    End If
+                    CacheTreeLastHit.Add(CType(TargetGUIDNode.Items(0), ClassNodeRouteCacheEntree).LastHit, TargetGUIDNode.Items(0))
                     Exit For
                 End If
 
