@@ -376,7 +376,7 @@ Public Class ClassG2ConnectionService
                     Dim n As Integer
                     For n = ConnectionSessions.Count - 1 To 0 Step -1
                         TempConnectionSession = CType(ConnectionSessions.Item(n), ClassConnectionSession)
-                        If TempConnectionSession.OperatingState = ClassConnectionSession.OperatingStates.Connected AndAlso Not RemoveIndex.Contains(TempConnectionSession) Then
+                        If TempConnectionSession.OperatingState = ClassConnectionSession.OperatingStates.Connected Then
                             Score = 0.0!
                             If TempConnectionSession.MySearchPerformance.IsReliableCalculated Then
                                 Score += 100.0!
@@ -391,10 +391,9 @@ Public Class ClassG2ConnectionService
                         End If
                     Next
                     If CurrentRemoveSession IsNot Nothing Then
-                        ' Quit only starts the close. The session is unhooked and removed from
-                        ' the list on a later run, once it reports Disconnected.
+                        ' Quit marks the session Disconnected at once, so the next pass skips it.
+                        ' It is unhooked and removed from the list on a later run.
                         CurrentRemoveSession.Quit()
-                        RemoveIndex.Add(CurrentRemoveSession)
                         LowestScore = Single.MaxValue
                         CurrentRemoveSession = Nothing
                     End If
