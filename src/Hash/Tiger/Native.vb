@@ -10,8 +10,7 @@ Namespace Hash.Tiger
 	Public Class Native
 		Implements IDisposable
 		''' <summary>
-		''' Tiger digests are 24 bytes. GetHash allocates its buffer with ReDim TheHash(TIGERSIZE - 1), which
-		''' is the same length.
+		''' Tiger digests are 24 bytes; GetHash allocates its buffer from this length.
 		''' </summary>
 		Private Const TIGERSIZE As Byte = 24
 
