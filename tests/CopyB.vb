@@ -2,13 +2,14 @@ Imports System.Net
 Imports DalbeBex
 
 ''' <summary>
-''' A second copy of the program on an address of its own (a copy will not download from its own), with the hub
-''' stand-in both copies use. A veth pair joins this namespace, where the test's copy A and the hub
-''' are (10.77.0.1), to a network namespace made for copy B (10.77.0.2). B runs as a process of its
-''' own from an app folder of its own: it shares a folder of three files (its Settings.pg2 names it),
-''' finds the hub in its ConHubs.pg2, and its agreement is answered with xdotool as a user would.
-''' With Blocked, another socket holds B's TCP port, so nothing can connect to B (a firewall) while
-''' B still connects out. Dispose ends B and the hub and removes the namespace and its veth pair.
+''' A second copy of the program on an address of its own (a copy will not download from its own),
+''' with the hub stand-in both copies use. A veth pair joins this namespace, where the test's copy A
+''' and the hub are (10.77.0.1), to a network namespace made for copy B (10.77.0.2). B runs as a
+''' process of its own from an app folder of its own: it shares a folder of three files (its
+''' Settings.pg2 names it), finds the hub in its ConHubs.pg2, and its agreement is answered with
+''' xdotool as a user would. With Blocked, another socket holds B's TCP port, so nothing can connect
+''' to B (a firewall) while B still connects out. Dispose ends B and the hub and removes the
+''' namespace and its veth pair.
 ''' </summary>
 Public Class CopyB
     Implements IDisposable
