@@ -27,7 +27,7 @@ Public Class ClassUDPTransceiver
 
         '  6    Part Number - 1 byte (in order) - 0-255
 
-        '  7    Total Count - 1-256 (if 0, this packet is a dedicated acknowledgement)
+        '  7    Total Count - 1-255 (if 0, this packet is a dedicated acknowledgement)
 
         ' 8-X   Payload Bytes
 
@@ -89,7 +89,7 @@ Public Class ClassUDPTransceiver
 
             ' Determin # of Packet Parts
             Dim iTotalParts As Integer = CInt(((InBytes.Length - 1) \ ThePrefferedMTU) + 1)
-            If iTotalParts > 256 Then iTotalParts = 256
+            If iTotalParts > 255 Then iTotalParts = 255
             nCount = CByte(iTotalParts)
 
             Dim PartLength As Integer = CInt(Math.Ceiling(InBytes.Length / iTotalParts))
@@ -557,7 +557,12 @@ Public Class ClassUDPTransceiver
         Dim iBytesReceived As Integer
         SyncLock Me
             If Not IsSocketInitialized Then Exit Sub
-            iBytesReceived = MyUDPSocket.ReceiveFrom(DecodeBuffer, SocketFlags.None, ep)
+            Try
+                iBytesReceived = MyUDPSocket.ReceiveFrom(DecodeBuffer, SocketFlags.None, ep)
+            Catch ex As SocketException
+                ' A reset reported for an earlier send to a closed port; nothing was received.
+                Exit Sub
+            End Try
         End SyncLock
         myEP = CType(ep, IPEndPoint)
 

@@ -127,6 +127,8 @@ Public Class LibraryRuleTests
         Assert.Equal("", New Schema.None().ToXML)
         Assert.Equal("x", Schema.Schema.ParseXML("<audio title=""x"" />").GetValue("title"))
         Assert.Null(Schema.Schema.ParseXML("<audios title=""x"" />"))
+        ' A document type definition, and so the entities it declares, is refused.
+        Assert.Null(Schema.Schema.ParseXML("<!DOCTYPE audio [<!ENTITY t ""x"">]><audio title=""&t;"" />"))
     End Sub
 
     <Fact>

@@ -80,11 +80,18 @@ Public Class LibraryTests
     <Fact>
     Public Sub RemoveAShareTakesItsFilesOutOfTheLibrary()
         Dim Path As String = NewFolder("zanzibar map.txt", "map")
+        Dim Copy As String = NewFolder("zanzibar map.txt", "map")
         Try
             LibraryService.AddFolder(Path)
             Assert.True(Hashed(Path, 1))
             Dim Sha1 As URN = LibraryService.GetFolder(Path).GetFile("zanzibar map.txt").SHA1
             Assert.NotNull(LibraryService.GetFileByURN(Sha1))
+            ' The same file shared from a second folder, and that share removed: the first is
+            ' still found.
+            LibraryService.AddFolder(Copy)
+            Assert.True(Hashed(Copy, 1))
+            LibraryService.RemoveFolder(Copy)
+            Assert.Same(LibraryService.GetFolder(Path).GetFile("zanzibar map.txt"), LibraryService.GetFileByURN(Sha1))
             Browse(Path)
             Assert.True(WaitFor(Function() ListedFiles(Form).Length = 1))
 
@@ -95,6 +102,7 @@ Public Class LibraryTests
             Assert.Null(LibraryService.MySQL.Search("zanzibar", Nothing))
             Assert.Empty(ListedFiles(Form).Where(Function(Row) Row.StartsWith("zanzibar")))
         Finally
+            Unshare(Copy)
             Unshare(Path)
         End Try
     End Sub
@@ -177,16 +185,26 @@ Public Class LibraryTests
     <Fact>
     Public Sub HomeShowsTheFileCountAndSizeOfTheLibrary()
         Dim Before As Library.Status.LibraryStatusStruct = LibraryService.Status.MyStatus
-        Dim Line = Function(Size As Integer, Folders As Integer, Files As Integer) "Library" & vbNewLine & "Sharing " & Util.Util.FriendlyFileSize(Size) &
+        Dim Line = Function(Size As Long, Folders As Integer, Files As Integer) "Library" & vbNewLine & "Sharing " & Util.Util.FriendlyFileSize(Size) &
             If(Folders = 1, ", in 1 folder", ", in " & Folders & " folders") & If(Files = 1, ", and 1 file.", ", and " & Files & " files.")
         Dim Path As String = NewFolder("h1.txt", New String("h"c, 1000), "h2.txt", New String("h"c, 3000))
+        Dim Big As String = NewFolder()
         Try
             LibraryService.AddFolder(Path)
             Assert.True(WaitFor(Function() TransferTests.HomeText(Form, "LibraryLabel") = Line(Before.SharedFileSize + 4000, Before.SharedFolders + 1, Before.SharedFiles + 2)), TransferTests.HomeText(Form, "LibraryLabel"))
 
+            ' A file past 2 GB counts with its whole size.
+            Using Sparse As New IO.FileStream(IO.Path.Combine(Big, "h3.bin"), IO.FileMode.CreateNew)
+                Sparse.SetLength(2500L * 1024 * 1024)
+            End Using
+            LibraryService.AddFolder(Big)
+            Assert.True(WaitFor(Function() TransferTests.HomeText(Form, "LibraryLabel") = Line(Before.SharedFileSize + 4000 + 2500L * 1024 * 1024, Before.SharedFolders + 2, Before.SharedFiles + 3)), TransferTests.HomeText(Form, "LibraryLabel"))
+            LibraryService.RemoveFolder(Big)
+
             LibraryService.RemoveFolder(Path)
             Assert.True(WaitFor(Function() TransferTests.HomeText(Form, "LibraryLabel") = Line(Before.SharedFileSize, Before.SharedFolders, Before.SharedFiles)), TransferTests.HomeText(Form, "LibraryLabel"))
         Finally
+            Unshare(Big)
             Unshare(Path)
         End Try
     End Sub

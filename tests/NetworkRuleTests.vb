@@ -156,6 +156,24 @@ Public Class NetworkRuleTests
             Assert.Contains("Host: 127.0.3.31:16380" & vbCrLf, Server.Request)
             Socket.Close()
         End Using
+
+        ' A server that takes the request and answers nothing: after 15 seconds it is a timeout.
+        Dim Silent As New TcpListener(EP("127.0.3.31:16381"))
+        Silent.Start()
+        Try
+            Dim Quiet As New DalbeBex.HTTP.HTTPSocket
+            Dim Reason As DalbeBex.HTTP.HTTPSocket.FailureReasonEnum? = Nothing
+            AddHandler Quiet.DoRequestFailedCallBack, Sub(S, Why, Text) Reason = Why
+            Quiet.Request.Method = "GET"
+            Quiet.Request.MyURI = New Uri("http://127.0.3.31:16381/file")
+            Quiet.DoRequest()
+            Using Held As TcpClient = Silent.AcceptTcpClient()
+                Use.WaitFor(Function() Reason.HasValue, 40, "the request never failed")
+                Assert.Equal(DalbeBex.HTTP.HTTPSocket.FailureReasonEnum.Timeout, Reason.Value)
+            End Using
+        Finally
+            Silent.Stop()
+        End Try
     End Sub
 
 End Class

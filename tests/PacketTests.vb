@@ -105,6 +105,11 @@ Public Class PacketTests
         ' "GND", acknowledge wanted, sequence 258 big-endian, part 2 of 3, then the part's bytes.
         Assert.Equal(New Byte() {71, 78, 68, 2, 1, 2, 2, 3}, Second.Take(8).ToArray())
         Assert.Equal(Data.Skip(400).Take(400).ToArray(), Second.Skip(8).ToArray())
+        ' The count is one byte: past 255 parts' worth, the parts grow instead.
+        Dim Huge As New ClassUDPTransceiver.ClassUDPPacket
+        Huge.MakeSendPacket(New Byte(129999) {}, New IPEndPoint(IPAddress.Loopback, 1), 500, 0, False, 1)
+        Assert.Equal(255, Huge.Parts.Length)
+        Assert.Equal(New Byte() {255, 255}, Huge.GetPartBytes(255).Skip(6).Take(2).ToArray())
 
         Dim Small As New ClassUDPTransceiver.ClassUDPPacket
         Small.MakeSendPacket(New Byte(99) {}, New IPEndPoint(IPAddress.Loopback, 1), 500, -1, False, 1)

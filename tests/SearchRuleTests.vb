@@ -31,11 +31,11 @@ Public Class SearchRuleTests
         Return New ClassSearch(Guid.NewGuid, "walrus", Nothing, Nothing, Nothing, Results)
     End Function
 
-    Private Shared Function QH2(ByVal Search As ClassSearch) As ClassPacket
+    Private Shared Function QH2(ByVal Search As ClassSearch, Optional ByVal From As String = "10.0.0.9") As ClassPacket
         Dim P As New ClassPacket("QH2")
         P.AddPayloadByte(0)
         P.AddPayloadGUID(Search.MySearchGUID)
-        Child(P, "NA").AddPayloadIPEndPoint(New IPEndPoint(IPAddress.Parse("10.0.0.9"), 6399))
+        Child(P, "NA").AddPayloadIPEndPoint(New IPEndPoint(IPAddress.Parse(From), 6399))
         Return P
     End Function
 
@@ -158,6 +158,65 @@ Public Class SearchRuleTests
         ' Not fake first, then neither firewalled nor busy, then more sources.
         Assert.Equal({"beta", "alpha", "gamma", "delta"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Availability)))
         Assert.Equal({"delta", "alpha", "beta", "gamma"}, Order(Sort(ClassSearchResultsUIDispatcher.EnumSortCriteria.Size)))
+    End Sub
+
+    <Fact>
+    Public Sub TheSelectedHitStaysSelectedAsRowsMoveAndScroll()
+        Dim Shown As ClassSearchHelper.ClassGUISearch = SearchTests.Search(Form, "walrus", 0, ClassSearchResultsUIDispatcher.EnumSortCriteria.Sources)
+        Try
+            Dim Search As ClassSearch = SearchService.Searches.Cast(Of ClassSearch).First(Function(S) S.MySearchGUID = Shown.GUID)
+            Dim P As ClassPacket = QH2(Search)
+            For I As Byte = 1 To 12
+                DN(Hit(P, "sha1", Bytes(20, I)), "walrus " & I & ".txt", 1000)
+            Next
+            Deliver(Search, P)
+            Dim Selected = Function() DirectCast(TransferTests.Field(Shown.SearchList, "MySelectedItems"), ArrayList).Cast(Of Integer).ToArray()
+            Assert.True(User.WaitFor(Function() TransferTests.ListRow(Form, Shown.SearchList, 11).Length > 0, 10))
+            Program.OnUI(Form, Sub() Shown.SearchList.Refresh())
+            User.TapRow(Form, Shown.SearchList, 1)
+            Assert.Equal({1}, Selected())
+
+            ' A second source moves row 3 to the top: the selected row moves down under it.
+            P = QH2(Search, "10.0.0.8")
+            DN(Hit(P, "sha1", Bytes(20, 4)), "walrus 4.txt", 1000)
+            Deliver(Search, P)
+            Assert.True(User.WaitFor(Function() TransferTests.ListRow(Form, Shown.SearchList, 0)(0) = "walrus 4.txt", 10))
+            Assert.Equal({2}, Selected())
+
+            ' Scrolled past it, the selected row is not at hand.
+            Dim Items() As Object = Nothing
+            Program.OnUI(Form, Sub()
+                                   Shown.SearchList.ScrollIndex = 5
+                                   Items = Shown.SearchList.SelectedItems()
+                               End Sub)
+            Assert.Equal(New Object() {Nothing}, Items)
+        Finally
+            Use.Click(Form, Shown.ButtonClose)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ALinkOverSeveralLinesIsOneLinkDrawnFromTheOffset()
+        Dim Label As New Controls.Label
+        Label.Size = New Drawing.Size(120, 20)
+        Label.AddText("walrus walrus walrus walrus walrus walrus walrus", True)
+        Dim Clicked As New List(Of String)
+        AddHandler Label.OnTextClicked, Sub(S, Text, Index) Clicked.Add(Text)
+        Using Picture As New Drawing.Bitmap(300, 200), G As Drawing.Graphics = Drawing.Graphics.FromImage(Picture)
+            Label.PaintMe(G, New Drawing.Point(50, 0))
+        End Using
+        Dim Spots As New List(Of Drawing.Rectangle)
+        For Each Link As Object In DirectCast(TransferTests.Field(Label, "MyClickableText"), ArrayList)
+            Spots.Add(DirectCast(Link.GetType.GetField("Position").GetValue(Link), Drawing.Rectangle))
+        Next
+        Assert.True(Spots.Count > 2)
+        Assert.All(Spots, Sub(Spot) Assert.Equal(50, Spot.X))
+        Dim MouseUp As Reflection.MethodInfo = GetType(Controls.Label).GetMethod("OnMouseUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        For Each Spot As Drawing.Rectangle In Spots
+            MouseUp.Invoke(Label, New Object() {New MouseEventArgs(MouseButtons.Left, 1, Spot.X + 2, Spot.Y + 2, 0)})
+        Next
+        Assert.All(Clicked, Sub(Text) Assert.Equal("walrus walrus walrus walrus walrus walrus walrus", Text))
+        Assert.Equal(Spots.Count, Clicked.Count)
     End Sub
 
     <Fact>

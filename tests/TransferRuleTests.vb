@@ -104,6 +104,46 @@ Public Class TransferRuleTests
         Assert.Equal("0-14,20-34", Ranges(Loaded.GetASet))
     End Sub
 
+    <Fact>
+    Public Sub AFileThatCannotBeMovedStaysOpenWhereItWas()
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "dalbebex-move")
+        If IO.Directory.Exists(Folder) Then IO.Directory.Delete(Folder, True)
+        IO.Directory.CreateDirectory(Folder)
+        Try
+            Dim Base As New Library.BaseFileStream(IO.Path.Combine(Folder, "a.part"), True)
+            Dim Handle As IO.Stream = Base.GetFileStream()
+            Handle.Write({1, 2, 3}, 0, 3)
+            IO.File.WriteAllText(IO.Path.Combine(Folder, "b.bin"), "taken")
+            Assert.ThrowsAny(Of IO.IOException)(Sub() Base.Move(IO.Path.Combine(Folder, "b.bin")))
+            Handle.Position = 0
+            Dim Back(2) As Byte
+            Assert.Equal(3, Handle.Read(Back, 0, 3))
+            Assert.Equal(New Byte() {1, 2, 3}, Back)
+            Handle.Close()
+        Finally
+            IO.Directory.Delete(Folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AReadTheBytesAlreadyReceivedFillEndsAtOnce()
+        Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Listener.Start()
+        Try
+            Using Client As New Net.Sockets.TcpClient
+                Client.Connect(CType(Listener.LocalEndpoint, Net.IPEndPoint))
+                Dim Body As New DalbeBex.HTTP.HTTPStream(Client.Client, New Byte() {7, 8, 9})
+                Dim Buffer(2) As Byte
+                Dim Reading As IAsyncResult = Body.BeginRead(Buffer, 0, 3, Nothing, Nothing)
+                Assert.True(Reading.AsyncWaitHandle.WaitOne(5000))
+                Assert.Equal(3, Body.EndRead(Reading))
+                Assert.Equal(New Byte() {7, 8, 9}, Buffer)
+            End Using
+        Finally
+            Listener.Stop()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A THEX message as the upload server writes it: the XML record, then the tree record whose
     ''' id is the XML's uri; both records must be there and agree.

@@ -77,6 +77,16 @@ Public Class UploadTests
             Assert.Equal(416, Http.Get(Server, Path, "Range: bytes=40000-").Status)
             Assert.Equal(404, Http.Get(Server, "/uri-res/N2R?urn:sha1:3I42H3S6NNFQ2MSVX7XZKYAYSCX5QBYJ").Status)
 
+            ' A GIV line that no download here waits for is read whole and hung up on.
+            Using Giver As New Net.Sockets.TcpClient
+                Giver.Connect(Server)
+                Dim Giv() As Byte = Text.Encoding.ASCII.GetBytes("GIV 0:" & Guid.NewGuid.ToString("N").ToUpper & vbLf & vbLf)
+                Giver.GetStream.Write(Giv, 0, Giv.Length)
+                Assert.True(Giver.Client.Poll(10000000, Net.Sockets.SelectMode.SelectRead))
+                Assert.Equal(0, Giver.GetStream.Read(New Byte(0) {}, 0, 1))
+            End Using
+            Assert.Equal(Data, Http.Get(Server, Path).Body)
+
             ' At 128 Kbps the whole file takes more than two seconds: meanwhile a second
             ' downloader is queued, and the uploads list and Home show both.
             Using First As New Http(Server), Second As New Http(Server)
@@ -137,7 +147,51 @@ Public Class UploadTests
             Tree.SetRootHash(Shared_.TTR.URNBytes)
             Assert.True(Tree.SetValidHashes(Result.TheTTree))
             Assert.True(Tree.Hash())
+
+            ' A range of the tree is that range of it.
+            Dim Part As Http = Http.Get(Server, "/gnutella/thex/v1?" & Shared_.TTR.ToString & "&depth=5", "Range: bytes=100-199")
+            Assert.Equal(206, Part.Status)
+            Assert.Equal(Slice(Answer.Body, 100, 199), Part.Body)
+
+            ' With the leaves in the tree (depth 9, as the server offers it), the data is still
+            ' hashed and checked against them.
+            Result = New Transfers.THEX.THEX().ParseDIME(New IO.MemoryStream(Http.Get(Server, "/gnutella/thex/v1?" & Shared_.TTR.ToString & "&depth=9").Body))
+            For Each Given() As Byte In {Changed, Data}
+                Tree = New Hash.Tiger.Tree(Given.Length, New IO.MemoryStream(Given))
+                Tree.SetRootHash(Shared_.TTR.URNBytes)
+                Assert.True(Tree.SetValidHashes(Result.TheTTree))
+                Assert.Equal(Given Is Data, Tree.Hash())
+            Next
         Finally
+            Unshare()
+            Program.Quit(Form)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ADownloaderThatFallsSilentLosesItsConnection()
+        TransferTests.ClearFolders()
+        Dim Form As FormMain = TransferTests.Start()
+        Try
+            Dim Data() As Byte = Nothing
+            Share("q.bin", 4000000, Data)
+            Dim Ask() As Byte = Text.Encoding.ASCII.GetBytes("GET /uri-res/N2R?" & Sha1Urn(Data) & " HTTP/1.1" & vbCrLf & "X-Features: g2/1.0" & vbCrLf & vbCrLf)
+            SettingsService.ReadWrite("Transfers.Uploads.Speed", "100000")
+            ' One that stops halfway through its request, and one that stops reading the file: the
+            ' server hangs up on the first after 15 seconds, and gives up the upload after 30.
+            Using Halfway As New Net.Sockets.TcpClient, Stalled As New Net.Sockets.TcpClient
+                Halfway.Connect(Server)
+                Halfway.GetStream.Write(Ask, 0, 20)
+                Stalled.ReceiveBufferSize = 4096
+                Stalled.Connect(Server)
+                Stalled.GetStream.Write(Ask, 0, Ask.Length)
+                Assert.True(User.WaitFor(Function() TransferTests.HomeText(Form, "UploadLabel").Contains("You are uploading"), 10), "no upload")
+                Assert.True(Halfway.Client.Poll(40000000, Net.Sockets.SelectMode.SelectRead), "no hang-up")
+                Assert.Equal(0, Halfway.GetStream.Read(New Byte(0) {}, 0, 1))
+                Assert.True(User.WaitFor(Function() TransferTests.HomeText(Form, "UploadLabel").Contains("not uploading"), 45), TransferTests.HomeText(Form, "UploadLabel"))
+            End Using
+        Finally
+            SettingsService.ReadWrite("Transfers.Uploads.Speed", "128")
             Unshare()
             Program.Quit(Form)
         End Try

@@ -306,7 +306,7 @@ Namespace Controls
                         Next
                         ' The last piece leaves the line open so the next run follows it.
                         NormalizedTextEntree.Text = StringArray(StringArray.Length - 1)
-                        NormalizedTextEntree.FullText = NormalizedTextEntree.Text
+                        NormalizedTextEntree.FullText = RegularTextEntree.Text
                         NormalizedTextEntree.Font = EntreeFont
                         NormalizedTextEntree.Color = EntreeColor
                         NormalizedTextEntree.Clickable = RegularTextEntree.Clickable
@@ -423,17 +423,17 @@ Namespace Controls
                 End If
                 If NormalizedTextEntree.IsLineFeed Then
                     Y += Me.MyNormalizedText.LineHeight
-                    X = 0
+                    X = Offset.X
                 Else
                     X += NormalizedTextEntree.TextWidth
                 End If
             Next
 
-            ' X = 0 means the last piece ended a line, so Y already covers it; otherwise the open
-            ' line adds one LineHeight. For example, LineHeight 14 with one full line and one open
-            ' line gives 28.
+            ' X = Offset.X means the last piece ended a line, so Y already covers it; otherwise the
+            ' open line adds one LineHeight. For example, LineHeight 14 with one full line and one
+            ' open line gives 28.
             If AutoHeight Then
-                If X = 0 Then
+                If X = Offset.X Then
                     If MyBase.ClientSize.Height <> Y Then
                         ' Only the height changes, and OnResize ignores height, so this does not
                         ' trigger a new layout.

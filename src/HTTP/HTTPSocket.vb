@@ -334,9 +334,10 @@ Public Class HTTPSocket
             ResponseInfo.BufferWritePos = 0
             ResponseInfo.BufferReadPos = 0
 
-            ' Receive bytes into Buffer
+            ' Receive bytes into Buffer; waiting no longer than the timeout, so its check is reached
             Try
-                TheReceivedBytes = MySocket.Receive(ResponseInfo.Buffer, ResponseInfo.BufferWritePos, ResponseInfo.Buffer.Length - ResponseInfo.BufferWritePos, SocketFlags.None)
+                TheReceivedBytes = 0
+                If MySocket.Poll(MaxResponseWaitSeconds * 1000000, SelectMode.SelectRead) Then TheReceivedBytes = MySocket.Receive(ResponseInfo.Buffer, ResponseInfo.BufferWritePos, ResponseInfo.Buffer.Length - ResponseInfo.BufferWritePos, SocketFlags.None)
                 ThePartOK = True
             Catch TheException
                 Close()
@@ -693,9 +694,10 @@ Public Class HTTPSocket
             If Not MoreBuffer Then
                 RequestInfo.BufferWritePos = 0
                 RequestInfo.BufferReadPos = 0
-                ' Receive bytes into Buffer
+                ' Receive bytes into Buffer; waiting no longer than the timeout, so its check is reached
                 Try
-                    SendCount = MySocket.Receive(RequestInfo.Buffer, RequestInfo.BufferWritePos, RequestInfo.Buffer.Length - RequestInfo.BufferWritePos, SocketFlags.None)
+                    SendCount = 0
+                    If MySocket.Poll(MaxRequestWaitSeconds * 1000000, SelectMode.SelectRead) Then SendCount = MySocket.Receive(RequestInfo.Buffer, RequestInfo.BufferWritePos, RequestInfo.Buffer.Length - RequestInfo.BufferWritePos, SocketFlags.None)
                     ThePartOK = True
                 Catch TheException
                     Close()
@@ -941,8 +943,8 @@ Public Class HTTPSocket
                                     End If
                                 Else
                                     If RequestInfo.OutBufferWritePos Then
-                                        ' A newline, We have the GivGuid
-                                        Request.GivGUID = Encoding.ASCII.GetString(RequestInfo.OutBuffer, 0, RequestInfo.OutBufferWritePos - 1)
+                                        ' A newline, We have the GivGuid (less a CR before it)
+                                        Request.GivGUID = Encoding.ASCII.GetString(RequestInfo.OutBuffer, 0, RequestInfo.OutBufferWritePos).TrimEnd(ChrW(13))
                                         MoreLines = False
                                         TheBufferOK = False
                                         RequestInfo.BufferReadPos += 1

@@ -147,7 +147,8 @@ Namespace HTTP
 
         ''' <summary>
         ''' Initial data is copied synchronously and counted in ReadBytes. The socket receive only
-        ''' covers what remains. The socket's IAsyncResult is returned for EndRead.
+        ''' covers what remains, if anything does. The socket's IAsyncResult, or a completed one,
+        ''' is returned for EndRead.
         ''' </summary>
         Public Overloads Overrides Function BeginRead(ByVal buffer() As Byte, ByVal offset As Integer, ByVal count As Integer, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult
             ReadBytes = 0
@@ -165,12 +166,21 @@ Namespace HTTP
                 If MyInitialDataPos >= MyInitialData.Length Then MyInitialData = Nothing
             End If
 
+            If count = 0 Then
+                ' The initial data filled the read, so it is done now; a receive of nothing would
+                ' wait for data that is not needed.
+                Dim Done As New Threading.Tasks.TaskCompletionSource(Of Integer)(state)
+                Done.SetResult(0)
+                If callback IsNot Nothing Then callback(Done.Task)
+                Return Done.Task
+            End If
             Return MySocket.BeginReceive(buffer, offset, count, SocketFlags.None, callback, state)
         End Function
 
 
         Public Overloads Overrides Function EndRead(ByVal asyncResult As IAsyncResult) As Integer
             ' Adds the bytes already copied from the initial data in BeginRead.
+            If TypeOf asyncResult Is Threading.Tasks.Task Then Return ReadBytes
             Return MySocket.EndReceive(asyncResult) + ReadBytes
         End Function
 

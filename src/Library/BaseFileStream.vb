@@ -102,7 +102,7 @@ Namespace Library
 
         ''' <summary>
         ''' The file is closed, moved, then reopened, because it cannot be moved while held open
-        ''' with FileShare.None.
+        ''' with FileShare.None. A move that fails reopens it at its old path and throws.
         ''' </summary>
         Public Sub Move(ByVal NewPath As String)
             If (IsDisposed) Then
@@ -113,7 +113,13 @@ Namespace Library
                     System.IO.File.Move(MyPath, NewPath)
                 Else
                     MyFileStream.Close()
-                    System.IO.File.Move(MyPath, NewPath)
+                    Try
+                        System.IO.File.Move(MyPath, NewPath)
+                    Catch
+                        ' The file stays where it was, and so do the handles over it.
+                        MyFileStream = New System.IO.FileStream(MyPath, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
+                        Throw
+                    End Try
                     MyFileStream = New System.IO.FileStream(NewPath, System.IO.FileMode.Open, System.IO.FileAccess.ReadWrite, System.IO.FileShare.None)
                 End If
                 ' MyPath must follow the move so that a later reopen in GetFileStream finds the

@@ -216,7 +216,7 @@ Namespace Library
 
         End Sub
 
-        Private Sub AddedFile(ByVal TheSize As Integer)
+        Private Sub AddedFile(ByVal TheSize As Long)
 
             ' Sizes of zero or less leave the total untouched, but the file count always changes.
             If TheSize > 0 Then Status.MyStatus.SharedFileSize += TheSize
@@ -225,7 +225,7 @@ Namespace Library
 
         End Sub
 
-        Private Sub RemovedFile(ByVal TheSize As Integer)
+        Private Sub RemovedFile(ByVal TheSize As Long)
 
             If TheSize > 0 Then Status.MyStatus.SharedFileSize -= TheSize
             Status.MyStatus.SharedFiles -= 1
@@ -246,10 +246,11 @@ Namespace Library
 
         End Sub
 
-        Private Sub RemoveHash(ByVal TheHash As String)
+        Private Sub RemoveHash(ByVal TheHash As String, ByVal TheFile As File)
 
             SyncLock MyFilesByHash.SyncRoot
-                If MyFilesByHash.Contains(TheHash) Then
+                ' Only the file that holds the entry takes it away, not an ignored duplicate.
+                If MyFilesByHash.Contains(TheHash) AndAlso MyFilesByHash(TheHash) Is TheFile Then
                     MyFilesByHash.Remove(TheHash)
                 End If
             End SyncLock
@@ -462,7 +463,7 @@ Namespace Library
         Public Structure LibraryStatusStruct
             Public SharedFolders As Integer
             Public SharedFiles As Integer
-            Public SharedFileSize As Integer
+            Public SharedFileSize As Long
         End Structure
 
         Public Sub New(ByVal TheLibSvc As LibraryService)

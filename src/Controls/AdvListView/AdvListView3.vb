@@ -424,12 +424,12 @@ Public Class AdvListView3
     End Sub
 
     Public Function SelectedItems() As Object()
-        ' One slot per selected index. A selected item past the cached rows leaves its slot
-        ' Nothing.
+        ' One slot per selected index. A selected item outside the cached rows, above or past
+        ' them, leaves its slot Nothing.
         Dim Value(MySelectedItems.Count - 1) As Object
         For X As Integer = 0 To MySelectedItems.Count - 1
             Dim EntryIndex As Integer = CType(MySelectedItems.Item(X), Integer) - MyEntries.TopIndex
-            If MyEntries.Entries.Count > EntryIndex AndAlso Not MyEntries.Entries(EntryIndex) Is Nothing Then
+            If EntryIndex >= 0 AndAlso MyEntries.Entries.Count > EntryIndex AndAlso Not MyEntries.Entries(EntryIndex) Is Nothing Then
                 Dim ThisEntry As Entry = CType(MyEntries.Entries.Item(EntryIndex), Entry)
                 Value(X) = ThisEntry.Key
             End If
@@ -626,8 +626,16 @@ Public Class AdvListView3
         End If
 
         For X As Integer = 0 To MySelectedItems.Count - 1
-            ' Selection follows the moved item to its new index.
-            If CType(MySelectedItems.Item(X), Integer) = Me.ItemMoveFromIndex Then MySelectedItems.Item(X) = WhichItem
+            ' Selection follows the moved item to its new index; the others shift as on a removal
+            ' at the old index and an insertion at the new one.
+            Dim Index As Integer = CType(MySelectedItems.Item(X), Integer)
+            If Index = Me.ItemMoveFromIndex Then
+                Index = WhichItem
+            Else
+                If Index > Me.ItemMoveFromIndex Then Index -= 1
+                If Index >= WhichItem Then Index += 1
+            End If
+            MySelectedItems.Item(X) = Index
         Next
 
         ' The count drops and rises again so the removal and insertion steps see the same totals

@@ -1107,8 +1107,9 @@ Namespace Hash.Tiger
             ' BlockSize 1024 is leaf 5.
             Dim n As Node = MyNodesByBlock(CInt(StreamPosition \ BlockSize))
 
-            ' A leaf that is already trusted is not hashed again.
-            If (n.Flags And Node.NodeFlagsEnum.Valid) = Node.NodeFlagsEnum.Valid Then Return New HashResultStruct(False)
+            ' A leaf whose data is already hashed and trusted is not hashed again. A leaf trusted
+            ' only through a given hash is, so its data is compared with that hash.
+            If (n.Flags And (Node.NodeFlagsEnum.Valid Or Node.NodeFlagsEnum.Hashed)) = (Node.NodeFlagsEnum.Valid Or Node.NodeFlagsEnum.Hashed) Then Return New HashResultStruct(False)
             ChangedSinceRevalidate = True
             Dim TigerHash() As Byte
             'we really need to rethink the caching!
@@ -1166,9 +1167,9 @@ Namespace Hash.Tiger
             Dim block As Integer
             While block <= MyNodesByBlock.Length - 1
                 n = MyNodesByBlock(block)
-                ' Only leaves with no flags are hashed. Leaves that are already hashed, external
-                ' or valid are skipped.
-                If n.Flags = Node.NodeFlagsEnum.None Then
+                ' Only leaves whose data is not hashed yet are hashed: those with no flags, and
+                ' those that hold only a given hash. Leaves already hashed here are skipped.
+                If (n.Flags And Node.NodeFlagsEnum.Hashed) <> Node.NodeFlagsEnum.Hashed Then
                     TigerHash = HashBlock(CLng(block) * BlockSize)
                     Dim Part As DataStructures.Sets.SetRange = Validate(n, TigerHash)
                     If Part IsNot Nothing Then

@@ -154,12 +154,13 @@ Namespace Library.Schema
         ''' <summary>
         ''' Two forms are accepted. In the first, a singular root such as audio carries the pairs as
         ''' attributes. In the second, a plural root such as audios wraps a singular element that
-        ''' carries them. Names are case-sensitive. Unknown roots and XmlException both give
-        ''' Nothing; other exceptions propagate.
+        ''' carries them. Names are case-sensitive. Unknown roots and XmlException, which a document
+        ''' type definition also raises, give Nothing; other exceptions propagate.
         ''' </summary>
         Public Shared Function ParseXML(ByVal TheXML As String) As Schema
             Dim xmlReader As New XmlTextReader(New StringReader(TheXML))
             xmlReader.Namespaces = False
+            xmlReader.DtdProcessing = DtdProcessing.Prohibit
             Dim Attributes As Boolean = False
             Dim TheSchema As Schema = Nothing
             Try

@@ -317,6 +317,7 @@ Public Class UploadConnection
                         SendResponse.Headers("Content-Length") = TheCR.GetContentLengthStr
 
                         Dim Where As Long = TheRange.Low
+                        SendInfo.InputStream.Seek(Where, IO.SeekOrigin.Begin)
 
                         SendInfo.TotalSendLength = TheCR.GetContentLength
 
@@ -640,6 +641,7 @@ Public Class UploadConnection
                     SendInfo.SocketStream = MySocket.Response.ResponseStream
 
                     Me.SendInfo.Buffer = New Byte(SendBufferSize - 1) {}
+                    Me.SendInfo.LastSentMS = Timing.NowMS
                     Me.MyState = States.SendingData
 
                     Me.BeginSend()
@@ -761,6 +763,11 @@ Public Class UploadConnection
                 Dispose()
                 Return True
             End If
+        End If
+        ' A peer that stops reading holds the slot and the file no longer than this.
+        If Timing.TotalMS(SendInfo.LastSentMS) > SendDataTimeoutMS Then
+            Dispose()
+            Return True
         End If
     End Function
     ''' <summary>
