@@ -1150,7 +1150,7 @@ Namespace Hash.Tiger
 #Region "Function Hash() As Boolean"
         ''' -----------------------------------------------------------------------------
         ''' <summary>
-        ''' Makes the tree check itself with the real data given. Scans its unmarked leaves,
+        ''' Makes the tree check itself with the real data given. Scans its leaves not hashed yet,
         ''' then (if existing) adds group hashes, then groups to their parents, until the parent is marked. 
         ''' </summary>
         ''' <returns>Wether we were able to validate the entire tree</returns>
